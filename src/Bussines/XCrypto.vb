@@ -1,0 +1,38 @@
+Imports System.Security.Cryptography
+Imports System.Text
+Namespace Bussines
+Public Class XCrypto
+
+    ''' <summary>
+    ''' Non-ASCII characters become '?' under ASCII encoding, so texts that differ only in such
+    ''' characters give the same hash.
+    ''' </summary>
+    Private Shared Function HashData(ByVal algo As HashAlgorithm, ByVal data As String) As String
+        Dim byteArr As Byte() = System.Text.Encoding.ASCII.GetBytes(data)
+        Dim hashVal As Byte() = algo.ComputeHash(byteArr)
+        ' The result is Base64, not hex. A 20-byte SHA-1 digest gives 28 characters and a 32-byte
+        ' SHA-256 digest gives 44.
+        Return System.Convert.ToBase64String(hashVal, 0, hashVal.Length)
+    End Function
+    Public Shared Function SHA(ByVal txt As String) As String
+        Dim algoSha1 As New SHA1CryptoServiceProvider()
+        Return HashData(algoSha1, txt)
+    End Function
+    Public Shared Function MD5(ByVal txt As String) As String
+        Dim algoMD5 As New MD5CryptoServiceProvider()
+        Return HashData(algoMD5, txt)
+    End Function
+    Public Shared Function SHA256(ByVal txt As String) As String
+        Dim algoMD5 As New SHA256Managed()
+        Return HashData(algoMD5, txt)
+    End Function
+    Public Shared Function SHA384(ByVal txt As String) As String
+        Dim algoMD5 As New SHA384Managed()
+        Return HashData(algoMD5, txt)
+    End Function
+    Public Shared Function SHA512(ByVal txt As String) As String
+        Dim algoMD5 As New SHA512Managed()
+        Return HashData(algoMD5, txt)
+    End Function
+End Class
+End Namespace
