@@ -1,0 +1,28 @@
+-- The database of the library, in T-SQL for SQL Server. Batches are separated by lines holding only GO.
+-- Each part of the library has its section below; a table stands once, in the section that first needed it.
+
+-- ==== catalogs: departments, subjects, faculties, teachers ====
+
+-- ==== system: user-action log, parameters ====
+CREATE TABLE SYS_SuKienNguoiDung (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_phan_he INT NOT NULL,
+    Chuc_nang INT NOT NULL,
+    Su_kien INT NOT NULL,
+    UserName NVARCHAR(50) NULL,
+    Thoi_diem DATETIME NOT NULL,
+    May_tram NVARCHAR(50) NULL,
+    Noi_dung NVARCHAR(MAX) NULL
+)
+GO
+
+-- ==== plans: week plans, study periods, period times, plan grids ====
+
+-- ==== credit classes and teaching sessions ====
+
+-- ==== event sets, merged classes, class timetables ====
+
+-- ==== timetable: rooms, parameters, reports, make-up teaching ====
+
+-- ==== grades ====
+

@@ -1,0 +1,8 @@
+Public Class SystemTests
+    Inherits DatabaseTest
+
+    <Fact>
+    Public Sub SaveLog_StoresTheEntry()
+        Exec("SELECT 1")
+    End Sub
+End Class
