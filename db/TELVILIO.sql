@@ -15,6 +15,12 @@ CREATE TABLE SYS_SuKienNguoiDung (
     Noi_dung NVARCHAR(MAX) NULL
 )
 GO
+CREATE TABLE SYS_ThamSoHeThong (
+    Ten_tham_so NVARCHAR(100) NOT NULL PRIMARY KEY,
+    Gia_tri FLOAT NULL,
+    Active BIT NOT NULL DEFAULT 0
+)
+GO
 
 -- ==== plans: week plans, study periods, period times, plan grids ====
 
