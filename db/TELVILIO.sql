@@ -2,6 +2,38 @@
 -- Each part of the library has its section below; a table stands once, in the section that first needed it.
 
 -- ==== catalogs: departments, subjects, faculties, teachers ====
+CREATE TABLE dmKhoa (
+    ID_khoa INT IDENTITY(1,1) PRIMARY KEY,
+    Ten_khoa NVARCHAR(200) NOT NULL
+)
+GO
+CREATE TABLE dmBomon (
+    ID_bm INT IDENTITY(1,1) PRIMARY KEY,
+    Bo_mon NVARCHAR(200) NOT NULL,
+    ID_khoa INT NULL
+)
+GO
+CREATE TABLE dmMonHoc (
+    ID_mon INT IDENTITY(1,1) PRIMARY KEY,
+    Ky_hieu NVARCHAR(20) NOT NULL,
+    Ten_mon NVARCHAR(200) NOT NULL,
+    Ten_viet_tat NVARCHAR(50) NULL,
+    ID_bm INT NULL
+)
+GO
+CREATE TABLE dmGiaoVien (
+    ID_cb INT IDENTITY(1,1) PRIMARY KEY,
+    Ma_cb NVARCHAR(20) NOT NULL,
+    Ho_ten NVARCHAR(100) NOT NULL,
+    ID_bm INT NULL
+)
+GO
+CREATE TABLE dmGiaoVienMonDay (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_cb INT NOT NULL,
+    ID_mon INT NOT NULL
+)
+GO
 
 -- ==== system: user-action log, parameters ====
 CREATE TABLE SYS_SuKienNguoiDung (
