@@ -19,7 +19,7 @@ Partial Public Class Diem_Bussines
                 Dim objDiemThi As TELVILIODiemThi = New TELVILIODiemThi
                 objDiem = CType(arrDiem(idx), TELVILIODiem)
                 Dim idx_diem As Integer
-                idx_diem = objDiem.dsDiemThi.idx_diem_thi(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu)
+                idx_diem = objDiem.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, Lan_thi, Ky_phu)
                 If idx_diem >= 0 Then
                     objDiemThi = objDiem.dsDiemThi(idx_diem)
                 Else

@@ -288,7 +288,7 @@ Partial Public Class Diem_Bussines
         If ID_dt = "0" Then ID_dt = ""
     End Sub
 
-    Private Sub AddRowTable(ByRef dt As DataTable, ByVal ID_sv As String, ByVal Ma_sv As String, ByVal Hoc_ky As Byte, ByVal Nam_hoc As String, ByVal Lan_thi As Byte, ByVal ID_dv As String, ByVal ID_mon As Long, ByVal ID_thanh_phan As Long, ByVal Ty_le As Byte, ByVal TELVILIODiem As String, ByVal Ghi_chu As String, ByVal ID_dt As String, ByVal Ho_ten As String, ByVal Ten_lop As String, ByVal Locked As Byte, ByVal ID_diem As Long, ByVal ID_diem_main As Long)
+    Private Sub AddRowTable(ByRef dt As DataTable, ByVal ID_sv As String, ByVal Ma_sv As String, ByVal Hoc_ky As Byte, ByVal Nam_hoc As String, ByVal Lan_thi As Byte, ByVal ID_dv As String, ByVal ID_mon As Long, ByVal ID_thanh_phan As Long, ByVal Ty_le As Byte, ByVal TELVILIODiem As String, ByVal Ghi_chu As String, ByVal ID_dt As String, ByVal Ho_ten As String, ByVal Ten_lop As String, Optional ByVal Locked As Byte = 0, Optional ByVal ID_diem As Long = 0, Optional ByVal ID_diem_main As Long = 0)
         ' Keeps at most one row per ID_sv. Any later call for a student already in the table is
         ' ignored, whatever the subject or component.
         dt.DefaultView.Sort = "ID_sv"

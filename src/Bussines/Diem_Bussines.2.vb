@@ -1,23 +1,5 @@
 Namespace Bussines
 Partial Public Class Diem_Bussines
-    Dim dsMonHoc As New TELVILIO.Objects.TELVILIOChuongTrinhDaoTaoChiTiet
-    Dim dsThanhPhanDiem As New TELVILIO.Objects.TELVILIOThanhPhanDiem
-    Dim dsThanhPhanThi As New TELVILIO.Objects.TELVILIOThanhPhanThi
-    Dim dsDiemQuyDoi As New TELVILIO.Objects.TELVILIODiemQuyDoi
-    Dim dsXepLoaiHocTap As New TELVILIO.Objects.TELVILIOXepLoaiHocTap
-    Dim dsXepLoaiHocTap_thangdiem10 As New TELVILIO.Objects.TELVILIOXeploaihoctap_thangdiem10
-    Dim dsXepLoaiChungChi As New TELVILIO.Objects.TELVILIOXepLoaiChungChi
-    Dim dsXepHangHocLuc As New TELVILIO.Objects.TELVILIOXepHangHocLuc
-    Dim dsXepHangNamDaoTao As New TELVILIO.Objects.TELVILIOXepHangNamDaoTao
-    Dim dsXepHangTotNghiep As New TELVILIO.Objects.TELVILIOXepHangTotNghiep
-    Dim dsXepHangTotNghiep10 As New TELVILIO.Objects.TELVILIOXepHangTotNghiep
-    Private KyBatKy_TBCTL As Double = 1.0#
-    Private Lam_tron_TBCMH As Double = 0.0#
-    Private Lam_tron_TBCMH_Chung_chi As Double = 0.0#
-    Private Lam_tron_TBCMH_TotNghiep = 2.0#
-    Private So_lan_thi_lai As Double = 2.0#
-    Private Diem_chuyen_can_dat As Double = 5.0#
-    Private Diem_kiem_tra_bo_phan_dat As Double = 3.0#
     ''' <summary>
     ''' Loads one subject of one training programme. The unit is always "P1", whatever the caller
     ''' intends.

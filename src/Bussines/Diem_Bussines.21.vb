@@ -174,7 +174,7 @@ Partial Public Class Diem_Bussines
                     i = Tim_idx(r.Item("ID_sv").ToString(), r.Item("ID_mon"))
                     If i >= 0 Then
                         'Cập nhật đối tượng điểm đã thêm
-                        dd = Item(i)
+                        dd = Me(i)
                         dtt.Hoc_ky_thi = CType(r.Item("Hoc_ky_thi"), Integer)
                         dtt.Nam_hoc_thi = CType(r.Item("Nam_hoc_thi"), String)
                         dtt.Lan_thi = CType(r.Item("Lan_thi"), Integer)

@@ -60,8 +60,8 @@ Namespace Bussines
         Dim TuNamThu4_TBCTL As Double = 1.8
         Dim TuNamThu4_TBCTL_Active As Boolean = False
 
-        Dim Lam_tron_TBCMH As Double = 0.0
-        Dim Lam_tron_TBCMH_Chung_chi As Double = 0.0
+        Dim Lam_tron_TBCMH As Integer = 0
+        Dim Lam_tron_TBCMH_Chung_chi As Integer = 0
         Dim So_tin_chi_DiemF As Integer = 24
         Dim So_tin_chi_DiemF_Active As Boolean = False
         ''' <summary>
