@@ -1,0 +1,4 @@
+Namespace Objects
+    Public Class Sukien_gv
+    End Class
+End Namespace

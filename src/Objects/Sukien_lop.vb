@@ -1,0 +1,4 @@
+Namespace Objects
+    Public Class Sukien_lop
+    End Class
+End Namespace

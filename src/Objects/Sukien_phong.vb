@@ -1,0 +1,4 @@
+Namespace Objects
+    Public Class Sukien_phong
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Objects
+    Public Class TELVILIOSukien_gv
+    End Class
+End Namespace

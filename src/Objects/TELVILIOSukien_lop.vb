@@ -1,0 +1,4 @@
+Namespace Objects
+    Public Class TELVILIOSukien_lop
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Objects
+    Public Class TELVILIOSukien_phong
+    End Class
+End Namespace
