@@ -251,7 +251,7 @@ Public Class Sukiens
                 With Me.Sukien(i)
                     If .Tiet = -1 And .Loai_tiet = EnumNConst_TC.eLOAI_TIET.TIET_GHEP Then
                         If Me.Sukien(idx).ID_mon = Me.Sukien(i).ID_mon And Me.Sukien(idx).ID_lop = Me.Sukien(i).ID_lop Then
-                            mSukien_ghep.Add(Me.Sukien(idx))
+                            mSukien_ghep.Add(Me.Sukien(i))
                         End If
                     End If
                 End With

@@ -109,21 +109,21 @@ Public Class Sukiens_TC
             Select Case type
                 Case 0
                     'Sự kiện chưa xếp (sự kiện không thuộc sự kiện thời khóa biểu)
-                    For i As Integer = 1 To mSukien.Count - 1
+                    For i As Integer = 0 To mSukien.Count - 1
                         If Sukien(i).ID_mon = ID_mon And Sukien(i).Nhom_nganh = Nhom_nganh And Sukien(i).Thu < 0 Then
                             list.Add(Sukien(i))
                         End If
                     Next
                 Case 1
                     'Sự kiện đã xếp (sự kiện thuộc sự kiện thời khóa biểu)
-                    For i As Integer = 1 To mSukien.Count - 1
+                    For i As Integer = 0 To mSukien.Count - 1
                         If Sukien(i).ID_mon = ID_mon And Sukien(i).Nhom_nganh = Nhom_nganh And Sukien(i).Thu >= 0 And Sukien(i).Tiet >= 0 Then
                             list.Add(Sukien(i))
                         End If
                     Next
                 Case -1
                     'Tất cả sự kiện theo môn - nhóm
-                    For i As Integer = 1 To mSukien.Count - 1
+                    For i As Integer = 0 To mSukien.Count - 1
                         If Sukien(i).ID_mon = ID_mon And Sukien(i).Nhom_nganh = Nhom_nganh Then
                             list.Add(Sukien(i))
                         End If
@@ -139,19 +139,19 @@ Public Class Sukiens_TC
         ' type gives an empty list.
         Select Case type
             Case 0
-                For i As Integer = 1 To mSukien.Count - 1
+                For i As Integer = 0 To mSukien.Count - 1
                     If Sukien(i).ID_lop_tc = ID_lop_tc Then
                         list.Add(Sukien(i))
                     End If
                 Next
             Case 1
-                For i As Integer = 1 To mSukien.Count - 1
+                For i As Integer = 0 To mSukien.Count - 1
                     If Sukien(i).ID_lop_tc = ID_lop_tc Then
                         list.Add(Sukien(i))
                     End If
                 Next
             Case -1
-                For i As Integer = 1 To mSukien.Count - 1
+                For i As Integer = 0 To mSukien.Count - 1
                     If Sukien(i).ID_lop_tc = ID_lop_tc Then
                         list.Add(Sukien(i))
                     End If
