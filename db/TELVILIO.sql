@@ -17,6 +17,70 @@ CREATE TABLE SYS_SuKienNguoiDung (
 GO
 
 -- ==== plans: week plans, study periods, period times, plan grids ====
+CREATE TABLE PLAN_KeHoachNam (
+    ID_kh INT IDENTITY(1,1) PRIMARY KEY,
+    Nam_hoc NVARCHAR(20) NOT NULL
+)
+GO
+CREATE TABLE PLAN_KeHoachTuan (
+    ID_kh_tuan INT IDENTITY(1,1) PRIMARY KEY,
+    ID_kh INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Tuan_thu INT NOT NULL,
+    Nam INT NOT NULL,
+    Tu_ngay DATETIME NOT NULL,
+    Den_ngay DATETIME NOT NULL
+)
+GO
+CREATE TABLE PLAN_HocKyDangKy_TC (
+    Ky_dang_ky INT IDENTITY(1,1) PRIMARY KEY,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(20) NOT NULL
+)
+GO
+CREATE TABLE PLAN_NhipHoc (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_lop INT NOT NULL,
+    Ky_dang_ky INT NOT NULL,
+    Tu_tuan INT NOT NULL,
+    Den_tuan INT NOT NULL
+)
+GO
+CREATE TABLE dmCaHoc (
+    Ca INT PRIMARY KEY
+)
+GO
+CREATE TABLE dmGioHoc (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Tiet INT NOT NULL,
+    Gio_bat_dau NVARCHAR(10) NULL,
+    Gio_ket_thuc NVARCHAR(10) NULL,
+    Gio_bat_dau_code INT NULL,
+    Gio_ket_thuc_code INT NULL,
+    Ca INT NOT NULL,
+    TimeStart NVARCHAR(10) NULL,
+    TimeEnd NVARCHAR(10) NULL,
+    TimeStartPractice NVARCHAR(10) NULL,
+    TimeEndPractice NVARCHAR(10) NULL
+)
+GO
+CREATE TABLE dmGioHocRangBuoc (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Tiet INT NOT NULL,
+    ID_he INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(20) NOT NULL,
+    Gio_bat_dau NVARCHAR(10) NULL,
+    Gio_ket_thuc NVARCHAR(10) NULL,
+    Gio_bat_dau_code INT NULL,
+    Gio_ket_thuc_code INT NULL,
+    Ca INT NULL,
+    TimeStart NVARCHAR(10) NULL,
+    TimeEnd NVARCHAR(10) NULL,
+    TimeStartPractice NVARCHAR(10) NULL,
+    TimeEndPractice NVARCHAR(10) NULL
+)
+GO
 
 -- ==== credit classes and teaching sessions ====
 
