@@ -23,6 +23,96 @@ GO
 -- ==== event sets, merged classes, class timetables ====
 
 -- ==== timetable: rooms, parameters, reports, make-up teaching ====
+CREATE TABLE dmPhong (
+    ID_phong INT IDENTITY(1,1) PRIMARY KEY,
+    So_phong NVARCHAR(50) NOT NULL,
+    Suc_chua INT NULL,
+    ID_loai_phong INT NULL
+)
+GO
+CREATE TABLE ML_ThamSoGiaoVienBans (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_cb INT NOT NULL,
+    isGiai_doan BIT NOT NULL DEFAULT 0,
+    Tu_ngay DATETIME NOT NULL,
+    Den_ngay DATETIME NOT NULL,
+    Json NVARCHAR(MAX) NOT NULL DEFAULT ''
+)
+GO
+CREATE TABLE ML_ThamSoPhongBans (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_phong INT NOT NULL,
+    isGiai_doan BIT NOT NULL DEFAULT 0,
+    Tu_ngay DATETIME NOT NULL,
+    Den_ngay DATETIME NOT NULL,
+    Json NVARCHAR(MAX) NOT NULL DEFAULT ''
+)
+GO
+CREATE TABLE ML_ThamSoPhongHocMonHoc (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_mon INT NOT NULL,
+    ID_phong_hoc INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_PhamViDangKy_TC (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_mon_tc INT NOT NULL,
+    ID_he INT NOT NULL DEFAULT 0,
+    ID_khoa INT NOT NULL DEFAULT 0,
+    Khoa_hoc INT NOT NULL DEFAULT 0,
+    ID_nganh INT NOT NULL DEFAULT 0,
+    ID_chuyen_nganh INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE PLAN_ChuongTrinhDaoTaoChiTiet (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dt INT NOT NULL,
+    ID_mon INT NOT NULL,
+    So_hoc_trinh FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE E_DangKyDayBu (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_lop_tc INT NOT NULL,
+    ID_cb INT NOT NULL,
+    Ngay_day_bu DATETIME NOT NULL,
+    Tiet INT NOT NULL,
+    So_tiet INT NOT NULL,
+    ID_phong INT NOT NULL DEFAULT 0,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Status INT NOT NULL DEFAULT 0,
+    Trang_thai NVARCHAR(50) NULL,
+    Nguoi_duyet NVARCHAR(50) NULL,
+    Ly_do_khong_duyet NVARCHAR(500) NULL,
+    Ngay_duyet DATETIME NULL
+)
+GO
+CREATE PROCEDURE E_DangkyDayBu_Select_BySTATUS
+    @Status INT,
+    @Hoc_ky INT,
+    @Nam_hoc NVARCHAR(10)
+AS
+BEGIN
+    SELECT d.ID, d.ID_lop_tc, d.ID_cb, d.Ngay_day_bu, d.Tiet, d.So_tiet, d.ID_phong, d.Hoc_ky, d.Nam_hoc,
+        d.Status, d.Trang_thai, d.Nguoi_duyet, d.Ly_do_khong_duyet, d.Ngay_duyet
+    FROM E_DangKyDayBu d
+    WHERE d.Status = @Status AND d.Hoc_ky = @Hoc_ky AND d.Nam_hoc = @Nam_hoc
+    ORDER BY d.Ngay_day_bu, d.Tiet
+END
+GO
+CREATE PROCEDURE E_DangkyDayBu_Duyet_Update
+    @Status INT,
+    @Nguoi_duyet NVARCHAR(50),
+    @Ly_do_khong_duyet NVARCHAR(500),
+    @ID INT
+AS
+BEGIN
+    UPDATE E_DangKyDayBu SET Status = @Status, Nguoi_duyet = @Nguoi_duyet, Ly_do_khong_duyet = @Ly_do_khong_duyet,
+        Ngay_duyet = GETDATE()
+    WHERE ID = @ID
+END
+GO
 
 -- ==== grades ====
 

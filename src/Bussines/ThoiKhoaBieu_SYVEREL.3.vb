@@ -582,8 +582,9 @@ Namespace Bussines
                 If DictionPhongBan.ContainsKey(ID_phong) Then
                     Dim listPhamViBan As New List(Of ThamSoPhamVi)
                     listPhamViBan = DictionPhongBan.Item(ID_phong)
-                    ' Busy ranges match on exact weekday and start period only.
-                    If (listPhamViBan.Any(Function(x) x.Thu = thu And x.Tiet = tiet)) Then
+                    ' Busy ranges match on exact weekday and start period only, among the
+                    ' (Thu, Tiet) pairs each range lists.
+                    If (listPhamViBan.Any(Function(x) Not IsNothing(x.liPham_vi) AndAlso x.liPham_vi.Any(Function(y) y.Thu = thu And y.Tiet = tiet))) Then
                         Return "Phòng đã đăng ký phạm vi bận tại thời điểm này"
                     End If
                 End If

@@ -27,10 +27,10 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                 Dim listPhamVi As New List(Of ThamSoPhamVi)
                 listPhamVi = DictionGvBan(ID_cb)
                 If listPhamVi.Count > 0 Then
-                    ' Busy ranges include both Tu_tiet and Den_tiet, and weeks are compared with
-                    ' sk's Tu_tuan/Den_tuan.
-                    If listPhamVi.Any(Function(x) x.Thu = thu AndAlso Not ((tiet < x.Tu_tiet) OrElse tiet > x.Den_tiet) _
-                                                  AndAlso Not ((x.Den_tuan < sk.Tu_tuan) OrElse x.Tu_tuan > sk.Den_tuan)) Then Return "Giáo viên đã đăng ký phạm vi bận tại thời điểm này"
+                    ' A range lists its (Thu, Tiet) pairs; one for a phase (isGiai_doan) holds only
+                    ' while its dates meet sk's Tu_ngay/Den_ngay.
+                    If listPhamVi.Any(Function(x) Not IsNothing(x.liPham_vi) AndAlso x.liPham_vi.Any(Function(y) y.Thu = thu AndAlso y.Tiet = tiet) _
+                                                  AndAlso Not (x.isGiai_doan AndAlso ((x.Den_ngay < sk.Tu_ngay) OrElse x.Tu_ngay > sk.Den_ngay))) Then Return "Giáo viên đã đăng ký phạm vi bận tại thời điểm này"
                 End If
             End If
         End If

@@ -5,8 +5,6 @@ Imports TELVILIO.Utils
 
 Namespace Bussines
 Partial Public Class ThoiKhoaBieu_SYVEREL
-    Public Property bllPhongHoc As PhongHoc_Bussines
-    Public Property bllGiaoVien As GiaoVien_Bussines
 
     ''' <summary>
     ''' Builds one row per room that has at least one usable event. There is one column per day and

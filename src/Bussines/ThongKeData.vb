@@ -27,4 +27,10 @@ Public Class LiGiaoVienPhong
     Public Property Ngay_thong_ke As Date
     Public Property Data As List(Of GiaoVienPhong)
 End Class
+Public Class GiaoVienPhong
+    Public Property Phong_ID As Integer
+    Public Property Phong As String
+    Public Property So_lan As Integer
+    Public Property Ty_le As Integer
+End Class
 End Namespace
