@@ -18,6 +18,7 @@ CREATE TABLE dmMonHoc (
     Ky_hieu NVARCHAR(20) NOT NULL,
     Ten_mon NVARCHAR(200) NOT NULL,
     Ten_viet_tat NVARCHAR(50) NULL,
+    Ten_tieng_anh NVARCHAR(200) NULL,
     ID_bm INT NULL
 )
 GO
@@ -204,7 +205,8 @@ CREATE TABLE PLAN_ChuongTrinhDaoTaoChiTiet (
     ID INT IDENTITY(1,1) PRIMARY KEY,
     ID_dt INT NOT NULL,
     ID_mon INT NOT NULL,
-    So_hoc_trinh FLOAT NOT NULL DEFAULT 0
+    So_hoc_trinh FLOAT NOT NULL DEFAULT 0,
+    STT_mon INT NOT NULL DEFAULT 0, Ky_thu INT NOT NULL DEFAULT 0, He_so_diem FLOAT NOT NULL DEFAULT 1, Kien_thuc INT NOT NULL DEFAULT 0, Nhom_tu_chon INT NOT NULL DEFAULT 0, Tu_chon BIT NOT NULL DEFAULT 0, Khong_tinh_TBCHT BIT NOT NULL DEFAULT 0, Mon_chuan_dau_ra BIT NOT NULL DEFAULT 0, Mon_tot_nghiep BIT NOT NULL DEFAULT 0, Id_mon_td INT NOT NULL DEFAULT 0, So_mon_td INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE E_DangKyDayBu (
@@ -251,4 +253,188 @@ END
 GO
 
 -- ==== grades ====
-
+CREATE TABLE STU_HoSoSinhVien (
+    ID_sv INT IDENTITY(1,1) PRIMARY KEY,
+    Ma_sv NVARCHAR(20) NOT NULL,
+    Ho_ten NVARCHAR(100) NOT NULL,
+    Ngay_sinh DATETIME NULL,
+    ID_lop INT NOT NULL DEFAULT 0,
+    ID_dt INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_ThanhPhanMon (
+    ID_thanh_phan INT IDENTITY(1,1) PRIMARY KEY,
+    STT INT NOT NULL DEFAULT 0,
+    Ky_hieu NVARCHAR(20) NOT NULL,
+    Ten_thanh_phan NVARCHAR(100) NOT NULL,
+    Ty_le INT NOT NULL DEFAULT 0,
+    Chon_mac_dinh BIT NOT NULL DEFAULT 0,
+    Chuyen_can BIT NOT NULL DEFAULT 0,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ten_nhom NVARCHAR(100) NOT NULL DEFAULT '',
+    Ty_le_nhom INT NOT NULL DEFAULT 0
+)
+GO
+-- The components a class (ID_lop) or a credit class (ID_lop_tc, ID_mon_tc) uses for a subject, with its weights.
+CREATE TABLE MARK_ThanhPhanMon_Lop (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dv NVARCHAR(10) NOT NULL DEFAULT '',
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    ID_lop INT NOT NULL DEFAULT 0,
+    ID_mon INT NOT NULL DEFAULT 0,
+    ID_lop_tc INT NOT NULL DEFAULT 0,
+    ID_mon_tc INT NOT NULL DEFAULT 0,
+    ID_dt INT NOT NULL DEFAULT 0,
+    Ky_phu BIT NOT NULL DEFAULT 0,
+    ID_thanh_phan INT NOT NULL,
+    Ty_le INT NOT NULL,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ty_le_nhom INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_ThanhPhanThi (
+    ID_thanh_phan_thi INT IDENTITY(1,1) PRIMARY KEY,
+    STT INT NOT NULL DEFAULT 0,
+    Ky_hieu NVARCHAR(20) NOT NULL,
+    Ten_thanh_phan NVARCHAR(100) NOT NULL,
+    Ty_le INT NOT NULL DEFAULT 0,
+    Chon_mac_dinh BIT NOT NULL DEFAULT 0,
+    Chuyen_can BIT NOT NULL DEFAULT 0,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ten_nhom NVARCHAR(100) NOT NULL DEFAULT '',
+    Ty_le_nhom INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_CongThucThanhPhanThi (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_cong_thuc INT NOT NULL,
+    ID_thanh_phan_thi INT NOT NULL
+)
+GO
+CREATE TABLE MARK_ThanhPhanThi_Lop (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dv NVARCHAR(10) NOT NULL DEFAULT '',
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    ID_lop INT NOT NULL DEFAULT 0,
+    ID_mon INT NOT NULL DEFAULT 0,
+    ID_lop_tc INT NOT NULL DEFAULT 0,
+    ID_mon_tc INT NOT NULL DEFAULT 0,
+    Ky_dang_ky INT NOT NULL DEFAULT 0,
+    ID_thanh_phan_thi INT NOT NULL,
+    Ty_le INT NOT NULL,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ty_le_nhom INT NOT NULL DEFAULT 0
+)
+GO
+-- A grade record: one student in one subject of a programme.
+CREATE TABLE MARK_Diem (
+    ID_diem INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dv NVARCHAR(10) NOT NULL DEFAULT '',
+    ID_sv INT NOT NULL,
+    ID_mon INT NOT NULL,
+    ID_dt INT NOT NULL DEFAULT 0,
+    Hoc_ky INT NOT NULL DEFAULT 0,
+    Nam_hoc NVARCHAR(10) NOT NULL DEFAULT '',
+    Tinh_tich_luy BIT NOT NULL DEFAULT 1,
+    Duyet BIT NOT NULL DEFAULT 0,
+    ID_diem_main INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_DiemThanhPhan (
+    ID_diem_tp INT IDENTITY(1,1) PRIMARY KEY,
+    ID_diem INT NOT NULL,
+    ID_thanh_phan INT NOT NULL,
+    Ty_le INT NOT NULL DEFAULT 0,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ty_le_nhom INT NOT NULL DEFAULT 0,
+    Diem FLOAT NULL,
+    Ly_do NVARCHAR(200) NULL,
+    Locked INT NOT NULL DEFAULT 0,
+    Hoc_ky INT NOT NULL DEFAULT 0,
+    Nam_hoc NVARCHAR(10) NOT NULL DEFAULT '',
+    Ky_phu BIT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_DiemThi (
+    ID_diem_thi INT IDENTITY(1,1) PRIMARY KEY,
+    ID_diem INT NOT NULL,
+    Lan_thi INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Ky_phu BIT NOT NULL DEFAULT 0,
+    Diem_thi FLOAT NULL,
+    TBCMH FLOAT NULL,
+    Diem_chu NVARCHAR(5) NULL,
+    Diem_so FLOAT NULL,
+    Ghi_chu NVARCHAR(20) NULL,
+    Locked INT NOT NULL DEFAULT 0,
+    So_bao_danh NVARCHAR(20) NULL,
+    So_phach NVARCHAR(20) NULL
+)
+GO
+CREATE TABLE MARK_DiemQuyDoi (
+    ID_xep_loai INT NOT NULL PRIMARY KEY,
+    Xep_loai NVARCHAR(50) NOT NULL DEFAULT '',
+    Diem_chu NVARCHAR(5) NOT NULL,
+    Tu_diem FLOAT NOT NULL,
+    Den_diem FLOAT NOT NULL,
+    Tich_luy BIT NOT NULL DEFAULT 1,
+    Diem_so FLOAT NOT NULL
+)
+GO
+CREATE TABLE MARK_DiemKyHieu (
+    Ky_hieu NVARCHAR(5) NOT NULL PRIMARY KEY,
+    Ten_ky_hieu NVARCHAR(100) NULL
+)
+GO
+-- Ranking tables: Loai names the scale (XepLoaiHocTap, XepLoaiHocTap_ThangDiem10, XepLoaiChungChi,
+-- XepHangHocLuc, XepHangTotNghiep, XepHangTotNghiep_He10); XepHangNamDaoTao counts credits.
+CREATE TABLE MARK_XepLoai (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Loai NVARCHAR(50) NOT NULL,
+    ID_xep_loai INT NOT NULL,
+    Xep_loai NVARCHAR(50) NOT NULL,
+    Tu_diem FLOAT NOT NULL,
+    Den_diem FLOAT NOT NULL
+)
+GO
+CREATE TABLE MARK_XepHangNamDaoTao (
+    ID_xep_hang INT NOT NULL PRIMARY KEY,
+    Tu_tin_chi FLOAT NOT NULL,
+    Den_tin_chi FLOAT NOT NULL,
+    Nam_thu INT NOT NULL
+)
+GO
+CREATE TABLE MARK_TongHopDiemKy (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Ky_phu INT NOT NULL DEFAULT 0,
+    ID_xep_loai INT NOT NULL DEFAULT 0,
+    TBCHT_KY1 FLOAT NULL,
+    TBCHT_KY_Max FLOAT NULL
+)
+GO
+CREATE TABLE MARK_TongHopDiemNam (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    ID_xep_loai INT NOT NULL DEFAULT 0,
+    TBCHT_KY1 FLOAT NULL,
+    TBCHT_KY_Max FLOAT NULL
+)
+GO
+-- A student's registration in a credit class of a subject and term.
+CREATE TABLE PLAN_SinhVienDangKy_TC (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    ID_lop_tc INT NOT NULL DEFAULT 0,
+    ID_mon INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Ky_phu BIT NOT NULL DEFAULT 0
+)
+GO
