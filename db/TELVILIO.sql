@@ -121,6 +121,240 @@ CREATE TABLE dmGioHocRangBuoc (
 GO
 
 -- ==== credit classes and teaching sessions ====
+CREATE TABLE PLAN_MonTinChi_TC (
+    ID_mon_tc INT IDENTITY(1,1) PRIMARY KEY,
+    Ky_dang_ky INT NOT NULL,
+    Ky_hieu_lop_tc NVARCHAR(50) NULL,
+    ID_mon INT NOT NULL,
+    So_tin_chi FLOAT NOT NULL DEFAULT 0,
+    He_so FLOAT NULL,
+    So_tien FLOAT NULL,
+    Ly_thuyet INT NULL,
+    Thuc_hanh INT NULL,
+    Bai_tap INT NULL,
+    Bai_tap_lon INT NULL,
+    Locked BIT NOT NULL DEFAULT 0,
+    Elearning BIT NOT NULL DEFAULT 0,
+    Ngay_dang_ky DATETIME NULL,
+    Ghi_chu NVARCHAR(500) NULL,
+    ID_co_so_dao_tao INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE PLAN_LopTinChi_TC (
+    ID_lop_tc INT IDENTITY(1,1) PRIMARY KEY,
+    ID_mon_tc INT NOT NULL,
+    ID_lop_lt INT NOT NULL DEFAULT 0,
+    STT_lop INT NOT NULL DEFAULT 1,
+    ID_cb INT NULL,
+    So_sv_min INT NOT NULL DEFAULT 0,
+    So_sv_max INT NOT NULL DEFAULT 0,
+    Tu_tuan INT NOT NULL,
+    Den_tuan INT NOT NULL,
+    Tu_nam INT NULL,
+    Den_nam INT NULL,
+    So_tiet_tuan INT NOT NULL DEFAULT 0,
+    ID_dts NVARCHAR(500) NOT NULL DEFAULT '',
+    ID_lops NVARCHAR(500) NOT NULL DEFAULT '',
+    IsMonChung BIT NOT NULL DEFAULT 0,
+    Nhom_tu_chon INT NOT NULL DEFAULT 0,
+    Ca_hoc INT NULL,
+    isThuc_hanh BIT NOT NULL DEFAULT 0,
+    Ghi_chu NVARCHAR(500) NULL,
+    Hoc_ky_vao_diem INT NULL,
+    Nam_hoc_vao_diem NVARCHAR(20) NULL,
+    isHien_thi_tren_cong BIT NOT NULL DEFAULT 0,
+    isLockDiemThi BIT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE PLAN_SuKienTinChi_TC (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_lop_tc INT NOT NULL,
+    Thu INT NOT NULL DEFAULT -1,
+    Tiet INT NOT NULL DEFAULT -1,
+    ID_phong INT NOT NULL DEFAULT 0,
+    So_tiet INT NOT NULL DEFAULT 0,
+    Da_xep_lich BIT NOT NULL DEFAULT 0,
+    ID_cb INT NULL,
+    ID_cb_khau_bai INT NULL,
+    Loai_tiet INT NOT NULL DEFAULT 0,
+    Tu_tuan INT NOT NULL DEFAULT 0,
+    Den_tuan INT NOT NULL DEFAULT 0,
+    Tu_nam INT NULL,
+    Den_nam INT NULL,
+    Tu_ngay DATETIME NULL,
+    Den_ngay DATETIME NULL,
+    Ghi_chu NVARCHAR(500) NULL,
+    ID_loai_doi_tuong INT NOT NULL DEFAULT 0,
+    ID_kh INT NULL,
+    Nam_hoc NVARCHAR(20) NULL,
+    Locked BIT NOT NULL DEFAULT 0,
+    CreateUserName NVARCHAR(50) NULL,
+    CreateDate DATETIME NULL,
+    ModifyUserName NVARCHAR(50) NULL,
+    ModifyDate DATETIME NULL
+)
+GO
+CREATE TABLE PLAN_LichThi_TC (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Ky_dang_ky INT NOT NULL,
+    ID_lop_tc INT NOT NULL DEFAULT 0,
+    ID_phong INT NOT NULL,
+    Ngay_thi DATETIME NOT NULL,
+    Thu INT NOT NULL,
+    Tu_tiet INT NOT NULL,
+    Den_tiet INT NOT NULL,
+    ID_cb_coi_thi1 INT NULL,
+    ID_cb_coi_thi2 INT NULL
+)
+GO
+CREATE TABLE PLAN_MuonPhong (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Ky_dang_ky INT NOT NULL,
+    ID_phong INT NOT NULL,
+    Thu INT NOT NULL,
+    Ngay_muon DATETIME NOT NULL,
+    Ngay_tra DATETIME NOT NULL,
+    Tiet_bat_dau INT NOT NULL,
+    Tiet_ket_thuc INT NOT NULL,
+    Noi_dung NVARCHAR(500) NULL
+)
+GO
+CREATE PROCEDURE PLAN_KeHoachTuan_LoadTuanTrongDot_ByKyDangKy
+    @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT a.Tuan_thu, a.Nam, a.Nam AS Tu_nam, a.Nam AS Den_nam, a.Tu_ngay, a.Den_ngay,
+        (SELECT COUNT(*) FROM PLAN_KeHoachTuan b WHERE b.ID_kh = a.ID_kh AND b.Hoc_ky = a.Hoc_ky AND b.Tu_ngay <= a.Tu_ngay) AS Tuan_thu_trong_dot
+    FROM PLAN_KeHoachTuan a
+    JOIN PLAN_KeHoachNam n ON n.ID_kh = a.ID_kh
+    JOIN PLAN_HocKyDangKy_TC k ON k.Nam_hoc = n.Nam_hoc AND k.Hoc_ky = a.Hoc_ky
+    WHERE k.Ky_dang_ky = @Ky_dang_ky
+    ORDER BY a.Tu_ngay
+END
+GO
+CREATE PROCEDURE PLAN_KeHoachTuan_LoadTuanTrongDot_ByKyDangKy_PCQ
+    @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT a.Tuan_thu, a.Nam, a.Nam AS Tu_nam, a.Nam AS Den_nam, a.Tu_ngay, a.Den_ngay,
+        (SELECT COUNT(*) FROM PLAN_KeHoachTuan b WHERE b.ID_kh = a.ID_kh AND b.Hoc_ky = a.Hoc_ky AND b.Tu_ngay <= a.Tu_ngay) AS Tuan_thu_trong_dot
+    FROM PLAN_KeHoachTuan a
+    JOIN PLAN_KeHoachNam n ON n.ID_kh = a.ID_kh
+    JOIN PLAN_HocKyDangKy_TC k ON k.Nam_hoc = n.Nam_hoc AND k.Hoc_ky = a.Hoc_ky
+    WHERE k.Ky_dang_ky = @Ky_dang_ky
+    ORDER BY a.Nam, a.Tuan_thu
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_INSERT
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT,
+    @ID_loai_doi_tuong INT = 0, @CreateUserName NVARCHAR(50) = NULL, @Tu_ngay DATETIME = NULL, @Den_ngay DATETIME = NULL
+AS
+BEGIN
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
+        Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
+        @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+    SELECT SCOPE_IDENTITY() AS ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_INSERT_V2
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @Tu_ngay DATETIME, @Den_ngay DATETIME,
+    @ID_loai_doi_tuong INT = 0, @CreateUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
+        Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
+        @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+    SELECT SCOPE_IDENTITY() AS ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_PCQ_INSERT
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @Tu_nam INT, @Den_nam INT, @Tu_ngay DATETIME = NULL, @Den_ngay DATETIME = NULL,
+    @ID_loai_doi_tuong INT = 0, @CreateUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
+        Tu_nam, Den_nam, Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
+        @Tu_nam, @Den_nam, @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+    SELECT SCOPE_IDENTITY() AS ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_INSERT_IMPORT_TKB
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @ID_kh INT
+AS
+BEGIN
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan, ID_kh, CreateDate)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan, @ID_kh, GETDATE())
+    SELECT SCOPE_IDENTITY() AS ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_UPDATE
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @ID INT, @Nam_hoc NVARCHAR(20),
+    @ID_loai_doi_tuong INT = 0, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_lop_tc = @ID_lop_tc, Thu = @Thu, Tiet = @Tiet, ID_phong = @ID_phong, So_tiet = @So_tiet,
+        Da_xep_lich = @Da_xep_lich, ID_cb = NULLIF(@ID_cb, ''), Loai_tiet = @Loai_tiet, Tu_tuan = @Tu_tuan, Den_tuan = @Den_tuan,
+        Nam_hoc = @Nam_hoc, ID_loai_doi_tuong = @ID_loai_doi_tuong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE()
+    WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_PCQ_UPDATE
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @ID INT, @Nam_hoc NVARCHAR(20), @Tu_nam INT, @Den_nam INT,
+    @Tu_ngay DATETIME = NULL, @Den_ngay DATETIME = NULL, @Ghi_chu NVARCHAR(500) = NULL,
+    @ID_loai_doi_tuong INT = 0, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_lop_tc = @ID_lop_tc, Thu = @Thu, Tiet = @Tiet, ID_phong = @ID_phong, So_tiet = @So_tiet,
+        Da_xep_lich = @Da_xep_lich, ID_cb = NULLIF(@ID_cb, ''), Loai_tiet = @Loai_tiet, Tu_tuan = @Tu_tuan, Den_tuan = @Den_tuan,
+        Nam_hoc = @Nam_hoc, Tu_nam = @Tu_nam, Den_nam = @Den_nam, Tu_ngay = @Tu_ngay, Den_ngay = @Den_ngay, Ghi_chu = @Ghi_chu,
+        ID_loai_doi_tuong = @ID_loai_doi_tuong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE()
+    WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_UPDATE_PHONGHOC
+    @ID_phong INT, @ID INT, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_phong = @ID_phong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE() WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_UPDATE_GIAOVIEN
+    @ID_cb NVARCHAR(20), @ID INT, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_cb = NULLIF(@ID_cb, ''), ModifyUserName = @ModifyUserName, ModifyDate = GETDATE() WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_Update_SuKienKhauBai
+    @ID INT, @ID_cb NVARCHAR(20)
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_cb_khau_bai = NULLIF(@ID_cb, ''), ModifyDate = GETDATE() WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_DELETE
+    @ID INT, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    DELETE FROM PLAN_SuKienTinChi_TC WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_XepTheoTuan_DELETE
+    @ID_lop_tc INT, @Thu INT
+AS
+BEGIN
+    DELETE FROM PLAN_SuKienTinChi_TC WHERE ID_lop_tc = @ID_lop_tc AND Thu = @Thu
+END
+GO
 
 -- ==== event sets, merged classes, class timetables ====
 CREATE TABLE PLAN_LopGhep (
