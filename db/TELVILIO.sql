@@ -119,6 +119,76 @@ CREATE TABLE dmGioHocRangBuoc (
     TimeEndPractice NVARCHAR(10) NULL
 )
 GO
+CREATE TABLE STU_Lop (
+    ID_lop INT IDENTITY(1,1) PRIMARY KEY,
+    Ten_lop NVARCHAR(100) NOT NULL,
+    ID_dt INT NULL,
+    ID_he INT NULL,
+    ID_khoa INT NULL,
+    Khoa_hoc INT NULL,
+    ID_chuyen_nganh INT NULL,
+    ID_co_so_dt INT NULL,
+    Ra_truong BIT NOT NULL
+)
+GO
+CREATE TABLE dmChuyenNganh (
+    ID_chuyen_nganh INT IDENTITY(1,1) PRIMARY KEY,
+    Chuyen_nganh NVARCHAR(200) NOT NULL
+)
+GO
+CREATE TABLE PLAN_KeHoachMonChuyenNganh (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dt INT NOT NULL,
+    ID_chuyen_nganh INT NOT NULL,
+    Khoa_hoc INT NOT NULL,
+    ID_mon INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(20) NOT NULL,
+    So_hoc_trinh INT NOT NULL,
+    Tong_tiet INT NOT NULL,
+    Ly_thuyet INT NOT NULL,
+    Thuc_hanh INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_KeHoachMonChuyenNganh_ChiTiet (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    PLAN_KeHoachMonChuyenNganh_ID INT NOT NULL,
+    ID_kh_tuan INT NOT NULL,
+    So_tiet_ly_thuyet INT NOT NULL,
+    So_tiet_thuc_hanh INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_KeHoachMon (
+    ID_kh_mon INT IDENTITY(1,1) PRIMARY KEY,
+    ID_lop INT NOT NULL,
+    ID_mon INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(20) NOT NULL,
+    Ly_thuyet INT NOT NULL,
+    Thuc_hanh INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_KehoachMonChiTiet (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_kh_mon INT NOT NULL,
+    ID_kh_tuan INT NOT NULL,
+    So_tiet_ly_thuyet INT NOT NULL,
+    So_tiet_thuc_hanh INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_LopTinChi_KeHoachThi (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_kh INT NOT NULL,
+    ID_lop_tc INT NOT NULL,
+    Ngay_thi DATETIME NOT NULL
+)
+GO
+CREATE TABLE SYS_ReportView (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ReportName NVARCHAR(200) NOT NULL,
+    ReportNote NVARCHAR(MAX) NOT NULL
+)
+GO
 
 -- ==== credit classes and teaching sessions ====
 
