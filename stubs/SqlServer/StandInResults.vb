@@ -26,7 +26,7 @@ Friend Module StandInResults
         For c As Integer = 0 To n - 1
             Dim tp As Type = If(TSqlValues.DeclaredType(decl(c)), TSqlValues.ValueType(rows, c))
             Dim name As String = rd.GetName(c)
-            If Not Regex.IsMatch(name, "^[\w ]+$") Then unnamed += 1 : name = "Column" & unnamed
+            If Regex.IsMatch(name, "^[\d.]+$|[()'@+*/%=<>|]|\s-\s") OrElse name = "" Then unnamed += 1 : name = "Column" & unnamed
             Dim nm As String = name, k As Integer = 0
             While dt.Columns.Contains(nm)
                 k += 1 : nm = name & k

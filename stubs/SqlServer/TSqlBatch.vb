@@ -12,7 +12,7 @@ Friend Class TSqlBatch
     ''' <summary>Rows changed by INSERT/UPDATE/DELETE while NOCOUNT is off; -1 when none was counted.</summary>
     Public Affected As Integer = -1
     Public ReturnValue As Object = 0L
-    Private NoCount, Returned, Breaking As Boolean
+    Private NoCount, Returned, Breaking, Continuing As Boolean
     Private ReadOnly TableVars As New HashSet(Of String)
     Private Src As String
     Private Shared ReadOnly Starts As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
@@ -81,7 +81,7 @@ Friend Class TSqlBatch
     End Function
 
     Private Sub Stmt(ByVal t As List(Of Token), ByRef i As Integer, ByVal ex As Boolean)
-        ex = ex AndAlso Not Returned AndAlso Not Breaking
+        ex = ex AndAlso Not Returned AndAlso Not Breaking AndAlso Not Continuing
         Dim k As Token = t(i)
         If k.IsOp(";") Then i += 1 : Return
         Dim e As Integer
@@ -108,11 +108,13 @@ Friend Class TSqlBatch
                 Do
                     Dim c As Boolean = ex AndAlso Not Returned AndAlso Truth(Scalar(cond))
                     i = e : Stmt(t, i, c)
+                    Continuing = False
                     If Not c OrElse Breaking Then Exit Do
                 Loop
                 Breaking = False
-            Case "BREAK"
-                If ex Then Breaking = True
+            Case "BREAK", "CONTINUE"
+                If ex AndAlso k.IsWord("BREAK") Then Breaking = True
+                If ex AndAlso k.IsWord("CONTINUE") Then Continuing = True
                 i += 1
             Case "DECLARE"
                 e = StmtEnd(t, i)
@@ -215,7 +217,7 @@ Friend Class TSqlBatch
                     If k.IsWord("THROW") OrElse Convert.ToInt32(Scalar(a(1))) > 10 Then Throw New StandInException(Convert.ToString(msg))
                 End If
                 i = e
-            Case "PRINT", "GO", "COMMIT", "ROLLBACK", "CONTINUE"
+            Case "PRINT", "GO", "COMMIT", "ROLLBACK"
                 i = StmtEnd(t, i)
             Case Else
                 e = StmtEnd(t, i)

@@ -334,6 +334,10 @@ Friend Class TSqlTranslator
         While i < o.Count
             Dim u As List(Of Token) = Unit(o, i)
             Dim k As Token = u(0)
+            If k.IsWord("CASE") AndAlso u.Count > 2 Then ' the + inside CASE … END
+                Dim inner As List(Of Token) = Plus(u.GetRange(1, u.Count - 2))
+                inner.Insert(0, k) : inner.Add(u(u.Count - 1)) : u = inner
+            End If
             If u.Count = 1 AndAlso ((k.Kind = "o"c AndAlso Not "+-*/%".Contains(k.Text)) OrElse (k.Kind = "w"c AndAlso Bounds.Contains(k.Text))) Then
                 flush() : r.Add(k) : expect = True
             ElseIf u.Count = 1 AndAlso k.Kind = "o"c Then
