@@ -18,6 +18,7 @@ CREATE TABLE dmMonHoc (
     Ky_hieu NVARCHAR(20) NOT NULL,
     Ten_mon NVARCHAR(200) NOT NULL,
     Ten_viet_tat NVARCHAR(50) NULL,
+    Ten_tieng_anh NVARCHAR(200) NULL,
     ID_bm INT NULL
 )
 GO
@@ -119,10 +120,348 @@ CREATE TABLE dmGioHocRangBuoc (
     TimeEndPractice NVARCHAR(10) NULL
 )
 GO
+CREATE TABLE STU_Lop (
+    ID_lop INT IDENTITY(1,1) PRIMARY KEY,
+    Ten_lop NVARCHAR(100) NOT NULL,
+    ID_dt INT NULL,
+    ID_he INT NULL,
+    ID_khoa INT NULL,
+    Khoa_hoc INT NULL,
+    ID_chuyen_nganh INT NULL,
+    ID_co_so_dt INT NULL,
+    Ra_truong BIT NOT NULL
+)
+GO
+CREATE TABLE dmChuyenNganh (
+    ID_chuyen_nganh INT IDENTITY(1,1) PRIMARY KEY,
+    Chuyen_nganh NVARCHAR(200) NOT NULL
+)
+GO
+CREATE TABLE PLAN_KeHoachMonChuyenNganh (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dt INT NOT NULL,
+    ID_chuyen_nganh INT NOT NULL,
+    Khoa_hoc INT NOT NULL,
+    ID_mon INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(20) NOT NULL,
+    So_hoc_trinh INT NOT NULL,
+    Tong_tiet INT NOT NULL,
+    Ly_thuyet INT NOT NULL,
+    Thuc_hanh INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_KeHoachMonChuyenNganh_ChiTiet (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    PLAN_KeHoachMonChuyenNganh_ID INT NOT NULL,
+    ID_kh_tuan INT NOT NULL,
+    So_tiet_ly_thuyet INT NOT NULL,
+    So_tiet_thuc_hanh INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_KeHoachMon (
+    ID_kh_mon INT IDENTITY(1,1) PRIMARY KEY,
+    ID_lop INT NOT NULL,
+    ID_mon INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(20) NOT NULL,
+    Ly_thuyet INT NOT NULL,
+    Thuc_hanh INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_KehoachMonChiTiet (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_kh_mon INT NOT NULL,
+    ID_kh_tuan INT NOT NULL,
+    So_tiet_ly_thuyet INT NOT NULL,
+    So_tiet_thuc_hanh INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_LopTinChi_KeHoachThi (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_kh INT NOT NULL,
+    ID_lop_tc INT NOT NULL,
+    Ngay_thi DATETIME NOT NULL
+)
+GO
+CREATE TABLE SYS_ReportView (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ReportName NVARCHAR(200) NOT NULL,
+    ReportNote NVARCHAR(MAX) NOT NULL
+)
+GO
 
 -- ==== credit classes and teaching sessions ====
+CREATE TABLE PLAN_MonTinChi_TC (
+    ID_mon_tc INT IDENTITY(1,1) PRIMARY KEY,
+    Ky_dang_ky INT NOT NULL,
+    Ky_hieu_lop_tc NVARCHAR(50) NULL,
+    ID_mon INT NOT NULL,
+    So_tin_chi FLOAT NOT NULL DEFAULT 0,
+    He_so FLOAT NULL,
+    So_tien FLOAT NULL,
+    Ly_thuyet INT NULL,
+    Thuc_hanh INT NULL,
+    Bai_tap INT NULL,
+    Bai_tap_lon INT NULL,
+    Locked BIT NOT NULL DEFAULT 0,
+    Elearning BIT NOT NULL DEFAULT 0,
+    Ngay_dang_ky DATETIME NULL,
+    Ghi_chu NVARCHAR(500) NULL,
+    ID_co_so_dao_tao INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE PLAN_LopTinChi_TC (
+    ID_lop_tc INT IDENTITY(1,1) PRIMARY KEY,
+    ID_mon_tc INT NOT NULL,
+    ID_lop_lt INT NOT NULL DEFAULT 0,
+    STT_lop INT NOT NULL DEFAULT 1,
+    ID_cb INT NULL,
+    So_sv_min INT NOT NULL DEFAULT 0,
+    So_sv_max INT NOT NULL DEFAULT 0,
+    Tu_tuan INT NOT NULL,
+    Den_tuan INT NOT NULL,
+    Tu_nam INT NULL,
+    Den_nam INT NULL,
+    So_tiet_tuan INT NOT NULL DEFAULT 0,
+    ID_dts NVARCHAR(500) NOT NULL DEFAULT '',
+    ID_lops NVARCHAR(500) NOT NULL DEFAULT '',
+    IsMonChung BIT NOT NULL DEFAULT 0,
+    Nhom_tu_chon INT NOT NULL DEFAULT 0,
+    Ca_hoc INT NULL,
+    isThuc_hanh BIT NOT NULL DEFAULT 0,
+    Ghi_chu NVARCHAR(500) NULL,
+    Hoc_ky_vao_diem INT NULL,
+    Nam_hoc_vao_diem NVARCHAR(20) NULL,
+    isHien_thi_tren_cong BIT NOT NULL DEFAULT 0,
+    isLockDiemThi BIT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE PLAN_SuKienTinChi_TC (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_lop_tc INT NOT NULL,
+    Thu INT NOT NULL DEFAULT -1,
+    Tiet INT NOT NULL DEFAULT -1,
+    ID_phong INT NOT NULL DEFAULT 0,
+    So_tiet INT NOT NULL DEFAULT 0,
+    Da_xep_lich BIT NOT NULL DEFAULT 0,
+    ID_cb INT NULL,
+    ID_cb_khau_bai INT NULL,
+    Loai_tiet INT NOT NULL DEFAULT 0,
+    Tu_tuan INT NOT NULL DEFAULT 0,
+    Den_tuan INT NOT NULL DEFAULT 0,
+    Tu_nam INT NULL,
+    Den_nam INT NULL,
+    Tu_ngay DATETIME NULL,
+    Den_ngay DATETIME NULL,
+    Ghi_chu NVARCHAR(500) NULL,
+    ID_loai_doi_tuong INT NOT NULL DEFAULT 0,
+    ID_kh INT NULL,
+    Nam_hoc NVARCHAR(20) NULL,
+    Locked BIT NOT NULL DEFAULT 0,
+    CreateUserName NVARCHAR(50) NULL,
+    CreateDate DATETIME NULL,
+    ModifyUserName NVARCHAR(50) NULL,
+    ModifyDate DATETIME NULL
+)
+GO
+CREATE TABLE PLAN_LichThi_TC (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Ky_dang_ky INT NOT NULL,
+    ID_lop_tc INT NOT NULL DEFAULT 0,
+    ID_phong INT NOT NULL,
+    Ngay_thi DATETIME NOT NULL,
+    Thu INT NOT NULL,
+    Tu_tiet INT NOT NULL,
+    Den_tiet INT NOT NULL,
+    ID_cb_coi_thi1 INT NULL,
+    ID_cb_coi_thi2 INT NULL
+)
+GO
+CREATE TABLE PLAN_MuonPhong (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Ky_dang_ky INT NOT NULL,
+    ID_phong INT NOT NULL,
+    Thu INT NOT NULL,
+    Ngay_muon DATETIME NOT NULL,
+    Ngay_tra DATETIME NOT NULL,
+    Tiet_bat_dau INT NOT NULL,
+    Tiet_ket_thuc INT NOT NULL,
+    Noi_dung NVARCHAR(500) NULL
+)
+GO
+CREATE PROCEDURE PLAN_KeHoachTuan_LoadTuanTrongDot_ByKyDangKy
+    @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT a.Tuan_thu, a.Nam, a.Nam AS Tu_nam, a.Nam AS Den_nam, a.Tu_ngay, a.Den_ngay,
+        (SELECT COUNT(*) FROM PLAN_KeHoachTuan b WHERE b.ID_kh = a.ID_kh AND b.Hoc_ky = a.Hoc_ky AND b.Tu_ngay <= a.Tu_ngay) AS Tuan_thu_trong_dot
+    FROM PLAN_KeHoachTuan a
+    JOIN PLAN_KeHoachNam n ON n.ID_kh = a.ID_kh
+    JOIN PLAN_HocKyDangKy_TC k ON k.Nam_hoc = n.Nam_hoc AND k.Hoc_ky = a.Hoc_ky
+    WHERE k.Ky_dang_ky = @Ky_dang_ky
+    ORDER BY a.Tu_ngay
+END
+GO
+CREATE PROCEDURE PLAN_KeHoachTuan_LoadTuanTrongDot_ByKyDangKy_PCQ
+    @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT a.Tuan_thu, a.Nam, a.Nam AS Tu_nam, a.Nam AS Den_nam, a.Tu_ngay, a.Den_ngay,
+        (SELECT COUNT(*) FROM PLAN_KeHoachTuan b WHERE b.ID_kh = a.ID_kh AND b.Hoc_ky = a.Hoc_ky AND b.Tu_ngay <= a.Tu_ngay) AS Tuan_thu_trong_dot
+    FROM PLAN_KeHoachTuan a
+    JOIN PLAN_KeHoachNam n ON n.ID_kh = a.ID_kh
+    JOIN PLAN_HocKyDangKy_TC k ON k.Nam_hoc = n.Nam_hoc AND k.Hoc_ky = a.Hoc_ky
+    WHERE k.Ky_dang_ky = @Ky_dang_ky
+    ORDER BY a.Nam, a.Tuan_thu
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_INSERT
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT,
+    @ID_loai_doi_tuong INT = 0, @CreateUserName NVARCHAR(50) = NULL, @Tu_ngay DATETIME = NULL, @Den_ngay DATETIME = NULL
+AS
+BEGIN
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
+        Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
+        @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+    SELECT SCOPE_IDENTITY() AS ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_INSERT_V2
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @Tu_ngay DATETIME, @Den_ngay DATETIME,
+    @ID_loai_doi_tuong INT = 0, @CreateUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
+        Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
+        @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+    SELECT SCOPE_IDENTITY() AS ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_PCQ_INSERT
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @Tu_nam INT, @Den_nam INT, @Tu_ngay DATETIME = NULL, @Den_ngay DATETIME = NULL,
+    @ID_loai_doi_tuong INT = 0, @CreateUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
+        Tu_nam, Den_nam, Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
+        @Tu_nam, @Den_nam, @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+    SELECT SCOPE_IDENTITY() AS ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_INSERT_IMPORT_TKB
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @ID_kh INT
+AS
+BEGIN
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan, ID_kh, CreateDate)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan, @ID_kh, GETDATE())
+    SELECT SCOPE_IDENTITY() AS ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_UPDATE
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @ID INT, @Nam_hoc NVARCHAR(20),
+    @ID_loai_doi_tuong INT = 0, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_lop_tc = @ID_lop_tc, Thu = @Thu, Tiet = @Tiet, ID_phong = @ID_phong, So_tiet = @So_tiet,
+        Da_xep_lich = @Da_xep_lich, ID_cb = NULLIF(@ID_cb, ''), Loai_tiet = @Loai_tiet, Tu_tuan = @Tu_tuan, Den_tuan = @Den_tuan,
+        Nam_hoc = @Nam_hoc, ID_loai_doi_tuong = @ID_loai_doi_tuong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE()
+    WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_PCQ_UPDATE
+    @ID_lop_tc INT, @Thu INT, @Tiet INT, @ID_phong INT, @So_tiet INT, @Da_xep_lich BIT, @ID_cb NVARCHAR(20),
+    @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @ID INT, @Nam_hoc NVARCHAR(20), @Tu_nam INT, @Den_nam INT,
+    @Tu_ngay DATETIME = NULL, @Den_ngay DATETIME = NULL, @Ghi_chu NVARCHAR(500) = NULL,
+    @ID_loai_doi_tuong INT = 0, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_lop_tc = @ID_lop_tc, Thu = @Thu, Tiet = @Tiet, ID_phong = @ID_phong, So_tiet = @So_tiet,
+        Da_xep_lich = @Da_xep_lich, ID_cb = NULLIF(@ID_cb, ''), Loai_tiet = @Loai_tiet, Tu_tuan = @Tu_tuan, Den_tuan = @Den_tuan,
+        Nam_hoc = @Nam_hoc, Tu_nam = @Tu_nam, Den_nam = @Den_nam, Tu_ngay = @Tu_ngay, Den_ngay = @Den_ngay, Ghi_chu = @Ghi_chu,
+        ID_loai_doi_tuong = @ID_loai_doi_tuong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE()
+    WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_UPDATE_PHONGHOC
+    @ID_phong INT, @ID INT, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_phong = @ID_phong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE() WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_UPDATE_GIAOVIEN
+    @ID_cb NVARCHAR(20), @ID INT, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_cb = NULLIF(@ID_cb, ''), ModifyUserName = @ModifyUserName, ModifyDate = GETDATE() WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_Update_SuKienKhauBai
+    @ID INT, @ID_cb NVARCHAR(20)
+AS
+BEGIN
+    UPDATE PLAN_SuKienTinChi_TC SET ID_cb_khau_bai = NULLIF(@ID_cb, ''), ModifyDate = GETDATE() WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_DELETE
+    @ID INT, @ModifyUserName NVARCHAR(50) = NULL
+AS
+BEGIN
+    DELETE FROM PLAN_SuKienTinChi_TC WHERE ID = @ID
+END
+GO
+CREATE PROCEDURE PLAN_SuKienTinChi_XepTheoTuan_DELETE
+    @ID_lop_tc INT, @Thu INT
+AS
+BEGIN
+    DELETE FROM PLAN_SuKienTinChi_TC WHERE ID_lop_tc = @ID_lop_tc AND Thu = @Thu
+END
+GO
 
 -- ==== event sets, merged classes, class timetables ====
+CREATE TABLE PLAN_LopGhep (
+    ID_lop_ghep INT IDENTITY(1,1) PRIMARY KEY,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(20) NOT NULL,
+    ID_mon INT NOT NULL,
+    Ten_lop_ghep NVARCHAR(200) NOT NULL,
+    So_tiet INT NOT NULL,
+    ID_phong INT NOT NULL,
+    ID_cb INT NOT NULL,
+    Ca_hoc INT NOT NULL,
+    So_sv INT NOT NULL,
+    So_tiet_tuan INT NOT NULL,
+    Tu_tuan INT NOT NULL,
+    Den_tuan INT NOT NULL,
+    So_lop_HocPhan INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_LopGhepChiTiet (
+    ID_lop_ghep INT NOT NULL,
+    ID_lop INT NOT NULL,
+    ID_kh_mon INT NULL,
+    PRIMARY KEY (ID_lop_ghep, ID_lop)
+)
+GO
+CREATE TABLE PLAN_SuKienKhac (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Nam_hoc NVARCHAR(20) NOT NULL,
+    Noi_dung NVARCHAR(500) NOT NULL,
+    Tu_ngay DATETIME NOT NULL,
+    Den_ngay DATETIME NOT NULL,
+    Tu_tiet INT NOT NULL,
+    Den_tiet INT NOT NULL
+)
+GO
 
 -- ==== timetable: rooms, parameters, reports, make-up teaching ====
 CREATE TABLE dmPhong (
@@ -170,7 +509,8 @@ CREATE TABLE PLAN_ChuongTrinhDaoTaoChiTiet (
     ID INT IDENTITY(1,1) PRIMARY KEY,
     ID_dt INT NOT NULL,
     ID_mon INT NOT NULL,
-    So_hoc_trinh FLOAT NOT NULL DEFAULT 0
+    So_hoc_trinh FLOAT NOT NULL DEFAULT 0,
+    STT_mon INT NOT NULL DEFAULT 0, Ky_thu INT NOT NULL DEFAULT 0, He_so_diem FLOAT NOT NULL DEFAULT 1, Kien_thuc INT NOT NULL DEFAULT 0, Nhom_tu_chon INT NOT NULL DEFAULT 0, Tu_chon BIT NOT NULL DEFAULT 0, Khong_tinh_TBCHT BIT NOT NULL DEFAULT 0, Mon_chuan_dau_ra BIT NOT NULL DEFAULT 0, Mon_tot_nghiep BIT NOT NULL DEFAULT 0, Id_mon_td INT NOT NULL DEFAULT 0, So_mon_td INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE E_DangKyDayBu (
@@ -217,4 +557,188 @@ END
 GO
 
 -- ==== grades ====
-
+CREATE TABLE STU_HoSoSinhVien (
+    ID_sv INT IDENTITY(1,1) PRIMARY KEY,
+    Ma_sv NVARCHAR(20) NOT NULL,
+    Ho_ten NVARCHAR(100) NOT NULL,
+    Ngay_sinh DATETIME NULL,
+    ID_lop INT NOT NULL DEFAULT 0,
+    ID_dt INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_ThanhPhanMon (
+    ID_thanh_phan INT IDENTITY(1,1) PRIMARY KEY,
+    STT INT NOT NULL DEFAULT 0,
+    Ky_hieu NVARCHAR(20) NOT NULL,
+    Ten_thanh_phan NVARCHAR(100) NOT NULL,
+    Ty_le INT NOT NULL DEFAULT 0,
+    Chon_mac_dinh BIT NOT NULL DEFAULT 0,
+    Chuyen_can BIT NOT NULL DEFAULT 0,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ten_nhom NVARCHAR(100) NOT NULL DEFAULT '',
+    Ty_le_nhom INT NOT NULL DEFAULT 0
+)
+GO
+-- The components a class (ID_lop) or a credit class (ID_lop_tc, ID_mon_tc) uses for a subject, with its weights.
+CREATE TABLE MARK_ThanhPhanMon_Lop (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dv NVARCHAR(10) NOT NULL DEFAULT '',
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    ID_lop INT NOT NULL DEFAULT 0,
+    ID_mon INT NOT NULL DEFAULT 0,
+    ID_lop_tc INT NOT NULL DEFAULT 0,
+    ID_mon_tc INT NOT NULL DEFAULT 0,
+    ID_dt INT NOT NULL DEFAULT 0,
+    Ky_phu BIT NOT NULL DEFAULT 0,
+    ID_thanh_phan INT NOT NULL,
+    Ty_le INT NOT NULL,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ty_le_nhom INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_ThanhPhanThi (
+    ID_thanh_phan_thi INT IDENTITY(1,1) PRIMARY KEY,
+    STT INT NOT NULL DEFAULT 0,
+    Ky_hieu NVARCHAR(20) NOT NULL,
+    Ten_thanh_phan NVARCHAR(100) NOT NULL,
+    Ty_le INT NOT NULL DEFAULT 0,
+    Chon_mac_dinh BIT NOT NULL DEFAULT 0,
+    Chuyen_can BIT NOT NULL DEFAULT 0,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ten_nhom NVARCHAR(100) NOT NULL DEFAULT '',
+    Ty_le_nhom INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_CongThucThanhPhanThi (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_cong_thuc INT NOT NULL,
+    ID_thanh_phan_thi INT NOT NULL
+)
+GO
+CREATE TABLE MARK_ThanhPhanThi_Lop (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dv NVARCHAR(10) NOT NULL DEFAULT '',
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    ID_lop INT NOT NULL DEFAULT 0,
+    ID_mon INT NOT NULL DEFAULT 0,
+    ID_lop_tc INT NOT NULL DEFAULT 0,
+    ID_mon_tc INT NOT NULL DEFAULT 0,
+    Ky_dang_ky INT NOT NULL DEFAULT 0,
+    ID_thanh_phan_thi INT NOT NULL,
+    Ty_le INT NOT NULL,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ty_le_nhom INT NOT NULL DEFAULT 0
+)
+GO
+-- A grade record: one student in one subject of a programme.
+CREATE TABLE MARK_Diem (
+    ID_diem INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dv NVARCHAR(10) NOT NULL DEFAULT '',
+    ID_sv INT NOT NULL,
+    ID_mon INT NOT NULL,
+    ID_dt INT NOT NULL DEFAULT 0,
+    Hoc_ky INT NOT NULL DEFAULT 0,
+    Nam_hoc NVARCHAR(10) NOT NULL DEFAULT '',
+    Tinh_tich_luy BIT NOT NULL DEFAULT 1,
+    Duyet BIT NOT NULL DEFAULT 0,
+    ID_diem_main INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_DiemThanhPhan (
+    ID_diem_tp INT IDENTITY(1,1) PRIMARY KEY,
+    ID_diem INT NOT NULL,
+    ID_thanh_phan INT NOT NULL,
+    Ty_le INT NOT NULL DEFAULT 0,
+    Nhom INT NOT NULL DEFAULT 0,
+    Ty_le_nhom INT NOT NULL DEFAULT 0,
+    Diem FLOAT NULL,
+    Ly_do NVARCHAR(200) NULL,
+    Locked INT NOT NULL DEFAULT 0,
+    Hoc_ky INT NOT NULL DEFAULT 0,
+    Nam_hoc NVARCHAR(10) NOT NULL DEFAULT '',
+    Ky_phu BIT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MARK_DiemThi (
+    ID_diem_thi INT IDENTITY(1,1) PRIMARY KEY,
+    ID_diem INT NOT NULL,
+    Lan_thi INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Ky_phu BIT NOT NULL DEFAULT 0,
+    Diem_thi FLOAT NULL,
+    TBCMH FLOAT NULL,
+    Diem_chu NVARCHAR(5) NULL,
+    Diem_so FLOAT NULL,
+    Ghi_chu NVARCHAR(20) NULL,
+    Locked INT NOT NULL DEFAULT 0,
+    So_bao_danh NVARCHAR(20) NULL,
+    So_phach NVARCHAR(20) NULL
+)
+GO
+CREATE TABLE MARK_DiemQuyDoi (
+    ID_xep_loai INT NOT NULL PRIMARY KEY,
+    Xep_loai NVARCHAR(50) NOT NULL DEFAULT '',
+    Diem_chu NVARCHAR(5) NOT NULL,
+    Tu_diem FLOAT NOT NULL,
+    Den_diem FLOAT NOT NULL,
+    Tich_luy BIT NOT NULL DEFAULT 1,
+    Diem_so FLOAT NOT NULL
+)
+GO
+CREATE TABLE MARK_DiemKyHieu (
+    Ky_hieu NVARCHAR(5) NOT NULL PRIMARY KEY,
+    Ten_ky_hieu NVARCHAR(100) NULL
+)
+GO
+-- Ranking tables: Loai names the scale (XepLoaiHocTap, XepLoaiHocTap_ThangDiem10, XepLoaiChungChi,
+-- XepHangHocLuc, XepHangTotNghiep, XepHangTotNghiep_He10); XepHangNamDaoTao counts credits.
+CREATE TABLE MARK_XepLoai (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Loai NVARCHAR(50) NOT NULL,
+    ID_xep_loai INT NOT NULL,
+    Xep_loai NVARCHAR(50) NOT NULL,
+    Tu_diem FLOAT NOT NULL,
+    Den_diem FLOAT NOT NULL
+)
+GO
+CREATE TABLE MARK_XepHangNamDaoTao (
+    ID_xep_hang INT NOT NULL PRIMARY KEY,
+    Tu_tin_chi FLOAT NOT NULL,
+    Den_tin_chi FLOAT NOT NULL,
+    Nam_thu INT NOT NULL
+)
+GO
+CREATE TABLE MARK_TongHopDiemKy (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Ky_phu INT NOT NULL DEFAULT 0,
+    ID_xep_loai INT NOT NULL DEFAULT 0,
+    TBCHT_KY1 FLOAT NULL,
+    TBCHT_KY_Max FLOAT NULL
+)
+GO
+CREATE TABLE MARK_TongHopDiemNam (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    ID_xep_loai INT NOT NULL DEFAULT 0,
+    TBCHT_KY1 FLOAT NULL,
+    TBCHT_KY_Max FLOAT NULL
+)
+GO
+-- A student's registration in a credit class of a subject and term.
+CREATE TABLE PLAN_SinhVienDangKy_TC (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    ID_lop_tc INT NOT NULL DEFAULT 0,
+    ID_mon INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Ky_phu BIT NOT NULL DEFAULT 0
+)
+GO
