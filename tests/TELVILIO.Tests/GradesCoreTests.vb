@@ -161,7 +161,7 @@ Public Class GradesCoreTests
         Assert.Equal(0, bll.CheckExist_svDiemThi(ID_diem, 2, 1, NAM, False))
         thi.Diem_thi = 6
         Assert.Equal(1, bll.CapNhat_TELVILIODiemThi(thi, ID_diem, 1))
-        Assert.Equal(6.0, Query("SELECT Diem_thi FROM MARK_DiemThi WHERE ID_diem = 2").Rows(0)(0))
+        Assert.Equal(6.0, CDbl(Query("SELECT Diem_thi FROM MARK_DiemThi WHERE ID_diem = 2").Rows(0)(0)))
         Dim tp As New TELVILIODiemThanhPhan With {.ID_thanh_phan = 1, .Ty_le = 10, .Diem = 9, .Hoc_ky_TP = 1, .Nam_hoc_TP = NAM}
         bll.ThemMoi_TELVILIODiemThanhPhan(ID_diem, tp)
         Assert.Equal(1, bll.CheckExist_svDiemThanhPhan(ID_diem, 1, 1, NAM, False))
@@ -181,13 +181,13 @@ Public Class GradesCoreTests
         bll.CapNhat_TELVILIODiemThanhPhanLock(1, 1)
         Assert.Equal(0, bll.CapNhat_TELVILIODiemThanhPhan(New TELVILIODiemThanhPhan With {.Diem = 1, .Ty_le = 10, .Hoc_ky_TP = 1, .Nam_hoc_TP = NAM}, 1, 1))
         Dim dt As DataTable = Query("SELECT t.Diem_thi, t.Diem_chu, t.Locked, tp.Diem FROM MARK_DiemThi t JOIN MARK_DiemThanhPhan tp ON tp.ID_diem = t.ID_diem AND tp.ID_thanh_phan = 1")
-        Assert.Equal(7.0, dt.Rows(0)("Diem_thi"))
-        Assert.Equal("C", dt.Rows(0)("Diem_chu"))
-        Assert.Equal(8.0, dt.Rows(0)("Diem"))
+        Assert.Equal(7.0, CDbl(dt.Rows(0)("Diem_thi")))
+        Assert.Equal("C", CStr(dt.Rows(0)("Diem_chu")))
+        Assert.Equal(8.0, CDbl(dt.Rows(0)("Diem")))
         ' Unlocked, the same update goes through.
         bll.CapNhat_TELVILIODiemThiLock(1, 0, 1)
         Assert.Equal(1, bll.CapNhat_TELVILIODiemThi(thi, 1, 1))
-        Assert.Equal("F", Query("SELECT Diem_chu FROM MARK_DiemThi").Rows(0)(0))
+        Assert.Equal("F", CStr(Query("SELECT Diem_chu FROM MARK_DiemThi").Rows(0)(0)))
     End Sub
 
     <Fact>
