@@ -32,32 +32,28 @@ Public Class StandInCommand
         Dim cn As StandInConnection = TryCast(Connection, StandInConnection)
         If cn Is Nothing OrElse cn.State <> ConnectionState.Open Then Throw New InvalidOperationException("The command needs an open connection of the stand-in.")
         Dim b As New TSqlBatch(cn.Inner)
-        Try
-            Dim args As New List(Of KeyValuePair(Of String, Object))
-            For Each p As DbParameter In Params
-                If p.Direction = ParameterDirection.ReturnValue Then Continue For
-                args.Add(New KeyValuePair(Of String, Object)(Name(p), TSqlValues.Bind(p.Value)))
-            Next
-            Dim vars As Dictionary(Of String, Object) = b.Vars
-            Dim ret As Object = Nothing
-            If CommandType = CommandType.StoredProcedure Then
-                Dim child As TSqlBatch = b.CallProc(CommandText, args)
-                vars = child.Vars : ret = child.ReturnValue
-            Else
-                For Each a As KeyValuePair(Of String, Object) In args : vars(a.Key) = a.Value : Next
-                b.Run(CommandText)
-                ret = b.ReturnValue
+        Dim args As New List(Of KeyValuePair(Of String, Object))
+        For Each p As DbParameter In Params
+            If p.Direction = ParameterDirection.ReturnValue Then Continue For
+            args.Add(New KeyValuePair(Of String, Object)(Name(p), TSqlValues.Bind(p.Value)))
+        Next
+        Dim vars As Dictionary(Of String, Object) = b.Vars
+        Dim ret As Object = Nothing
+        If CommandType = CommandType.StoredProcedure Then
+            Dim child As TSqlBatch = b.CallProc(CommandText, args)
+            vars = child.Vars : ret = child.ReturnValue
+        Else
+            For Each a As KeyValuePair(Of String, Object) In args : vars(a.Key) = a.Value : Next
+            b.Run(CommandText)
+            ret = b.ReturnValue
+        End If
+        For Each p As DbParameter In Params
+            If p.Direction = ParameterDirection.ReturnValue Then
+                p.Value = ret
+            ElseIf p.Direction <> ParameterDirection.Input AndAlso vars.ContainsKey(Name(p)) Then
+                p.Value = vars(Name(p))
             End If
-            For Each p As DbParameter In Params
-                If p.Direction = ParameterDirection.ReturnValue Then
-                    p.Value = ret
-                ElseIf p.Direction <> ParameterDirection.Input AndAlso vars.ContainsKey(Name(p)) Then
-                    p.Value = vars(Name(p))
-                End If
-            Next
-        Finally
-            b.Finish()
-        End Try
+        Next
         Return b
     End Function
 

@@ -8,26 +8,24 @@ Friend Class TSqlBatch
     Public ReadOnly Vars As New Dictionary(Of String, Object)
     Private ReadOnly Types As New Dictionary(Of String, String)
     Public ReadOnly Results As List(Of DataTable)
-    Private ReadOnly Temps As List(Of String)
     ''' <summary>Rows changed by INSERT/UPDATE/DELETE while NOCOUNT is off; -1 when none was counted.</summary>
     Public Affected As Integer = -1
     Public ReturnValue As Object = 0L
-    Private NoCount, Returned, Breaking, Continuing As Boolean
-    Private ReadOnly TableVars As New HashSet(Of String)
+    Private NoCount, Returned As Boolean
     Private Src As String
     Private Shared ReadOnly Starts As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
         "SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "IF", "ELSE", "BEGIN", "END", "WHILE", "RETURN", "PRINT", "EXEC",
-        "EXECUTE", "CREATE", "ALTER", "DROP", "TRUNCATE", "WITH", "GO", "COMMIT", "ROLLBACK", "BREAK", "CONTINUE", "RAISERROR", "THROW"}
+        "EXECUTE", "CREATE", "ALTER", "DROP", "TRUNCATE", "WITH", "GO", "COMMIT", "ROLLBACK"}
     Private Const Objects As String = "__standin_objects"
 
     Public Sub New(ByVal cn As SqliteConnection)
-        Me.Cn = cn : Results = New List(Of DataTable) : Temps = New List(Of String)
+        Me.Cn = cn : Results = New List(Of DataTable)
         Tl = New TSqlTranslator(Function(n) ObjectSource(n, "FUNCTION"))
         Vars("@__rowcount") = 0L
     End Sub
 
     Private Sub New(ByVal parent As TSqlBatch)
-        Cn = parent.Cn : Results = parent.Results : Temps = parent.Temps : Tl = parent.Tl : NoCount = parent.NoCount
+        Cn = parent.Cn : Results = parent.Results : Tl = parent.Tl : NoCount = parent.NoCount
         Vars("@__rowcount") = 0L
     End Sub
 
@@ -36,13 +34,6 @@ Friend Class TSqlBatch
         Dim t As List(Of Token) = TSqlLexer.Tokenize(sql)
         Dim i As Integer = 0
         While i < t.Count : Stmt(t, i, True) : End While
-    End Sub
-
-    ''' <summary>Drops the #temp tables the batch made, as SQL Server does when the session's batch ends.</summary>
-    Public Sub Finish()
-        For Each n As String In Temps
-            Execute("DROP TABLE IF EXISTS temp." & New Token("q"c, n).Sql())
-        Next
     End Sub
 
     ''' <summary>Index where the statement starting at i ends: at ";" or at the next statement's first word.</summary>
@@ -81,16 +72,13 @@ Friend Class TSqlBatch
     End Function
 
     Private Sub Stmt(ByVal t As List(Of Token), ByRef i As Integer, ByVal ex As Boolean)
-        ex = ex AndAlso Not Returned AndAlso Not Breaking AndAlso Not Continuing
+        ex = ex AndAlso Not Returned
         Dim k As Token = t(i)
         If k.IsOp(";") Then i += 1 : Return
         Dim e As Integer
         Select Case k.Upper
             Case "BEGIN"
                 If i + 1 < t.Count AndAlso t(i + 1).IsWord("TRAN", "TRANSACTION") Then i += 2 : Return
-                If i + 1 < t.Count AndAlso t(i + 1).IsWord("TRY") Then
-                    TryBlock(t, i, ex) : Return
-                End If
                 i += 1
                 While Not t(i).IsWord("END")
                     Stmt(t, i, ex)
@@ -102,20 +90,6 @@ Friend Class TSqlBatch
                 Dim c As Boolean = ex AndAlso Truth(Scalar(Condition(t.GetRange(i + 1, e - i - 1))))
                 i = e : Stmt(t, i, c)
                 If i < t.Count AndAlso t(i).IsWord("ELSE") Then i += 1 : Stmt(t, i, ex AndAlso Not c)
-            Case "WHILE"
-                e = StmtEnd(t, i)
-                Dim cond As List(Of Token) = Condition(t.GetRange(i + 1, e - i - 1))
-                Do
-                    Dim c As Boolean = ex AndAlso Not Returned AndAlso Truth(Scalar(cond))
-                    i = e : Stmt(t, i, c)
-                    Continuing = False
-                    If Not c OrElse Breaking Then Exit Do
-                Loop
-                Breaking = False
-            Case "BREAK", "CONTINUE"
-                If ex AndAlso k.IsWord("BREAK") Then Breaking = True
-                If ex AndAlso k.IsWord("CONTINUE") Then Continuing = True
-                i += 1
             Case "DECLARE"
                 e = StmtEnd(t, i)
                 For Each d As List(Of Token) In TSqlTranslator.Split(t.GetRange(i + 1, e - i - 1))
@@ -123,15 +97,6 @@ Friend Class TSqlBatch
                     Dim eq As Integer = d.FindIndex(Function(x) x.IsOp("="))
                     If eq < 0 Then eq = d.Count
                     Dim nm As String = d(0).Text
-                    If d(j).IsWord("TABLE") Then ' a table variable is a temp table named after it
-                        TableVars.Add(nm)
-                        If ex Then
-                            Execute("DROP TABLE IF EXISTS temp." & New Token("q"c, "#" & nm).Sql())
-                            Execute(Tl.CreateTable(New List(Of Token) From {TSqlTranslator.W("CREATE"), TSqlTranslator.W("TABLE"), New Token("w"c, "#" & nm)}.Concat(d.Skip(j + 1)).ToList()))
-                            Temps.Add("#" & nm)
-                        End If
-                        Continue For
-                    End If
                     Types(nm) = TSqlTranslator.Render(d.GetRange(j, eq - j))
                     If ex OrElse Not Vars.ContainsKey(nm) Then Vars(nm) = DBNull.Value
                     If ex AndAlso eq < d.Count Then Assign(nm, Scalar(d.GetRange(eq + 1, d.Count - eq - 1)))
@@ -184,7 +149,6 @@ Friend Class TSqlBatch
                         e = StmtEnd(t, i)
                         If ex AndAlso k.IsWord("CREATE") Then
                             Execute(Tl.CreateTable(t.GetRange(i, e - i)))
-                            If t(i + 2).Text.StartsWith("#") Then Temps.Add(t(i + 2).Text)
                         ElseIf ex Then
                             RunSql(t.GetRange(i, e - i))
                         End If
@@ -208,15 +172,6 @@ Friend Class TSqlBatch
                     RunSql(t.GetRange(i, e - i))
                 End If
                 i = e
-            Case "RAISERROR", "THROW"
-                e = StmtEnd(t, i)
-                If ex Then
-                    Dim a As List(Of List(Of Token)) = If(k.IsWord("THROW"), TSqlTranslator.Split(t.GetRange(i + 1, e - i - 1)),
-                        TSqlTranslator.Split(t.GetRange(i + 2, TSqlTranslator.Close(t, i + 1) - i - 2)))
-                    Dim msg As Object = Scalar(a(If(k.IsWord("THROW"), 1, 0)))
-                    If k.IsWord("THROW") OrElse Convert.ToInt32(Scalar(a(1))) > 10 Then Throw New StandInException(Convert.ToString(msg))
-                End If
-                i = e
             Case "PRINT", "GO", "COMMIT", "ROLLBACK"
                 i = StmtEnd(t, i)
             Case Else
@@ -226,29 +181,7 @@ Friend Class TSqlBatch
         End Select
     End Sub
 
-    ''' <summary>BEGIN TRY … END TRY BEGIN CATCH … END CATCH: an error in the first part runs the second.</summary>
-    Private Sub TryBlock(ByVal t As List(Of Token), ByRef i As Integer, ByVal ex As Boolean)
-        i += 2
-        Dim failed As Boolean = False
-        While Not (t(i).IsWord("END") AndAlso t(i + 1).IsWord("TRY"))
-            Dim nx As Integer = i
-            Stmt(t, nx, False)
-            Try
-                Stmt(t, i, ex AndAlso Not failed)
-            Catch err As Exception When ex
-                failed = True
-                Vars("@__error") = err.Message
-                i = nx
-            End Try
-        End While
-        i += 4 ' END TRY BEGIN CATCH
-        While Not (t(i).IsWord("END") AndAlso t(i + 1).IsWord("CATCH"))
-            Stmt(t, i, ex AndAlso failed)
-        End While
-        i += 2
-    End Sub
-
-    ''' <summary>The tokens of IF/WHILE's condition as a 1/0 value.</summary>
+    ''' <summary>The tokens of IF's condition as a 1/0 value.</summary>
     Private Shared Function Condition(ByVal c As List(Of Token)) As List(Of Token)
         Dim r As New List(Of Token) From {TSqlTranslator.W("CASE"), TSqlTranslator.W("WHEN")}
         r.AddRange(c)
@@ -276,7 +209,6 @@ Friend Class TSqlBatch
 
     ''' <summary>SELECT @a = x, @b = y FROM …: the values of the last row go to the variables.</summary>
     Private Function SelectAssign(ByVal s As List(Of Token)) As Boolean
-        s = Mapped(s)
         Dim j As Integer = 1
         If s(j).IsWord("DISTINCT") Then j += 1
         If s(j).IsWord("TOP") Then j = If(s(j + 1).IsOp("("), TSqlTranslator.Close(s, j + 1) + 1, j + 2)
@@ -307,15 +239,9 @@ Friend Class TSqlBatch
     ''' <summary>The value of an expression.</summary>
     Private Function Scalar(ByVal e As List(Of Token)) As Object
         Dim s As New List(Of Token) From {TSqlTranslator.W("SELECT")}
-        s.AddRange(Mapped(e))
+        s.AddRange(e)
         Dim rows As List(Of Object()) = Query(TSqlTranslator.Render(Tl.Tr(s)), s)
         Return If(rows.Count = 0, DBNull.Value, rows(0)(0))
-    End Function
-
-    ''' <summary>Table variables named as the temp tables that hold them.</summary>
-    Private Function Mapped(ByVal s As List(Of Token)) As List(Of Token)
-        If TableVars.Count = 0 Then Return s
-        Return s.Select(Function(x) If(x.Kind = "v"c AndAlso TableVars.Contains(x.Text), New Token("q"c, "#" & x.Text), x)).ToList()
     End Function
 
     Private Function Command(ByVal sql As String, ByVal src As List(Of Token)) As SqliteCommand
@@ -362,7 +288,6 @@ Friend Class TSqlBatch
 
     ''' <summary>A query or INSERT/UPDATE/DELETE: a query's rows become a result set, changed rows are counted.</summary>
     Private Sub RunSql(ByVal s As List(Of Token))
-        s = Mapped(s)
         Dim sql As String = Tl.Statement(s)
         Dim kind As String = ""
         Dim d As Integer = 0

@@ -21,18 +21,6 @@ Friend Module TSqlFunctions
         cn.CreateFunction(Of Object, Object, Object)("tsql_right", Function(s, n) If(IsNull(s) OrElse IsNull(n), Nothing, Str(s).Substring(Math.Max(0, Str(s).Length - CInt(n)))), True)
         cn.CreateFunction(Of Object, Object, Object)("tsql_charindex", Function(f, s) CharIndex(f, s, 1L), True)
         cn.CreateFunction(Of Object, Object, Object, Object)("tsql_charindex", AddressOf CharIndex, True)
-        cn.CreateFunction(Of String, Object, Object, Object)("tsql_dateadd", AddressOf DateAdd, True)
-        cn.CreateFunction(Of String, Object, Object, Object)("tsql_datediff", AddressOf DateDiff, True)
-        cn.CreateFunction(Of String, Object, Object)("tsql_datepart", AddressOf DatePart, True)
-        cn.CreateFunction(Of Object, Object)("tsql_year", Function(d) DatePart("year", d), True)
-        cn.CreateFunction(Of Object, Object)("tsql_month", Function(d) DatePart("month", d), True)
-        cn.CreateFunction(Of Object, Object)("tsql_day", Function(d) DatePart("day", d), True)
-        cn.CreateFunction(Of Object, Object)("tsql_isnumeric", Function(v) If(Not IsNull(v) AndAlso Double.TryParse(Str(v), Globalization.NumberStyles.Float, Inv, Nothing), 1L, 0L), True)
-        cn.CreateFunction(Of Object, Object)("tsql_ceiling", Function(v) If(IsNull(v), Nothing, CObj(Math.Ceiling(Convert.ToDouble(Number(v))))), True)
-        cn.CreateFunction(Of Object, Object)("tsql_floor", Function(v) If(IsNull(v), Nothing, CObj(Math.Floor(Convert.ToDouble(Number(v))))), True)
-        cn.CreateFunction(Of Object, Object, Object)("tsql_power", Function(x, y) If(IsNull(x) OrElse IsNull(y), Nothing, CObj(Math.Pow(Convert.ToDouble(Number(x)), Convert.ToDouble(Number(y))))), True)
-        cn.CreateFunction(Of Object, Object, Object)("tsql_replicate", Function(s, n) If(IsNull(s) OrElse IsNull(n), Nothing, String.Concat(Enumerable.Repeat(Str(s), CInt(n)))), True)
-        cn.CreateFunction(Of Object)("tsql_newid", Function() Guid.NewGuid().ToString().ToUpperInvariant(), False)
         Using cmd As SqliteCommand = cn.CreateCommand()
             cmd.CommandText = "PRAGMA synchronous = OFF"
             cmd.ExecuteNonQuery()
@@ -98,75 +86,5 @@ Friend Module TSqlFunctions
         Dim text As String = Str(s)
         If st > text.Length Then Return 0L
         Return CLng(text.IndexOf(Str(f), st, StringComparison.OrdinalIgnoreCase) + 1)
-    End Function
-
-    Private Function Part(ByVal p As String) As String
-        Select Case p.ToLowerInvariant()
-            Case "yy", "yyyy", "year" : Return "year"
-            Case "qq", "q", "quarter" : Return "quarter"
-            Case "mm", "m", "month" : Return "month"
-            Case "dy", "y", "dayofyear" : Return "dayofyear"
-            Case "dd", "d", "day" : Return "day"
-            Case "wk", "ww", "week" : Return "week"
-            Case "dw", "w", "weekday" : Return "weekday"
-            Case "hh", "hour" : Return "hour"
-            Case "mi", "n", "minute" : Return "minute"
-            Case "ss", "s", "second" : Return "second"
-            Case "ms", "millisecond" : Return "millisecond"
-        End Select
-        Throw New StandInException("'" & p & "' is not a recognized datepart option.")
-    End Function
-
-    Private Function DateAdd(ByVal p As String, ByVal n As Object, ByVal v As Object) As Object
-        Dim d As Date
-        If IsNull(n) OrElse IsNull(v) OrElse Not TryDate(v, d) Then Return Nothing
-        Dim k As Integer = CInt(Math.Truncate(Convert.ToDouble(Number(n))))
-        Select Case Part(p)
-            Case "year" : d = d.AddYears(k)
-            Case "quarter" : d = d.AddMonths(3 * k)
-            Case "month" : d = d.AddMonths(k)
-            Case "dayofyear", "day", "weekday" : d = d.AddDays(k)
-            Case "week" : d = d.AddDays(7 * k)
-            Case "hour" : d = d.AddHours(k)
-            Case "minute" : d = d.AddMinutes(k)
-            Case "second" : d = d.AddSeconds(k)
-            Case "millisecond" : d = d.AddMilliseconds(k)
-        End Select
-        Return DateText(d)
-    End Function
-
-    ''' <summary>DATEDIFF counts the boundaries crossed between the two dates.</summary>
-    Private Function DateDiff(ByVal p As String, ByVal a As Object, ByVal b As Object) As Object
-        Dim x, y As Date
-        If IsNull(a) OrElse IsNull(b) OrElse Not TryDate(a, x) OrElse Not TryDate(b, y) Then Return Nothing
-        Select Case Part(p)
-            Case "year" : Return CLng(y.Year - x.Year)
-            Case "quarter" : Return CLng((y.Year - x.Year) * 4 + (y.Month - 1) \ 3 - (x.Month - 1) \ 3)
-            Case "month" : Return CLng((y.Year - x.Year) * 12 + y.Month - x.Month)
-            Case "week" : Return CLng((y.Date.AddDays(-y.DayOfWeek) - x.Date.AddDays(-x.DayOfWeek)).TotalDays / 7)
-            Case "hour" : Return CLng(Math.Floor((y - x.Date).TotalHours) - Math.Floor((x - x.Date).TotalHours))
-            Case "minute" : Return CLng(Math.Floor((y - x.Date).TotalMinutes) - Math.Floor((x - x.Date).TotalMinutes))
-            Case "second" : Return CLng(Math.Floor((y - x.Date).TotalSeconds) - Math.Floor((x - x.Date).TotalSeconds))
-            Case "millisecond" : Return CLng((y - x).TotalMilliseconds)
-        End Select
-        Return CLng((y.Date - x.Date).TotalDays)
-    End Function
-
-    Private Function DatePart(ByVal p As String, ByVal v As Object) As Object
-        Dim d As Date
-        If IsNull(v) OrElse Not TryDate(v, d) Then Return Nothing
-        Select Case Part(p)
-            Case "year" : Return CLng(d.Year)
-            Case "quarter" : Return CLng((d.Month - 1) \ 3 + 1)
-            Case "month" : Return CLng(d.Month)
-            Case "dayofyear" : Return CLng(d.DayOfYear)
-            Case "week" : Return CLng((d.DayOfYear + CInt(New Date(d.Year, 1, 1).DayOfWeek) - 1) \ 7 + 1)
-            Case "weekday" : Return CLng(d.DayOfWeek) + 1
-            Case "hour" : Return CLng(d.Hour)
-            Case "minute" : Return CLng(d.Minute)
-            Case "second" : Return CLng(d.Second)
-            Case "millisecond" : Return CLng(d.Millisecond)
-        End Select
-        Return CLng(d.Day)
     End Function
 End Module

@@ -7,9 +7,7 @@ Friend Class TSqlTranslator
     Private Const NowSql As String = "strftime('%Y-%m-%d %H:%M:%f','now','localtime')"
     Private Shared ReadOnly Renames As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
         {"ISNULL", "ifnull"}, {"LEN", "tsql_len"}, {"LEFT", "tsql_left"}, {"RIGHT", "tsql_right"}, {"CHARINDEX", "tsql_charindex"},
-        {"SUBSTRING", "substr"}, {"YEAR", "tsql_year"}, {"MONTH", "tsql_month"}, {"DAY", "tsql_day"}, {"CEILING", "tsql_ceiling"},
-        {"FLOOR", "tsql_floor"}, {"ISNUMERIC", "tsql_isnumeric"}, {"NEWID", "tsql_newid"}, {"REPLICATE", "tsql_replicate"},
-        {"POWER", "tsql_power"}, {"SCOPE_IDENTITY", "last_insert_rowid"}, {"DATALENGTH", "length"}}
+        {"SUBSTRING", "substr"}, {"SCOPE_IDENTITY", "last_insert_rowid"}}
     ''' <summary>Words that end an operand of +.</summary>
     Private Shared ReadOnly Bounds As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
         "SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "ON", "AS", "THEN", "WHEN", "ELSE", "END", "CASE", "LIKE", "IN", "IS",
@@ -207,7 +205,7 @@ Friend Class TSqlTranslator
                 End If
             End If
         Next
-        Return "CREATE " & If(name.Text.StartsWith("#"), "TEMP ", "") & "TABLE " & New Token("q"c, name.Text).Sql() & " (" & String.Join(", ", parts) & ")"
+        Return "CREATE TABLE " & New Token("q"c, name.Text).Sql() & " (" & String.Join(", ", parts) & ")"
     End Function
 
     Private Shared Function IsConstraint(ByVal k As Token) As Boolean
@@ -267,11 +265,6 @@ Friend Class TSqlTranslator
                 r.Add(Raw("tsql_convert(" & Quote(Render(inner.Skip(j + 1))) & ", " & Render(Tr(inner.GetRange(0, j))) & ")"))
             Case "GETDATE", "SYSDATETIME"
                 r.Add(Raw(NowSql))
-            Case "DATEADD", "DATEDIFF", "DATEPART", "DATENAME"
-                r.Add(Raw("tsql_" & If(k.Upper = "DATENAME", "datepart", k.Text.ToLowerInvariant()) & "(" & Quote(a(0)(0).Text) & ", " &
-                          String.Join(", ", a.Skip(1).Select(Function(x) Render(Tr(x)))) & ")"))
-            Case "STRING_SPLIT"
-                r.Add(Raw(SplitRows(a, "value", "")))
             Case Else
                 Dim src As String = Nothing
                 If prev IsNot Nothing AndAlso (prev.IsWord("FROM", "JOIN", "APPLY") OrElse prev.IsOp(",")) AndAlso Not Bounds.Contains(k.Text) Then
