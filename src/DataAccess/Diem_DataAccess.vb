@@ -39,13 +39,13 @@ Namespace DataAccess
         ' Flat component marks of a subject in a term, one row per mark.
         Private Const SQL_DIEM_TP As String = "SELECT d.ID_mon, d.ID_sv, tp.Diem, tp.Ty_le, tp.Nhom, c.Ten_nhom, tp.Ty_le_nhom, d.Hoc_ky, d.Nam_hoc " &
             "FROM MARK_Diem d JOIN MARK_DiemThanhPhan tp ON tp.ID_diem = d.ID_diem JOIN MARK_ThanhPhanMon c ON c.ID_thanh_phan = tp.ID_thanh_phan " &
-            "WHERE d.ID_dv = @ID_dv AND d.Hoc_ky = @Hoc_ky AND d.Nam_hoc = @Nam_hoc AND d.ID_mon = @ID_mon"
+            "WHERE tp.Diem IS NOT NULL AND d.ID_dv = @ID_dv AND d.Hoc_ky = @Hoc_ky AND d.Nam_hoc = @Nam_hoc AND d.ID_mon = @ID_mon"
         Public Function HienThi_TELVILIOKhongDuDKDuThiDiemTP_DanhSach(ByVal ID_dv As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String, ByVal ID_mon As Integer) As DataTable
-            Return Connect.SelectTable(SQL_DIEM_TP & " ORDER BY d.ID_sv", {P("@ID_dv", ID_dv), P("@Hoc_ky", Hoc_ky), P("@Nam_hoc", Nam_hoc), P("@ID_mon", ID_mon)})
+            Return Connect.SelectTable(SQL_DIEM_TP & " ORDER BY d.ID_sv, tp.ID_diem_tp", {P("@ID_dv", ID_dv), P("@Hoc_ky", Hoc_ky), P("@Nam_hoc", Nam_hoc), P("@ID_mon", ID_mon)})
         End Function
         ''' <summary>The component marks of the students registered in a credit class.</summary>
         Public Function HienThi_TELVILIODiem_TongHopTinChi_DanhSach(ByVal ID_dv As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String, ByVal ID_mon As Integer, ByVal ID_lop_tc As Integer, ByVal ID_mon_tc As Integer) As DataTable
-            Return Connect.SelectTable(SQL_DIEM_TP & " AND d.ID_sv IN (SELECT r.ID_sv FROM PLAN_SinhVienDangKy_TC r WHERE r.ID_lop_tc = @ID_lop_tc AND r.ID_mon = d.ID_mon) ORDER BY d.ID_sv",
+            Return Connect.SelectTable(SQL_DIEM_TP & " AND d.ID_sv IN (SELECT r.ID_sv FROM PLAN_SinhVienDangKy_TC r WHERE r.ID_lop_tc = @ID_lop_tc AND r.ID_mon = d.ID_mon) ORDER BY d.ID_sv, tp.ID_diem_tp",
                                        {P("@ID_dv", ID_dv), P("@Hoc_ky", Hoc_ky), P("@Nam_hoc", Nam_hoc), P("@ID_mon", ID_mon), P("@ID_lop_tc", ID_lop_tc)})
         End Function
         Public Sub HienThi_SoBaoDanh_SoPhach(ByVal ID_sv As String, ByVal ID_mon As Integer, ByVal Lan_thi As Integer, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String, ByRef So_bao_danh As String, ByRef So_phach As String)

@@ -72,6 +72,38 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
+    Public Sub G1_EveryOtherConstructorLoadsItsContext()
+        Seed()
+        Exec("INSERT INTO MARK_XepLoai (Loai, ID_xep_loai, Xep_loai, Tu_diem, Den_diem) VALUES ('XepHangTotNghiep_He10', 1, N'Giỏi', 8, 10)")
+        Exec("INSERT INTO MARK_XepHangNamDaoTao (ID_xep_hang, Tu_tin_chi, Den_tin_chi, Nam_thu) VALUES (1, 0, 30, 1)")
+        Exec("INSERT INTO MARK_ThanhPhanThi (STT, Ky_hieu, Ten_thanh_phan, Ty_le) VALUES (1, 'VD', N'Vấn đáp', 100)")
+        Exec("INSERT INTO SYS_ThamSoHeThong (Ten_tham_so, Gia_tri, Active) VALUES ('Lam_tron_TBCMH', 1, 1)")
+        Exec("INSERT INTO MARK_ThanhPhanMon_Lop (ID_dv, Hoc_ky, Nam_hoc, ID_lop_tc, ID_mon_tc, ID_thanh_phan, Ty_le) VALUES ('P1', 1, '" & NAM & "', 5, 7, 2, 40)")
+        Exec("INSERT INTO PLAN_SinhVienDangKy_TC (ID_sv, ID_lop_tc, ID_mon, Hoc_ky, Nam_hoc) VALUES (1, 5, 1, 1, '" & NAM & "')")
+        ' One subject by class list, and by student batches for an exam room.
+        For Each PhongThi As Boolean In {False, True}
+            Dim mon As New Diem_Bussines("P1", 1, NAM, 1, "10", DanhSachSinhVien(), PhongThi, True)
+            Assert.Equal(1, mon.Count)
+            Assert.Equal(2, mon(0).dsDiemThanhPhan.Count)
+            Assert.True(mon.TELVILIOThanhPhanDiem(1).Checked)
+        Next
+        ' Programmes as a list; the full form with the progress filter (subjects planned for term 1).
+        Assert.Equal(1, New Diem_Bussines("P1", 0, 1, NAM, "10", "1", DanhSachSinhVien()).TELVILIOMonHoc.Count)
+        Dim full As New Diem_Bussines("P1", 0, 1, NAM, "10", 1, DanhSachSinhVien(), "1")
+        Assert.Equal(1, full.Count)
+        Assert.Equal(1, full.TELVILIOMonHoc.Count)
+        ' A credit class: its own component weight, one flat mark per row.
+        Dim tc As New Diem_Bussines("P1", 1, NAM, 1, 7, 5, DanhSachSinhVien())
+        Assert.Equal(40, tc.TELVILIOThanhPhanDiem(1).Ty_le)
+        Assert.Equal(2, tc.Count)
+        Assert.Equal(8.0, tc(0).dsDiemThanhPhan.Diem)
+        ' A subject of a programme (second major).
+        Dim nganh2 As New Diem_Bussines(1, NAM, 1, 1, DanhSachSinhVien())
+        Assert.Equal(1, nganh2.Count)
+        Assert.Equal(1, nganh2.TELVILIOMonHoc.Count)
+    End Sub
+
+    <Fact>
     Public Sub G4_CourseAverageAndLetter()
         Dim bll As Diem_Bussines = Lop()
         ' Group 1 holds 8 x 10 + 6 x 20 at weight 30: (200 + 7 x 70) / 100 = 6.9.
