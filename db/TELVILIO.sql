@@ -742,3 +742,9 @@ CREATE TABLE PLAN_SinhVienDangKy_TC (
     Ky_phu BIT NOT NULL DEFAULT 0
 )
 GO
+
+-- ---- grades: mark sheets, component entry, saving exam results (issue 9) ----
+
+-- ---- grades: class summaries, distributions, transcripts (issue 10) ----
+
+-- ---- grades: eligibility, re-exams, graduation, certificates, second majors, improvement exams (issue 11) ----
