@@ -530,6 +530,70 @@ CREATE TABLE E_DangKyDayBu (
     Ngay_duyet DATETIME NULL
 )
 GO
+-- The placed sessions of the timetable reports, with their day, periods, dates and room as text.
+CREATE VIEW PLAN_ThoiKhoaBieu_View AS
+SELECT sk.ID, sk.ID_lop_tc, ltc.ID_lop_lt, ltc.STT_lop, mh.Ten_mon + N'-' + CONVERT(NVARCHAR(10), ltc.STT_lop) AS Ten_lop_tc,
+    mh.Ten_mon, mh.Ky_hieu, mh.ID_bm, bm.ID_khoa, mtc.Ky_dang_ky, sk.Tu_tuan, sk.Den_tuan,
+    CONVERT(NVARCHAR(10), sk.Thu + 2) AS Thu,
+    CONVERT(NVARCHAR(10), sk.Tiet + 1) + N'-' + CONVERT(NVARCHAR(10), sk.Tiet + sk.So_tiet) AS Tiet,
+    N'Thứ ' + CONVERT(NVARCHAR(10), sk.Thu + 2) + N', tiết ' + CONVERT(NVARCHAR(10), sk.Tiet + 1) + N'-' + CONVERT(NVARCHAR(10), sk.Tiet + sk.So_tiet) AS Thoi_gian,
+    ISNULL(p.So_phong, N'') AS So_phong, ISNULL(CONVERT(NVARCHAR(10), sk.Tu_ngay, 103), N'') AS Tu_ngay,
+    ISNULL(CONVERT(NVARCHAR(10), sk.Den_ngay, 103), N'') AS Den_ngay, ISNULL(gv.Ho_ten, N'') AS Ho_ten
+FROM PLAN_SuKienTinChi_TC sk JOIN PLAN_LopTinChi_TC ltc ON ltc.ID_lop_tc = sk.ID_lop_tc
+JOIN PLAN_MonTinChi_TC mtc ON mtc.ID_mon_tc = ltc.ID_mon_tc JOIN dmMonHoc mh ON mh.ID_mon = mtc.ID_mon
+LEFT JOIN dmBomon bm ON bm.ID_bm = mh.ID_bm LEFT JOIN dmPhong p ON p.ID_phong = sk.ID_phong
+LEFT JOIN dmGiaoVien gv ON gv.ID_cb = sk.ID_cb
+WHERE sk.Thu >= 0 AND sk.Tiet >= 0
+GO
+CREATE PROCEDURE PLAN_ThoiKhoaBieu_LoadByBoMon
+    @ID_bm INT, @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT * FROM PLAN_ThoiKhoaBieu_View WHERE Ky_dang_ky = @Ky_dang_ky AND ID_bm = @ID_bm ORDER BY Ten_mon, ID_lop_tc, ID
+END
+GO
+CREATE PROCEDURE PLAN_ThoiKhoaBieu_LoadByBoMon_All
+    @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT * FROM PLAN_ThoiKhoaBieu_View WHERE Ky_dang_ky = @Ky_dang_ky ORDER BY Ten_mon, ID_lop_tc, ID
+END
+GO
+CREATE PROCEDURE PLAN_ThoiKhoaBieu_LoadByTuanThu
+    @Tuan_thu INT, @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT * FROM PLAN_ThoiKhoaBieu_View WHERE Ky_dang_ky = @Ky_dang_ky AND Tu_tuan <= @Tuan_thu AND Den_tuan >= @Tuan_thu ORDER BY Ten_mon, ID_lop_tc, ID
+END
+GO
+CREATE PROCEDURE PLAN_ThoiKhoaBieu_LoadByKhoa
+    @ID_khoa INT, @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT * FROM PLAN_ThoiKhoaBieu_View WHERE Ky_dang_ky = @Ky_dang_ky AND ID_khoa = @ID_khoa ORDER BY Ten_mon, ID_lop_tc, ID
+END
+GO
+CREATE PROCEDURE PLAN_ThoiKhoaBieu_LoadToanTruong
+    @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT * FROM PLAN_ThoiKhoaBieu_View WHERE Ky_dang_ky = @Ky_dang_ky ORDER BY Ten_mon, ID_lop_tc, ID
+END
+GO
+CREATE PROCEDURE PLAN_ThoiKhoaBieu_LoadToanTruong_ChiTiet
+    @Ky_dang_ky INT
+AS
+BEGIN
+    SELECT * FROM PLAN_ThoiKhoaBieu_View WHERE Ky_dang_ky = @Ky_dang_ky ORDER BY Ten_mon, ID_lop_tc, ID
+END
+GO
+CREATE PROCEDURE PLAN_ThoiKhoaBieu_LoadToanTruong_HocPhi
+    @Hoc_ky INT, @Nam_hoc NVARCHAR(20)
+AS
+BEGIN
+    SELECT * FROM PLAN_ThoiKhoaBieu_View WHERE Ky_dang_ky IN (SELECT Ky_dang_ky FROM PLAN_HocKyDangKy_TC WHERE Hoc_ky = @Hoc_ky AND Nam_hoc = @Nam_hoc) ORDER BY Ten_mon, ID_lop_tc, ID
+END
+GO
 CREATE PROCEDURE E_DangkyDayBu_Select_BySTATUS
     @Status INT,
     @Hoc_ky INT,

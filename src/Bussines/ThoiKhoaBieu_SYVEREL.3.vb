@@ -503,7 +503,7 @@ Namespace Bussines
                 If (Not IsNothing(currentLop)) Then
                     SoSinhVienDuKien = currentLop.So_sv
                 End If
-                Dim sucChua = bllPhongHoc.Item(bllPhongHoc.Tim_chi_so(sk.ID_phong)).Suc_chua
+                Dim sucChua = bllPhongHoc.Item(bllPhongHoc.Tim_chi_so(ID_phong)).Suc_chua
                 If SoSinhVienDuKien > -1 And sucChua > 0 And sucChua < SoSinhVienDuKien Then
 
                     Return False

@@ -295,11 +295,11 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                         ' A week is marked when the event's date range overlaps the week's range,
                         ' with both ends inclusive. Only events starting at this exact tiet are
                         ' matched, so a multi-period event marks just its first period's row.
-                        If r.Tu_ngay <= GetKhTuan.KeHoachTuan(iKh).Den_ngay And GetKhTuan.KeHoachTuan(iKh).Tu_ngay <= r.Den_ngay Then
+                        If r.Tu_ngay <= mkhTuan.KeHoachTuan(iKh).Den_ngay And mkhTuan.KeHoachTuan(iKh).Tu_ngay <= r.Den_ngay Then
                             ' Weeks that have no column in this table are skipped instead of
                             ' throwing.
-                            If dt.Columns.Contains("." & GetKhTuan.KeHoachTuan(iKh).ID_kh_tuan) Then
-                                drw("." & GetKhTuan.KeHoachTuan(iKh).ID_kh_tuan) = "x"
+                            If dt.Columns.Contains("." & mkhTuan.KeHoachTuan(iKh).ID_kh_tuan) Then
+                                drw("." & mkhTuan.KeHoachTuan(iKh).ID_kh_tuan) = "x"
                             End If
                         End If
                     Next
@@ -337,9 +337,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                 Dim listThuTiet As List(Of Su_kienModel) = (From r In listSuKien Where r.Thu = thu And r.Tiet = tiet).ToList
                 For Each r In listThuTiet
                     For iKh = 0 To mkhTuan.Count - 1
-                        If r.Tu_ngay <= GetKhTuan.KeHoachTuan(iKh).Den_ngay And GetKhTuan.KeHoachTuan(iKh).Tu_ngay <= r.Den_ngay Then
-                            If dt.Columns.Contains("." & GetKhTuan.KeHoachTuan(iKh).ID_kh_tuan) Then
-                                drw("." & GetKhTuan.KeHoachTuan(iKh).ID_kh_tuan) = "x"
+                        If r.Tu_ngay <= mkhTuan.KeHoachTuan(iKh).Den_ngay And mkhTuan.KeHoachTuan(iKh).Tu_ngay <= r.Den_ngay Then
+                            If dt.Columns.Contains("." & mkhTuan.KeHoachTuan(iKh).ID_kh_tuan) Then
+                                drw("." & mkhTuan.KeHoachTuan(iKh).ID_kh_tuan) = "x"
                             End If
                         End If
                     Next
