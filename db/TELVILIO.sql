@@ -812,3 +812,73 @@ GO
 -- ---- grades: class summaries, distributions, transcripts (issue 10) ----
 
 -- ---- grades: eligibility, re-exams, graduation, certificates, second majors, improvement exams (issue 11) ----
+-- Fees a student still owes for a sitting of a subject (the student may not sit it).
+CREATE TABLE MARK_NoHocPhi (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    ID_mon INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Lan_thi INT NOT NULL DEFAULT 1
+)
+GO
+-- Discipline decisions; the higher Muc_xu_ly, the heavier.
+CREATE TABLE STU_KyLuat (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    Muc_xu_ly INT NOT NULL
+)
+GO
+-- Subjects a student is exempted from without a grade record.
+CREATE TABLE MARK_MienHoc (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dv NVARCHAR(10) NOT NULL DEFAULT '',
+    ID_sv INT NOT NULL,
+    ID_mon INT NOT NULL
+)
+GO
+-- The quota of an elective group of a programme: So_mon_dang_ky subjects, or So_tin_chi_tu_chon credits when 0.
+CREATE TABLE PLAN_NhomTuChon (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dt INT NOT NULL,
+    Nhom_tu_chon INT NOT NULL,
+    So_mon_dang_ky INT NOT NULL DEFAULT 0,
+    So_tin_chi_tu_chon FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- The subjects of a certificate in a programme.
+CREATE TABLE MARK_LoaiChungChi_MonHoc (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_chung_chi INT NOT NULL,
+    ID_dt INT NOT NULL,
+    ID_mon INT NOT NULL
+)
+GO
+-- Exam rounds, and the registrations for grade-improvement exams in a round's term.
+CREATE TABLE MARK_DotThi (
+    ID_dot_thi INT IDENTITY(1,1) PRIMARY KEY,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Ten_dot_thi NVARCHAR(100) NOT NULL DEFAULT ''
+)
+GO
+CREATE TABLE MARK_DangKyCaiThienDiem (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    ID_mon INT NOT NULL,
+    Duyet BIT NOT NULL DEFAULT 0
+)
+GO
+-- A student's sitting of a subject postponed to round Dot_thi.
+CREATE TABLE MARK_HoanThi (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    ID_mon INT NOT NULL,
+    Hoc_ky INT NOT NULL,
+    Nam_hoc NVARCHAR(10) NOT NULL,
+    Lan_thi INT NOT NULL DEFAULT 1,
+    Dot_thi INT NOT NULL DEFAULT 1
+)
+GO

@@ -1285,12 +1285,12 @@ Namespace Bussines
                         TBCHT = Math.Round(TBCHT_tong / So_hoc_trinh_tl + 0.000001, LamTron_Diem_TongHop, MidpointRounding.AwayFromZero)
                         TBCHT10 = Math.Round(TBCHT10 / So_hoc_trinh_tl_heso + 0.000001, LamTron_Diem_TongHop, MidpointRounding.AwayFromZero)
                     End If
-                    ' The bonus from dvRL is added to TBCHT only, after rounding. TBCHT10, the
-                    ' credit totals and the resit percentage are unaffected.
+                    ' The bonus from dvRL is added to TBCHT only, after rounding, and capped at 4.
+                    ' TBCHT10, the credit totals and the resit percentage are unaffected.
                     If Diem_rl > 0 Then
                         TBCHT = TBCHT + Diem_rl
                         If TBCHT > 4 Then
-                            TBCHT = 0
+                            TBCHT = 4
                         End If
                     End If
                     drSV("LyDo_no_mon") = LyDo_no_mon

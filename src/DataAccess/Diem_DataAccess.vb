@@ -344,29 +344,64 @@ Namespace DataAccess
         Public Function HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy_He4(ByVal ID_sv As String) As DataTable
             Throw New NotImplementedException("G9")
         End Function
+#End Region
+
+#Region "Eligibility, re-exams, graduation, certificates, second majors, spreadsheet checks"
+        ''' <summary>
+        ''' The students who owe the fee of sitting Lan_thi of a subject in a term; with a credit class
+        ''' (or credit subject) given, only those registered in it.
+        ''' </summary>
         Public Function DanhSachKhongDuDieuKienDuThi_TheoHocPhi(ByVal ID_mon As Integer, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String, ByVal Lan_thi As Integer, ByVal ID_mon_tc As Integer, ByVal ID_lop_tc As Integer) As DataTable
-            Throw New NotImplementedException("G10")
+            Return Connect.SelectTable("SELECT DISTINCT s.ID_sv, s.Ma_sv, s.Ho_ten, s.Ngay_sinh, COALESCE(l.Ten_lop, '') AS Ten_lop FROM MARK_NoHocPhi n JOIN STU_HoSoSinhVien s ON s.ID_sv = n.ID_sv LEFT JOIN STU_Lop l ON l.ID_lop = s.ID_lop " &
+                "WHERE n.ID_mon = @ID_mon AND n.Hoc_ky = @Hoc_ky AND n.Nam_hoc = @Nam_hoc AND n.Lan_thi = @Lan_thi AND (@ID_lop_tc = 0 AND @ID_mon_tc = 0 OR EXISTS (SELECT 1 FROM PLAN_SinhVienDangKy_TC r " &
+                "JOIN PLAN_LopTinChi_TC c ON c.ID_lop_tc = r.ID_lop_tc WHERE r.ID_sv = s.ID_sv AND (@ID_lop_tc = 0 OR r.ID_lop_tc = @ID_lop_tc) AND (@ID_mon_tc = 0 OR c.ID_mon_tc = @ID_mon_tc))) ORDER BY s.Ma_sv",
+                {P("@ID_mon", ID_mon), P("@Hoc_ky", Hoc_ky), P("@Nam_hoc", Nam_hoc), P("@Lan_thi", Lan_thi), P("@ID_mon_tc", ID_mon_tc), P("@ID_lop_tc", ID_lop_tc)})
         End Function
+        ''' <summary>Per subject, the students of the classes whose first sitting of the term failed (a letter that does not accumulate).</summary>
         Public Function HienThi_TELVILIOTongHopThiLai_DanhSach(ByVal ID_dv As String, ByVal dsID_lop As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String) As DataTable
-            Throw New NotImplementedException("G11")
+            Dim Params As New List(Of SqlParameter) From {P("@ID_dv", ID_dv), P("@Hoc_ky", Hoc_ky), P("@Nam_hoc", Nam_hoc)}
+            Dim ds As String = DanhSach("lop", dsID_lop, Params)
+            Return Connect.SelectTable("SELECT m.ID_mon, m.Ky_hieu, m.Ten_mon, COUNT(DISTINCT d.ID_sv) AS So_sv FROM MARK_Diem d JOIN STU_HoSoSinhVien s ON s.ID_sv = d.ID_sv JOIN dmMonHoc m ON m.ID_mon = d.ID_mon " &
+                "JOIN MARK_DiemThi t ON t.ID_diem = d.ID_diem AND t.Lan_thi = 1 LEFT JOIN MARK_DiemQuyDoi q ON q.Diem_chu = t.Diem_chu " &
+                "WHERE (@ID_dv = '' OR d.ID_dv = @ID_dv) AND t.Hoc_ky = @Hoc_ky AND t.Nam_hoc = @Nam_hoc AND COALESCE(t.Diem_chu, '') <> '' AND COALESCE(q.Tich_luy, 0) = 0" &
+                If(ds = "", "", " AND s.ID_lop IN (" & ds & ")") & " GROUP BY m.ID_mon, m.Ky_hieu, m.Ten_mon ORDER BY m.Ky_hieu", Params.ToArray)
         End Function
+        ''' <summary>Whether the student has a discipline decision at level MucXuLy or heavier.</summary>
         Public Function CheckMucKyLuat_HaLoaiTotNghiep(ByVal ID_sv As String, ByVal MucXuLy As Integer) As Boolean
-            Throw New NotImplementedException("G12")
+            Return Dem("SELECT COUNT(*) FROM STU_KyLuat WHERE ID_sv = @ID_sv AND Muc_xu_ly >= @MucXuLy", P("@ID_sv", ID_sv), P("@MucXuLy", MucXuLy)) > 0
         End Function
+        ''' <summary>The subjects of a certificate in a programme.</summary>
         Public Function LoaLoaiChungChi_DSMon(ByVal ID_dt As Integer, ByVal ID_chung_chi As Integer) As DataTable
-            Throw New NotImplementedException("G13")
+            Return Connect.SelectTable("SELECT ID_mon FROM MARK_LoaiChungChi_MonHoc WHERE ID_dt = @ID_dt AND ID_chung_chi = @ID_chung_chi ORDER BY ID", {P("@ID_dt", ID_dt), P("@ID_chung_chi", ID_chung_chi)})
         End Function
+        ''' <summary>The terms in which the student accumulated a subject (a sitting with a letter that accumulates), one row each.</summary>
         Public Function Get_KyTichLuy(ByVal ID_sv As String) As DataTable
-            Throw New NotImplementedException("G14")
+            Return Connect.SelectTable("SELECT DISTINCT t.Hoc_ky, t.Nam_hoc FROM MARK_Diem d JOIN MARK_DiemThi t ON t.ID_diem = d.ID_diem JOIN MARK_DiemQuyDoi q ON q.Diem_chu = t.Diem_chu " &
+                "WHERE d.ID_sv = @ID_sv AND q.Tich_luy = 1 ORDER BY t.Nam_hoc, t.Hoc_ky", {P("@ID_sv", ID_sv)})
         End Function
+        ''' <summary>A student by code, with ID_dt set only when the subject is in the student's programme.</summary>
         Public Function getSinhVienInfor_DiemExcel(ByVal ID_mon As Integer, ByVal Ma_sv As String) As DataTable
-            Throw New NotImplementedException("G15")
+            Return Connect.SelectTable("SELECT s.ID_sv, s.Ho_ten, c.ID_dt, l.Ten_lop FROM STU_HoSoSinhVien s LEFT JOIN STU_Lop l ON l.ID_lop = s.ID_lop " &
+                "LEFT JOIN PLAN_ChuongTrinhDaoTaoChiTiet c ON c.ID_dt = s.ID_dt AND c.ID_mon = @ID_mon WHERE s.Ma_sv = @Ma_sv", {P("@ID_mon", ID_mon), P("@Ma_sv", Ma_sv)})
         End Function
+        ''' <summary>
+        ''' The grade records of a student in a subject with their sittings: ID_diem is the stored sitting
+        ''' (empty for a record without one), ID_diem_main the record.
+        ''' </summary>
         Public Function getDiemSinhVien_DiemExcel(ByVal ID_sv As Long, ByVal ID_mon As Integer, ByVal ID_dv As String) As DataTable
-            Throw New NotImplementedException("G15")
+            Return Connect.SelectTable("SELECT t.ID_diem_thi AS ID_diem, d.ID_diem AS ID_diem_main, t.Lan_thi, COALESCE(t.Hoc_ky, d.Hoc_ky) AS Hoc_ky, COALESCE(t.Nam_hoc, d.Nam_hoc) AS Nam_hoc, t.Diem_thi, COALESCE(t.Locked, 0) AS Locked " &
+                "FROM MARK_Diem d LEFT JOIN MARK_DiemThi t ON t.ID_diem = d.ID_diem WHERE d.ID_sv = @ID_sv AND d.ID_mon = @ID_mon AND (@ID_dv = '' OR d.ID_dv = @ID_dv) ORDER BY d.ID_diem, t.Lan_thi",
+                {P("@ID_sv", ID_sv), P("@ID_mon", ID_mon), P("@ID_dv", ID_dv)})
         End Function
+        ''' <summary>
+        ''' The grade records of a student in a subject with their component marks (component
+        ''' ID_thanh_phan, 0 = all): ID_diem is the stored mark, ID_diem_main the record.
+        ''' </summary>
         Public Function getDiemThanhPhanSinhVien_DiemExcel(ByVal ID_sv As Long, ByVal ID_mon As Integer, ByVal ID_thanh_phan As Integer, ByVal ID_dv As String) As DataTable
-            Throw New NotImplementedException("G15")
+            Return Connect.SelectTable("SELECT tp.ID_diem_tp AS ID_diem, d.ID_diem AS ID_diem_main, tp.ID_thanh_phan, COALESCE(tp.Hoc_ky, d.Hoc_ky) AS Hoc_ky, COALESCE(tp.Nam_hoc, d.Nam_hoc) AS Nam_hoc, tp.Ty_le, tp.Diem, COALESCE(tp.Locked, 0) AS Locked_TP " &
+                "FROM MARK_Diem d LEFT JOIN MARK_DiemThanhPhan tp ON tp.ID_diem = d.ID_diem AND (@ID_thanh_phan = 0 OR tp.ID_thanh_phan = @ID_thanh_phan) " &
+                "WHERE d.ID_sv = @ID_sv AND d.ID_mon = @ID_mon AND (@ID_dv = '' OR d.ID_dv = @ID_dv) ORDER BY d.ID_diem, tp.ID_diem_tp",
+                {P("@ID_sv", ID_sv), P("@ID_mon", ID_mon), P("@ID_thanh_phan", ID_thanh_phan), P("@ID_dv", ID_dv)})
         End Function
 #End Region
     End Class
