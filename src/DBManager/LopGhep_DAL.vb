@@ -6,7 +6,7 @@ Namespace DBManager
             "cb.Ho_ten AS Giao_vien, g.So_tiet AS Ly_thuyet, g.ID_phong, g.ID_cb, g.Ca_hoc, g.So_sv, g.So_tiet_tuan, g.Tu_tuan, g.Den_tuan, " &
             "t1.Tuan_thu AS Tu_tuan_thu, t2.Tuan_thu AS Den_tuan_thu, g.So_lop_HocPhan, c.ID_kh_mon, c.ID_lop, l.Ten_lop " &
             "FROM PLAN_LopGhep g JOIN PLAN_LopGhepChiTiet c ON c.ID_lop_ghep = g.ID_lop_ghep JOIN STU_Lop l ON l.ID_lop = c.ID_lop " &
-            "LEFT JOIN dmMonHoc m ON m.ID_mon = g.ID_mon LEFT JOIN dmPhongHoc p ON p.ID_phong = g.ID_phong LEFT JOIN dmGiaoVien cb ON cb.ID_cb = g.ID_cb " &
+            "LEFT JOIN dmMonHoc m ON m.ID_mon = g.ID_mon LEFT JOIN dmPhong p ON p.ID_phong = g.ID_phong LEFT JOIN dmGiaoVien cb ON cb.ID_cb = g.ID_cb " &
             "LEFT JOIN PLAN_KeHoachTuan t1 ON t1.ID_kh_tuan = g.Tu_tuan LEFT JOIN PLAN_KeHoachTuan t2 ON t2.ID_kh_tuan = g.Den_tuan "
 
         Private Shared Function P(ByVal Name As String, ByVal Value As Object) As SqlClient.SqlParameter
