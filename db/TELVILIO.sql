@@ -166,7 +166,8 @@ CREATE TABLE PLAN_KeHoachMon (
     Hoc_ky INT NOT NULL,
     Nam_hoc NVARCHAR(20) NOT NULL,
     Ly_thuyet INT NOT NULL,
-    Thuc_hanh INT NOT NULL
+    Thuc_hanh INT NOT NULL,
+    ID_lop_ghep INT NULL
 )
 GO
 CREATE TABLE PLAN_KehoachMonChiTiet (
@@ -226,6 +227,7 @@ CREATE TABLE PLAN_LopTinChi_TC (
     So_tiet_tuan INT NOT NULL DEFAULT 0,
     ID_dts NVARCHAR(500) NOT NULL DEFAULT '',
     ID_lops NVARCHAR(500) NOT NULL DEFAULT '',
+    Nhom_chuyen_nganh NVARCHAR(100) NOT NULL DEFAULT '',
     IsMonChung BIT NOT NULL DEFAULT 0,
     Nhom_tu_chon INT NOT NULL DEFAULT 0,
     Ca_hoc INT NULL,
