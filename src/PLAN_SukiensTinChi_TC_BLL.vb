@@ -193,9 +193,8 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                         Dim Tiet_sang_chieu As Integer = IIf(Tiet > 3, 2, 1)
                         ' An event whose Thu has no matching column is dropped.
                         If dt.Columns.Contains("T" & Thu & "_" & Tiet_sang_chieu) Then
-                            ' Weekday returns 1 for Sunday, so after subtracting 1, Sunday is 0.
-                            ' The exam date is shown only when that number equals Thu.
-                            If Ngay_thi_text <> "" And DateAndTime.Weekday(Ngay_thi_date) - 1 = Thu Then
+                            ' The exam date is shown only when its weekday (Monday 0) equals Thu.
+                            If Ngay_thi_text <> "" And DateAndTime.Weekday(Ngay_thi_date, FirstDayOfWeek.Monday) - 1 = Thu Then
                                 Ngay_thi_text = Ngay_thi_text
                             Else
                                 Ngay_thi_text = String.Empty
@@ -402,7 +401,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                         Next
                         Dim Tiet_sang_chieu As Integer = IIf(Tiet > 3, 2, 1)
                         If dt.Columns.Contains("T" & Thu & "_" & Tiet_sang_chieu) Then
-                            If Ngay_thi_text <> "" And DateAndTime.Weekday(Ngay_thi_date) - 1 = Thu Then
+                            If Ngay_thi_text <> "" And DateAndTime.Weekday(Ngay_thi_date, FirstDayOfWeek.Monday) - 1 = Thu Then
                                 Ngay_thi_text = Ngay_thi_text
                             Else
                                 Ngay_thi_text = String.Empty

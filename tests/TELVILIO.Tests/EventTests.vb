@@ -178,6 +178,8 @@ Public Class EventTests
     <Fact>
     Public Sub E11_ThoiKhoaBieuLop_PutsPeriodsUpTo3InTheMorningCell_AndGroupSessionsInTheirGroupRow()
         Timetable()
+        ' Exams on a Tuesday (Thu 1) for Giai tich and on a Wednesday for Vat ly-2.
+        Exec("INSERT INTO PLAN_LopTinChi_KeHoachThi(ID_kh, ID_lop_tc, Ngay_thi) VALUES (1, 1, '2024-09-10'), (1, 3, '2024-09-11')")
         Dim dt = New PLAN_SukiensTinChi_TC_BLL("2024-2025", 1).ThoiKhoaBieuLop("1", 1)
         Assert.Equal({"1", "2"}, dt.AsEnumerable.Select(Function(x) x("Nhom_chuyen_nganh").ToString))
         Assert.Contains("Vat ly", dt.Rows(0)("T1_1").ToString)
@@ -185,6 +187,8 @@ Public Class EventTests
         Assert.DoesNotContain("Vat ly", dt.Rows(1)("T1_1").ToString)
         Assert.Contains("Giai tich", dt.Rows(1)("T1_1").ToString)
         Assert.Contains("(Tuần 1-2)", dt.Rows(1)("T1_2").ToString)
+        Assert.Contains("Thi 10/09/2024", dt.Rows(1)("T1_1").ToString)
+        Assert.DoesNotContain("Thi ", dt.Rows(1)("T1_2").ToString)
     End Sub
 
     <Fact>
