@@ -69,12 +69,13 @@ Namespace Objects
         ''' </summary>
         Public Function Hoc_lai(ByVal So_lan_thi_lai As Double) As Boolean
             Dim So_lan As Integer = 0
+            Dim Cam_thi As Boolean = False
             For i As Integer = 0 To dsDiemThi.Count - 1
                 If dsDiemThi(i).Diem_chu.Trim <> "" AndAlso Not Truot(dsDiemThi(i).Diem_chu) Then Return False
-                If dsDiemThi(i).Ghi_chu.Trim.ToUpper = "K" Then Return True
+                If dsDiemThi(i).Ghi_chu.Trim.ToUpper = "K" Then Cam_thi = True
                 If dsDiemThi(i).Diem_chu.Trim <> "" Then So_lan += 1
             Next
-            Return So_lan > 0 AndAlso So_lan >= So_lan_thi_lai
+            Return Cam_thi OrElse (So_lan > 0 AndAlso So_lan >= So_lan_thi_lai)
         End Function
         ''' <summary>Certificate subjects: So_lan_thi_lai scored sittings, all below 5.</summary>
         Public Function Hoc_lai_monchungchi(ByVal So_lan_thi_lai As Double) As Boolean
