@@ -148,7 +148,7 @@ Public Class PLAN_KeHoachMonChuyenNganh_BLL
             obj.Con_lai = obj.Ly_thuyet_con_lai + obj.Thuc_hanh_con_lai
             itemKeHoachChiTiet.SetNoiDung()
         End If
-
+        Return True
     End Function
 
     ''' <summary>
