@@ -19,15 +19,10 @@ Public Class PLAN_LopTinChi_TC_DAL
     ''' Thuc_hanh_text is the practice periods over all periods, e.g. "15/45".
     ''' </summary>
     Public Function SelectByLopHanhChinh(ID_lop As Integer, Ky_dang_ky As Integer) As DataTable
-        Dim dt As DataTable = TELVILIOConnect.Connect.SelectTable("SELECT " & SQL_COLUMNS & ", " & SQL_TEN_LOP_TC & ", mtc.ID_mon, mh.Ky_hieu, mh.Ten_mon, mtc.So_tin_chi, " &
+        Return TELVILIOConnect.Connect.SelectTable("SELECT " & SQL_COLUMNS & ", " & SQL_TEN_LOP_TC & ", mtc.ID_mon, mh.Ky_hieu, mh.Ten_mon, mtc.So_tin_chi, " &
             "ISNULL(mtc.Ly_thuyet, 0) AS Ly_thuyet, ISNULL(mtc.Thuc_hanh, 0) AS Thuc_hanh, " &
             "CONVERT(NVARCHAR(10), ISNULL(mtc.Thuc_hanh, 0)) + '/' + CONVERT(NVARCHAR(10), ISNULL(mtc.Ly_thuyet, 0) + ISNULL(mtc.Thuc_hanh, 0)) AS Thuc_hanh_text " &
             "FROM PLAN_LopTinChi_TC ltc " & SQL_LOP_HANH_CHINH & " ORDER BY mh.Ten_mon, ltc.ID_lop_tc", LopHanhChinhParams(ID_lop, Ky_dang_ky))
-        ' Computed columns load read-only; the caller writes Thuc_hanh and Thuc_hanh_text.
-        For Each dc As DataColumn In dt.Columns
-            dc.ReadOnly = False
-        Next
-        Return dt
     End Function
 
     Public Function SelectKeHoachThiByLopHanhChinh(ID_lop As Integer, Ky_dang_ky As Integer) As DataTable

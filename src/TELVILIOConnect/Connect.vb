@@ -52,10 +52,9 @@ Namespace Global.TELVILIOConnect
             End If
             Dim dt As New DataTable
             Using cn As DbConnection = OpenConnection()
-                Using cmd As DbCommand = CreateCommand(cn, sql, Type, Params)
-                    Using rd As DbDataReader = cmd.ExecuteReader()
-                        dt.Load(rd)
-                    End Using
+                Using cmd As DbCommand = CreateCommand(cn, sql, Type, Params), da As DbDataAdapter = Factory.CreateDataAdapter()
+                    da.SelectCommand = cmd
+                    da.Fill(dt)
                 End Using
             End Using
             CacheConnect.SetTable(Key, dt, Expiry)
