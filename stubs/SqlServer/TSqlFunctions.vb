@@ -22,7 +22,7 @@ Friend Module TSqlFunctions
         cn.CreateFunction(Of Object, Object, Object)("tsql_charindex", Function(f, s) CharIndex(f, s, 1L), True)
         cn.CreateFunction(Of Object, Object, Object, Object)("tsql_charindex", AddressOf CharIndex, True)
         Using cmd As SqliteCommand = cn.CreateCommand()
-            cmd.CommandText = "PRAGMA synchronous = OFF"
+            cmd.CommandText = "PRAGMA synchronous = OFF; PRAGMA journal_mode = MEMORY"
             cmd.ExecuteNonQuery()
         End Using
     End Sub

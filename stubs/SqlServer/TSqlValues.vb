@@ -19,7 +19,9 @@ Friend Module TSqlValues
         If IsNull(v) Then Return DBNull.Value
         Select Case Type.GetTypeCode(v.GetType())
             Case TypeCode.Boolean : Return If(CBool(v), 1L, 0L)
-            Case TypeCode.DateTime : Return DirectCast(v, Date).ToString(DateFormat, Inv)
+            Case TypeCode.DateTime ' as SqlClient sends a Date: a datetime, which starts in 1753
+                If CDate(v) < New Date(1753, 1, 1) Then Throw New StandInException("SqlDateTime overflow. Must be between 1/1/1753 12:00:00 AM and 12/31/9999 11:59:59 PM.")
+                Return DirectCast(v, Date).ToString(DateFormat, Inv)
             Case TypeCode.Byte, TypeCode.SByte, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32, TypeCode.UInt32, TypeCode.Int64, TypeCode.UInt64
                 Return Convert.ToInt64(v)
             Case TypeCode.Single, TypeCode.Double, TypeCode.Decimal : Return Convert.ToDouble(v)
