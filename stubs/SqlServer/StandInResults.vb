@@ -4,8 +4,8 @@ Imports Microsoft.Data.Sqlite
 
 Friend Module StandInResults
     ''' <summary>Column types from the declared T-SQL type (BIT → Boolean, INT → Int32, DATETIME → DateTime, …), else from the values.
-    ''' Unnamed columns are Column1, Column2, …; a repeated name gets a number, as a DataAdapter names them.</summary>
-    Public Function Load(ByVal rd As SqliteDataReader) As DataTable
+    ''' hints give the declared types of expressions. Unnamed columns are Column1, Column2, …; a repeated name gets a number, as a DataAdapter names them.</summary>
+    Public Function Load(ByVal rd As SqliteDataReader, ByVal hints() As String) As DataTable
         Dim n As Integer = rd.FieldCount
         Dim decl(n - 1) As String
         For c As Integer = 0 To n - 1
@@ -24,7 +24,16 @@ Friend Module StandInResults
         Dim dt As New DataTable
         Dim unnamed As Integer = 0
         For c As Integer = 0 To n - 1
-            Dim tp As Type = If(TSqlValues.DeclaredType(decl(c)), TSqlValues.ValueType(rows, c))
+            Dim tp As Type = TSqlValues.DeclaredType(decl(c))
+            If tp Is Nothing AndAlso hints IsNot Nothing Then ' the items before a * give the first columns, those after it the last
+                Dim first As Integer = Array.IndexOf(hints, "*"), back As Integer = n - 1 - c
+                If first < 0 OrElse c < first Then
+                    If c < hints.Length Then tp = TSqlValues.DeclaredType(If(hints(c), ""))
+                ElseIf back < hints.Length - 1 - Array.LastIndexOf(hints, "*") Then
+                    tp = TSqlValues.DeclaredType(If(hints(hints.Length - 1 - back), ""))
+                End If
+            End If
+            If tp Is Nothing Then tp = TSqlValues.ValueType(rows, c)
             Dim name As String = rd.GetName(c)
             If Regex.IsMatch(name, "^[\d.]+$|[()'@+*/%=<>|]|\s-\s") OrElse name = "" Then unnamed += 1 : name = "Column" & unnamed
             Dim nm As String = name, k As Integer = 0

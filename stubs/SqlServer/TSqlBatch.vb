@@ -7,6 +7,7 @@ Friend Class TSqlBatch
     Private ReadOnly Tl As TSqlTranslator
     Public ReadOnly Vars As New Dictionary(Of String, Object)
     Private ReadOnly Types As New Dictionary(Of String, String)
+    Private ReadOnly ParamNames As New List(Of String)
     Public ReadOnly Results As List(Of DataTable)
     ''' <summary>Rows changed by INSERT/UPDATE/DELETE while NOCOUNT is off; -1 when none was counted.</summary>
     Public Affected As Integer = -1
@@ -299,7 +300,7 @@ Friend Class TSqlBatch
         Using cmd As SqliteCommand = Command(sql, s)
             Using rd As SqliteDataReader = Wrap(Function() cmd.ExecuteReader(), sql)
                 If rd.FieldCount > 0 Then
-                    Dim dt As DataTable = StandInResults.Load(rd)
+                    Dim dt As DataTable = StandInResults.Load(rd, Hints(s))
                     Results.Add(dt)
                     Vars("@__rowcount") = CLng(dt.Rows.Count)
                 ElseIf kind <> "" AndAlso kind <> "SELECT" Then
@@ -309,6 +310,41 @@ Friend Class TSqlBatch
             End Using
         End Using
     End Sub
+
+    ''' <summary>The T-SQL type of each item of the SELECT list that CAST, CONVERT or a declared variable gives one
+    ''' (also inside ISNULL/COALESCE), as SQLite declares no type for them; "*" for an item with a *.</summary>
+    Private Function Hints(ByVal s As List(Of Token)) As String()
+        Dim j As Integer = TSqlTranslator.IndexAt0(s, "SELECT", 0) + 1
+        If j = 0 Then Return Nothing
+        If s(j).IsWord("DISTINCT", "ALL") Then j += 1
+        If s(j).IsWord("TOP") Then j = If(s(j + 1).IsOp("("), TSqlTranslator.Close(s, j + 1) + 1, j + 2)
+        Dim e As Integer = s.Count
+        For Each w As String In {"FROM", "INTO", "WHERE", "GROUP", "ORDER", "UNION"}
+            Dim x As Integer = TSqlTranslator.IndexAt0(s, w, j)
+            If x >= 0 AndAlso x < e Then e = x
+        Next
+        Dim items As List(Of List(Of Token)) = TSqlTranslator.Split(s.GetRange(j, e - j))
+        Dim r(items.Count - 1) As String
+        For n As Integer = 0 To items.Count - 1
+            Dim it As List(Of Token) = items(n)
+            If TSqlTranslator.IndexAt0(it, "*", 0) >= 0 Then r(n) = "*" : Continue For
+            Dim k As Integer = 0
+            While k + 2 < it.Count AndAlso it(k).IsWord("ISNULL", "COALESCE") AndAlso it(k + 1).IsOp("(")
+                k += 2
+            End While
+            Dim tp As String = Nothing
+            If it(k).Kind = "v"c Then
+                Types.TryGetValue(it(k).Text, tp)
+            ElseIf k + 2 < it.Count AndAlso it(k + 1).IsOp("(") AndAlso it(k).IsWord("CONVERT", "TRY_CONVERT") Then
+                tp = it(k + 2).Text
+            ElseIf k + 2 < it.Count AndAlso it(k + 1).IsOp("(") AndAlso it(k).IsWord("CAST", "TRY_CAST") Then
+                Dim c As Integer = TSqlTranslator.Close(it, k + 1)
+                tp = it(it.FindLastIndex(c, c - k, Function(x) x.IsWord("AS")) + 1).Text
+            End If
+            If tp IsNot Nothing Then r(n) = tp.Split("("c)(0).Trim()
+        Next
+        Return r
+    End Function
 
     Private Function ObjectSource(ByVal name As String, ByVal kind As String) As String
         Try
@@ -369,8 +405,6 @@ Friend Class TSqlBatch
         Next
         If retVar IsNot Nothing Then Assign(retVar, child.ReturnValue)
     End Sub
-
-    Public ReadOnly ParamNames As New List(Of String)
 
     ''' <summary>Runs a stored procedure: args by name (with @) or, with no name, by position; the defaults for the rest.</summary>
     Public Function CallProc(ByVal name As String, ByVal args As List(Of KeyValuePair(Of String, Object))) As TSqlBatch
