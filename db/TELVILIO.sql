@@ -530,6 +530,34 @@ CREATE TABLE E_DangKyDayBu (
     Ngay_duyet DATETIME NULL
 )
 GO
+CREATE TABLE PLAN_PhongHoc_DaoTao (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dt INT NOT NULL,
+    ID_phong INT NOT NULL
+)
+GO
+CREATE TABLE PLAN_KhoaHoc_CaHoc (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_dt INT NOT NULL,
+    Ca_hoc INT NOT NULL
+)
+GO
+CREATE FUNCTION dbo.SplitString (@String NVARCHAR(MAX), @Separator NVARCHAR(10))
+RETURNS @Result TABLE (ID_ INT)
+AS
+BEGIN
+    DECLARE @Pos INT
+    SET @String = @String + @Separator
+    WHILE CHARINDEX(@Separator, @String) > 0
+    BEGIN
+        SET @Pos = CHARINDEX(@Separator, @String)
+        IF LTRIM(RTRIM(LEFT(@String, @Pos - 1))) <> ''
+            INSERT INTO @Result (ID_) VALUES (CAST(LTRIM(RTRIM(LEFT(@String, @Pos - 1))) AS INT))
+        SET @String = SUBSTRING(@String, @Pos + LEN(@Separator), LEN(@String))
+    END
+    RETURN
+END
+GO
 -- The placed sessions of the timetable reports, with their day, periods, dates and room as text.
 CREATE VIEW PLAN_ThoiKhoaBieu_View AS
 SELECT sk.ID, sk.ID_lop_tc, ltc.ID_lop_lt, ltc.STT_lop, mh.Ten_mon + N'-' + CONVERT(NVARCHAR(10), ltc.STT_lop) AS Ten_lop_tc,

@@ -5,13 +5,36 @@ Namespace Bussines
     Partial Public Class ThoiKhoaBieu_SYVEREL
 
 #Region "Tiết học"
+        ''' <summary>
+        ''' Placed sessions per weekday (Thu, So_luong), with a row for every weekday.
+        ''' </summary>
+        Private Function LoadSoLuongTheoThu() As DataTable
+            Dim dt As New DataTable
+            dt.Columns.Add("Thu", GetType(Integer))
+            dt.Columns.Add("So_luong", GetType(Integer))
+            For thu = Thu_bat_dau To Thu_ket_thuc
+                dt.Rows.Add(thu, mlistSuKien.Where(Function(x) x.isXep And x.Thu = thu).Count())
+            Next
+            Return dt
+        End Function
 #End Region
 
 #Region "Khóa học, Chuong_trinh, Chuyen_nganh"
+        ''' <summary>
+        ''' The study shift of each programme (ID_dt, Ca_hoc: 0 morning, 1 afternoon, 2 evening).
+        ''' </summary>
+        Private Function LoadKhoaHoc_CaHoc() As DataTable
+            Return TELVILIOConnect.Connect.SelectTable("SELECT ID_dt, Ca_hoc FROM PLAN_KhoaHoc_CaHoc")
+        End Function
 #End Region
 
 #Region "Phòng học"
-
+        ''' <summary>
+        ''' The rooms registered for each programme (ID_dt, ID_phong).
+        ''' </summary>
+        Private Function LoadPhongHoc_DaoTao() As DataTable
+            Return TELVILIOConnect.Connect.SelectTable("SELECT ID_dt, ID_phong FROM PLAN_PhongHoc_DaoTao ORDER BY ID_dt, ID_phong")
+        End Function
 #End Region
 
 #Region "Lịch thi"
@@ -76,7 +99,8 @@ Namespace Bussines
                     If sk.isXep = False Then
                         countNotAuto += 1
 
-                        If (Not isSchueded(sk, listSuKien.Count, listSuKien.Where(Function(x) x.isXep = True).ToList())) Then
+                        Dim listSuKienCuaLop = mlistSuKien.Where(Function(x) x.ID_lop = sk.ID_lop).ToList()
+                        If (Not isSchueded(sk, listSuKienCuaLop.Count, listSuKienCuaLop.Where(Function(x) x.isXep = True).ToList())) Then
                             count_KhongXepDuoc += 1
                         End If
 
@@ -295,15 +319,18 @@ Namespace Bussines
                     Dim min = Thu_bat_dau
                     Dim max = Thu_ket_thuc
 
+                    ' min and max are the placed days around thu: before the first placed day
+                    ' they are the first weekday and that day, after the last one that day and
+                    ' the last weekday.
                     For i = 0 To listTam.Count - 1
-                        If (i = 0) Then
+                        If (i = 0 AndAlso thu < listTam(i)) Then
                             max = listTam(i)
                             Exit For
-                        ElseIf (i = listTam.Count - 1) Then
+                        ElseIf (i = listTam.Count - 1 AndAlso thu > listTam(i)) Then
                             min = listTam(i)
                             Exit For
                         Else
-                            If (listTam(i) >= thu AndAlso i < listTam.Count - 2 AndAlso listTam(i + 1) > thu) Then
+                            If (listTam(i) <= thu AndAlso i < listTam.Count - 1 AndAlso listTam(i + 1) > thu) Then
                                 min = listTam(i)
                                 max = listTam(i + 1)
                             End If
@@ -609,9 +636,8 @@ Namespace Bussines
 
 #Region "Check giáo viên"
         Public Function isGiaoVienOK(sk As Su_kienModel, ID_cb As String, thu As Integer, tiet As Integer) As Boolean
-            ' ID_cb is compared as a number; 0 or below means no lecturer, and the slot passes. A
-            ' non-numeric ID makes this comparison throw.
-            If ID_cb <= 0 Then
+            ' ID_cb is compared as a number; 0 or below, or no lecturer at all, lets the slot pass.
+            If Val(ID_cb) <= 0 Then
                 Return True
             End If
             ' Placed sessions are matched on ID_cb_truong_bo_mon against this ID_cb.

@@ -483,15 +483,23 @@ Namespace Bussines
         End Sub
 #End Region
 #Region "Khoi tao phan cung"
+        ''' <summary>
+        ''' Loads what the automatic placement reads: the load per weekday, the programmes' study
+        ''' shifts, and through the two below the exams, the programmes' rooms and the room loans.
+        ''' </summary>
         Sub KhoiTaoLich()
-
+            mdtCheckSoluong = LoadSoLuongTheoThu()
+            mdtCheckKhoaHoc_CaHoc = LoadKhoaHoc_CaHoc()
+            KhoiTaoLichGiaoVien()
+            KhoiTaoLichPhongHoc()
         End Sub
         Sub KhoiTaoLichGiaoVien()
-
+            If IsNothing(mdtLichThi) Then mdtLichThi = mSuKienTinChiSYVEREL.GetLichThi()
         End Sub
 
         Sub KhoiTaoLichPhongHoc()
-
+            mdtCheckPhongHoc_DaoTao = LoadPhongHoc_DaoTao()
+            If IsNothing(mdtLichMuonPhong) Then mdtLichMuonPhong = mSuKienTinChiSYVEREL.GetLichMuonPhong()
         End Sub
 #End Region
 

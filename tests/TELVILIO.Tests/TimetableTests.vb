@@ -216,4 +216,131 @@ Public Class TimetableTests
         dt = tkb.HienThi_DanhSach_DangKy_DayBu(2, 1, "2024-2025")
         Assert.Equal(New Object() {"Không duyệt", "Trùng lịch"}, New Object() {dt.Rows(0)("Trang_thai"), dt.Rows(0)("Ly_do_khong_duyet")})
     End Sub
+    <Fact>
+    Public Sub T2_Auto_PlacesWhatItCan_WithoutClashes()
+        Seed()
+        ' Class 1 now meets Monday and Wednesday; class 4 (Vat ly group 2, lecturer 2, programme 2)
+        ' has two sessions a week, none placed. Class 2's six-period session fits no band; class
+        ' 3's new session has no lecturer. Programme 2 studies mornings and has room B202.
+        Exec("UPDATE PLAN_SuKienTinChi_TC SET Thu = 2 WHERE ID = 5")
+        Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, STT_lop, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam, So_tiet_tuan, ID_dts, ID_lops) VALUES (3, 2, 2, 1, 4, 2025, 2025, 10, '2', '2')")
+        Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, So_tiet, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam) VALUES " &
+             "(2, 6, 2, 1, 4, 2025, 2025), (3, 5, NULL, 1, 4, 2025, 2025), (4, 5, 2, 1, 4, 2025, 2025), (4, 5, 2, 1, 4, 2025, 2025)")
+        Exec("INSERT INTO PLAN_KhoaHoc_CaHoc(ID_dt, Ca_hoc) VALUES (2, 0)")
+        Exec("INSERT INTO PLAN_PhongHoc_DaoTao(ID_dt, ID_phong) VALUES (2, 2)")
+        Dim tkb As New ThoiKhoaBieu_SYVEREL(1, 1, 4)
+        Assert.Equal(1, tkb.Auto())
+        Dim list As List(Of Su_kienModel) = tkb.listSuKien
+        Assert.Equal({6}, list.Where(Function(x) Not x.isXep).Select(Function(x) x.ID))
+        For Each a As Su_kienModel In list.Where(Function(x) x.isXep)
+            ' One band: morning 0-4 or afternoon 5-9.
+            Assert.Equal(a.Tiet <= 4, a.Tiet + a.So_tiet - 1 <= 4)
+            For Each b As Su_kienModel In list.Where(Function(x) x.isXep AndAlso x.ID > a.ID AndAlso x.Thu = a.Thu AndAlso x.Tiet <= a.Tiet + a.So_tiet - 1 AndAlso a.Tiet <= x.Tiet + x.So_tiet - 1)
+                Assert.NotEqual(a.ID_phong, b.ID_phong)
+                Assert.True(a.ID_cb = "" OrElse a.ID_cb <> b.ID_cb)
+                Assert.Empty(a.ID_dts.Intersect(b.ID_dts))
+            Next
+        Next
+        ' Three a week placed on days 0 and 2: the third two days on. Programme 2 in B202, mornings.
+        Assert.Equal({4, 0, 1}, {SuKien(tkb, 4).Thu, SuKien(tkb, 4).Tiet, SuKien(tkb, 4).ID_phong})
+        Assert.Equal({4, 0, 2}, {SuKien(tkb, 7).Thu, SuKien(tkb, 7).Tiet, SuKien(tkb, 7).ID_phong})
+        Assert.Equal({0, 2, 0, 2}, {SuKien(tkb, 8).Tiet, SuKien(tkb, 8).ID_phong, SuKien(tkb, 9).Tiet, SuKien(tkb, 9).ID_phong})
+        Assert.Equal(tkb.AddThu(SuKien(tkb, 8).Thu, 4), SuKien(tkb, 9).Thu)
+    End Sub
+
+    Private Shared Function DaXep(ParamArray Thus() As Integer) As List(Of Su_kienModel)
+        Return Thus.Select(Function(t) New Su_kienModel With {.Thu = t, .isXep = True}).ToList()
+    End Function
+
+    <Fact>
+    Public Sub T2_Spacing_TheNextSessionKeepsTheGapFromItsNeighbours()
+        Dim tkb As New ThoiKhoaBieu_SYVEREL()
+        ' Gap = 7 days / sessions a week, rounded: 2 sessions -> 4, 3 -> 2.
+        Assert.Equal(5, tkb.GetThuDanCach(2, DaXep(1)))
+        Assert.Equal(4, tkb.GetThuDanCach(3, DaXep(0, 2)))
+        Assert.Equal(2, tkb.GetThuDanCach(3, DaXep(4, 0)))
+        Assert.Equal(-1, tkb.GetThuDanCach(3, DaXep(0, 1)))
+        ' Past the last weekday: one over stays on it, more wraps to the week's start.
+        Assert.Equal({6, 1}, {tkb.AddThu(3, 4), tkb.AddThu(6, 2)})
+    End Sub
+
+    <Fact>
+    Public Sub T3_TaoSuKien_CreatesTheMissingSessions()
+        Seed()
+        Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, STT_lop, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam, So_tiet_tuan, ID_dts, ID_lops) VALUES (3, 2, 2, 1, 4, 2025, 2025, 10, '2', '2')")
+        Dim tkb As New ThoiKhoaBieu_SYVEREL(1, 2)
+        tkb.TaoSuKien()
+        Dim dt As DataTable = Query("SELECT ID, Thu, Tiet, So_tiet, ID_cb, Tu_tuan, Den_tuan, Da_xep_lich FROM PLAN_SuKienTinChi_TC WHERE ID > 5")
+        Assert.Equal(2, dt.Rows.Count)
+        For Each r As DataRow In dt.Rows
+            Assert.Equal(New Object() {4, -1, -1, 5, 2, 1, 4, False}, {CInt(tkb.listSuKien.First(Function(x) x.ID = r("ID")).ID_lop_tc), r("Thu"), r("Tiet"), r("So_tiet"), r("ID_cb"), r("Tu_tuan"), r("Den_tuan"), r("Da_xep_lich")})
+        Next
+        Assert.Equal(7, tkb.listSuKien.Count)
+    End Sub
+
+    <Fact>
+    Public Sub T4_SaveChanges_StoresThePlacements()
+        Seed()
+        Dim tkb As ThoiKhoaBieu_SYVEREL = Workspace()
+        tkb.Book(SuKien(tkb, 4), New Buoi_hoc(4, 5, 2))
+        Dim skMoi As New Su_kienModel With {.ID_lop_tc = 2, .Thu = 3, .Tiet = 5, .So_tiet = 5, .ID_phong = 1, .ID_cb = "2", .isXep = True, .Tu_tuan = 1, .Den_tuan = 4}
+        tkb.bllSuKienTinChi.AddSuKien(skMoi)
+        tkb.SaveChanges("2024-2025")
+        tkb.SaveChanges("2024-2025")
+        Dim r As DataRow = Query("SELECT Thu, Tiet, ID_phong, Da_xep_lich, Nam_hoc FROM PLAN_SuKienTinChi_TC WHERE ID = 4").Rows(0)
+        Assert.Equal(New Object() {4, 5, 2, True, "2024-2025"}, r.ItemArray)
+        Assert.Equal(6, skMoi.ID)
+        r = Assert.Single(Query("SELECT ID_lop_tc, Thu, Tiet, ID_phong, ID_cb FROM PLAN_SuKienTinChi_TC WHERE ID > 5").Rows)
+        Assert.Equal(New Object() {2, 3, 5, 1, 2}, r.ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub T5_ChuanHoaSuKien_JoinsFollowingWeekRanges()
+        Seed()
+        Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, Thu, Tiet, So_tiet, ID_phong, ID_cb, Da_xep_lich, Tu_tuan, Den_tuan) VALUES " &
+             "(2, 1, 0, 5, 2, 2, 1, 5, 6), (2, 1, 0, 5, 2, 2, 1, 7, 8), (2, 1, 0, 5, 1, 2, 1, 9, 10)")
+        Dim tkb As New ThoiKhoaBieu_SYVEREL(1, 1, 12)
+        tkb.ChuanHoaSuKienAll("2024-2025")
+        Dim dt As DataTable = Query("SELECT ID, Tu_tuan, Den_tuan FROM PLAN_SuKienTinChi_TC WHERE ID_lop_tc = 2 ORDER BY Tu_tuan")
+        Assert.Equal({"2:1-8", "8:9-10"}, dt.Rows.Cast(Of DataRow).Select(Function(x) x("ID") & ":" & x("Tu_tuan") & "-" & x("Den_tuan")))
+        Assert.Equal(4, Query("SELECT ID FROM PLAN_SuKienTinChi_TC WHERE ID_lop_tc <> 2").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub T6_ChuanHoaMonTinChi_MovesAClassToTheRightCourseRecord()
+        Seed()
+        ' Programme 1 gives Giai tich 4 credits (the record says 3), programme 2 Vat ly 3 (record: 2).
+        Exec("INSERT INTO PLAN_ChuongTrinhDaoTaoChiTiet(ID_dt, ID_mon, So_hoc_trinh) VALUES (1, 1, 4), (2, 3, 3)")
+        Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, STT_lop, Tu_tuan, Den_tuan, ID_dts, ID_lops) VALUES (1, 2, 1, 4, '1', '1')")
+        Exec("UPDATE PLAN_MonTinChi_TC SET ID_co_so_dao_tao = 2 WHERE ID_mon_tc = 3")
+        Dim tkb As New ThoiKhoaBieu_SYVEREL(1, 1, 4)
+        Dim sql As String = "SELECT ltc.ID_mon_tc, So_tin_chi, ID_co_so_dao_tao FROM PLAN_LopTinChi_TC ltc JOIN PLAN_MonTinChi_TC mtc ON mtc.ID_mon_tc = ltc.ID_mon_tc WHERE ID_lop_tc = "
+        tkb.ChuanHoaMonTinChi(3)
+        Assert.Equal(New Object() {4, 3.0, 2}, Query(sql & "3").Rows(0).ItemArray)
+
+        ' The whole term: record 5 (4 credits) is made once and takes both Giai tich classes.
+        tkb.ChuanHoaMonTinChi()
+        Assert.Equal({5, 2, 4, 5}, Query("SELECT ID_mon_tc FROM PLAN_LopTinChi_TC ORDER BY ID_lop_tc").Rows.Cast(Of DataRow).Select(Function(x) CInt(x(0))))
+        Assert.Equal(New Object() {1, 1, 4.0}, Query("SELECT Ky_dang_ky, ID_mon, So_tin_chi FROM PLAN_MonTinChi_TC WHERE ID_mon_tc = 5").Rows(0).ItemArray)
+
+        ' Class 2's student class K1 studies on campus 1; the record of campus 0 is copied for it.
+        tkb.ChuanHoaMonTinChi_New(2)
+        Assert.Equal(New Object() {6, 3.0, 1}, Query(sql & "2").Rows(0).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub T7_CapNhatPhamViDangKy_InsertsThenUpdatesTheScope()
+        Seed()
+        Dim tkb As New ThoiKhoaBieu_SYVEREL(1)
+        tkb.CapNhatPhamViDangKy(1, Nothing)
+        Dim sql As String = "SELECT ID_mon_tc, ID_he, ID_khoa, Khoa_hoc, ID_nganh, ID_chuyen_nganh FROM PLAN_PhamViDangKy_TC"
+        Assert.Equal(New Object() {1, 1, 1, 2024, 0, 0}, Assert.Single(Query(sql).Rows).ItemArray)
+        Dim dtLop As New DataTable
+        For Each c As String In {"ID_he", "ID_khoa", "Khoa_hoc", "ID_chuyen_nganh", "ID_lop"}
+            dtLop.Columns.Add(c, GetType(Integer))
+        Next
+        dtLop.Rows.Add(2, 1, 2023, 5, 1)
+        tkb.CapNhatPhamViDangKy(1, dtLop)
+        Assert.Equal(New Object() {1, 2, 1, 2023, 0, 5}, Assert.Single(Query(sql).Rows).ItemArray)
+    End Sub
 End Class
