@@ -324,9 +324,9 @@ Namespace Bussines
         End Sub
 
         ''' <summary>
-        ''' This is the only constructor that loads room bookings and the restriction settings. In
-        ''' every other constructor the three ChoPhep flags stay False and dtRangBuocPhongHocMonHoc
-        ''' stays Nothing.
+        ''' This is the only constructor that loads the restriction settings (the others load room
+        ''' bookings only through KhoiTaoLich). In every other constructor the three ChoPhep flags
+        ''' stay False and dtRangBuocPhongHocMonHoc stays Nothing.
         ''' </summary>
         Sub New(ByVal Ky_dang_ky As Integer, ByVal Tu_nam As Integer, ByVal Den_nam As Integer, _
                 ByVal Tu_tuan As Integer, ByVal Den_tuan As Integer, _
