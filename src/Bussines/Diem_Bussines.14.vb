@@ -394,7 +394,7 @@ tt2:
                             If dsDiemThi.Ghi_chu = "VC" Or dsDiemThi.Ghi_chu = "B" Then
                                 TongKetLan = dsDiemThi.Diem_thi
                             ElseIf dsDiemThi.Ghi_chu = "K" Or dsDiemThi.Ghi_chu = "X" Then
-                                If Diem_chu <> "K" Or Diem_chu <> "K" Then
+                                If Diem_chu <> "K" And Diem_chu <> "X" Then
                                     If Mon_chung_chi Then 'diem chung chi
                                         TongKetLan = Round(Tinh_TBCHP(TELVILIODiem, Lan_thi, Hoc_ky_thi, Nam_hoc_Thi, dsThanhPhanDiem, Ky_phu), Lam_tron_TBCMH_Chung_chi)
                                     Else

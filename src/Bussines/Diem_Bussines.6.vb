@@ -136,7 +136,7 @@ Partial Public Class Diem_Bussines
                 Dim DiemSV As TELVILIODiem = arrDiem(idx)
                 ' With Hoi_phach True, exam and paper numbers stay empty strings.
                 If Hoi_phach = False Then
-                    HienThi_SoBaoDanh_SoPhach(DiemSV.ID_sv, DiemSV.ID_mon, 2, Hoc_ky, Nam_hoc, So_bao_danh, So_phach)
+                    HienThi_SoBaoDanh_SoPhach(DiemSV.ID_sv, DiemSV.ID_mon, Lan_thi, Hoc_ky, Nam_hoc, So_bao_danh, So_phach)
                 End If
                 mdtHienThi.Rows(i_)("idx_diem") = idx
 
@@ -220,6 +220,7 @@ Partial Public Class Diem_Bussines
                     If DiemSV.dsDiemThi.Diem_thi_lan_Locked(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu) = True Then
                         mdtHienThi.Rows(i_)("Locked") = 1
                     End If
+                    mdtHienThi.Rows(i_)("Diem_so") = DiemSV.dsDiemThi.Diem_so_lan(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu)
                     ' TBCMH is filled only when the attempt has an average of 0 or more. Otherwise
                     ' the cell stays DBNull.
                     If DiemSV.dsDiemThi.TBCMH_lan(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
@@ -232,10 +233,9 @@ Partial Public Class Diem_Bussines
 
                     If dbl_TBCBP >= 0 Then mdtHienThi.Rows(i_)("TBCBP") = dbl_TBCBP
 
-                    mdtHienThi.Rows(i_)("idx_diem_thi") = DiemSV.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, Lan_thi, DiemSV.dsDiemThi.Ky_phu)
+                    mdtHienThi.Rows(i_)("idx_diem_thi") = DiemSV.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, Lan_thi, Ky_phu)
                     mdtHienThi.Rows(i_)("ID_diem") = DiemSV.ID_diem
                     mdtHienThi.Rows(i_)("Diem_chu") = DiemSV.dsDiemThi.Diem_chu_lan(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu)
-                    mdtHienThi.Rows(i_)("Diem_so") = DiemSV.dsDiemThi.Diem_so_lan(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu)
 
                     mdtHienThi.Rows(i_)("Ghi_chu") = DiemSV.dsDiemThi.Ghi_chu_lan(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu)
 
@@ -258,6 +258,8 @@ Partial Public Class Diem_Bussines
             End If
 
         Next
+        ' Rows marked Deleted are dropped first: the totals and STT below write to the rows left.
+        mdtHienThi.AcceptChanges()
         ' Totals go only on the last row. Tong_SV_X carries the row count at this point, and the
         ' other totals stay blank.
         If mdtHienThi.Rows.Count > 0 Then
@@ -330,6 +332,9 @@ Partial Public Class Diem_Bussines
         For i As Integer = 0 To mdtHienThi.Rows.Count - 1
             Dim r As DataRow = dt.NewRow
             idx = Tim_idx(mdtHienThi.Rows(i)("ID_sv"), ID_mon)
+            r("ID_sv") = mdtHienThi.Rows(i)("ID_sv")
+            r("Ho_ten") = mdtHienThi.Rows(i)("Ho_ten")
+            r("Ma_sv") = mdtHienThi.Rows(i)("Ma_sv")
             r("Locked") = 0
             r("idx_diem") = -1
             r("idx_diem_thi") = -1
@@ -381,6 +386,7 @@ Partial Public Class Diem_Bussines
 
                 r("Diem_chu") = ""
             End If
+            dt.Rows.Add(r)
         Next
         Return dt
     End Function
