@@ -746,5 +746,13 @@ GO
 -- ---- grades: mark sheets, component entry, saving exam results (issue 9) ----
 
 -- ---- grades: class summaries, distributions, transcripts (issue 10) ----
+-- A student's summary over the whole programme.
+CREATE TABLE MARK_TongHopDiemToanKhoa (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    ID_sv INT NOT NULL,
+    ID_xep_loai INT NOT NULL DEFAULT 0,
+    TBCHT_TL FLOAT NULL
+)
+GO
 
 -- ---- grades: eligibility, re-exams, graduation, certificates, second majors, improvement exams (issue 11) ----

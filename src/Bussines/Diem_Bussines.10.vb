@@ -269,7 +269,7 @@ Namespace Bussines
                     If CheckExist_Mark_DiemNam(mdt.Rows(i)("ID_sv"), Nam_hoc).Rows.Count = 0 Then
                         If Lan_thi = 1 Then
                             inr = ThemMoi_TongHopDiemNam(mdt.Rows(i)("ID_sv"), Nam_hoc,
-                            mdt.Rows(i)("ID_xep_loai"), 0, dtb_1)
+                            mdt.Rows(i)("ID_xep_loai"), dtb_1, dtb_1)
                         Else
                             inr = ThemMoi_TongHopDiemNam(mdt.Rows(i)("ID_sv"), Nam_hoc,
                                 mdt.Rows(i)("ID_xep_loai"), 0, dtb_1)
@@ -277,7 +277,7 @@ Namespace Bussines
 
                     Else
                         inr = CapNhat_TongHopDiemNam(mdt.Rows(i)("ID_sv"), Nam_hoc,
-                                             mdt.Rows(i)("ID_xep_loai"), 0, dtb_1)
+                                             mdt.Rows(i)("ID_xep_loai"), IIf(Lan_thi = 1, dtb_1, 0), dtb_1)
                     End If
                 End If
                 ' Credit totals are written for every student, while the course counts below stay

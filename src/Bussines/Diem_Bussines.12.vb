@@ -347,9 +347,8 @@ Partial Public Class Diem_Bussines
         Dim dr_So_Tin_chi As DataRow
         dr_So_Tin_chi = dt.NewRow
         For I = 0 To dsMonHoc.Count - 1
-            ' The term test reads Ky_thu on dsMonHoc itself, not on item I, so for one call it
-            ' admits every subject or none; only Khong_tinh_TBCMH is checked per subject.
-            If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I).Khong_tinh_TBCHT = False And dsMonHoc.Ky_thu <= Ky_thu Then
+            ' Only subjects counted in the average and planned up to term Ky_thu of the programme.
+            If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I).Khong_tinh_TBCHT = False And dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I).Ky_thu <= Ky_thu Then
                 ID_mon = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).ID_mon
                 Idx_sv = Tim_idx(ID_sv, ID_mon)
                 If Idx_sv >= 0 Then

@@ -281,7 +281,7 @@ Namespace Bussines
                                         New_row("TBCMH1") = Math.Round(.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False), Lam_tron_TBCMH)
                                         New_row("TBCMH_2Lan") = Math.Round(.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                         New_row("TBCMH_2Lan_DiemChu") = .dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
-                                        New_row("TBCMH4_2Lan") = Math.Round(.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
+                                        New_row("TBCMH4_2Lan") = Math.Round(.dsDiemThi.Diem_so_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                         ' These are the requested semester and year, not those of
                                         ' the first exam entry as in the other modes.
                                         New_row("Hoc_ky") = Hoc_ky

@@ -137,7 +137,7 @@ tt1:
                                 r("TBCMH1") = Round(TELVILIODiem.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False), Lam_tron_TBCMH)
                                 r("TBCMH_2Lan") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                 r("TBCMH_2Lan_DiemChu") = TELVILIODiem.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
-                                r("TBCMH4_2Lan") = TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc)
+                                r("TBCMH4_2Lan") = TELVILIODiem.dsDiemThi.Diem_so_max(Hoc_ky, Nam_hoc)
                                 r("Hoc_ky") = TELVILIODiem.dsDiemThi(0).Hoc_ky_thi
                                 r("Nam_hoc") = TELVILIODiem.dsDiemThi(0).Nam_hoc_thi
                                 If TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) >= 0 Then

@@ -367,6 +367,8 @@ Partial Public Class Diem_Bussines
     End Function
     Public Function ThemMoi_TongHopDiemToanKhoa(ByVal ID_sv As String, ByVal ID_xep_loai As Integer, ByVal TBCHT_TL As Double) As Integer
         Try
+            Dim objDulieu As New Diem_DataAccess
+            ThemMoi_TongHopDiemToanKhoa = objDulieu.ThemMoi_TongHopDiemToanKhoa(ID_sv, ID_xep_loai, TBCHT_TL)
         Catch ex As Exception
             Throw ex
         End Try

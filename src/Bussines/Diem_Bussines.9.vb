@@ -339,12 +339,12 @@ Partial Public Class Diem_Bussines
 
                 If CheckExist_Mark_DiemKy(Ky_phu, dt.Rows(i)("ID_sv"), Hoc_ky, Nam_hoc) = 0 Then 'chua tong hop
                     If Lan_thi = 1 Then
-                        ThemMoi_TongHopDiemKy(Ky_phu, dt.Rows(i)("ID_sv"), Hoc_ky, Nam_hoc, dt.Rows(i)("ID_xep_loai"), 0, TBCHT)
+                        ThemMoi_TongHopDiemKy(Ky_phu, dt.Rows(i)("ID_sv"), Hoc_ky, Nam_hoc, dt.Rows(i)("ID_xep_loai"), TBCHT, TBCHT)
                     Else
                         ThemMoi_TongHopDiemKy(Ky_phu, dt.Rows(i)("ID_sv"), Hoc_ky, Nam_hoc, dt.Rows(i)("ID_xep_loai"), 0, TBCHT)
                     End If
                 Else
-                    CapNhat_TongHopDiemKy(Ky_phu, dt.Rows(i)("ID_sv"), Hoc_ky, Nam_hoc, dt.Rows(i)("ID_xep_loai"), 0, TBCHT)
+                    CapNhat_TongHopDiemKy(Ky_phu, dt.Rows(i)("ID_sv"), Hoc_ky, Nam_hoc, dt.Rows(i)("ID_xep_loai"), IIf(Lan_thi = 1, TBCHT, 0), TBCHT)
                 End If
             End If
 
@@ -453,9 +453,9 @@ Partial Public Class Diem_Bussines
                             TBCHT10 = Math.Round(obj_diem.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH)
                             GC_So = obj_diem.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, False)
                         Else
-                            TBCHT = Math.Round(obj_diem.dsDiemThi.Diem_so_max(0, "") + 0.00001, Lam_tron_TBCMH)
+                            TBCHT = Math.Round(obj_diem.dsDiemThi.Diem_so_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                             GC_Chu = obj_diem.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
-                            TBCHT10 = Math.Round(obj_diem.dsDiemThi.TBCMH_max(0, "") + 0.00001, Lam_tron_TBCMH)
+                            TBCHT10 = Math.Round(obj_diem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                             GC_So = obj_diem.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, False)
                         End If
 

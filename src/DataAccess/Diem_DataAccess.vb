@@ -275,8 +275,9 @@ Namespace DataAccess
             Return Connect.Execute("INSERT INTO MARK_TongHopDiemKy (Ky_phu, ID_sv, Hoc_ky, Nam_hoc, ID_xep_loai, TBCHT_KY1, TBCHT_KY_Max) VALUES (@Ky_phu, @ID_sv, @Hoc_ky, @Nam_hoc, @ID_xep_loai, @TBCHT_KY1, @TBCHT_KY_Max)",
                                    {P("@Ky_phu", Ky_phu), P("@ID_sv", ID_sv), P("@Hoc_ky", Hoc_ky), P("@Nam_hoc", Nam_hoc), P("@ID_xep_loai", ID_xep_loai), P("@TBCHT_KY1", TBCHT_KY1), P("@TBCHT_KY_Max", TBCHT_KY_Max)})
         End Function
+        ''' <summary>A first-sitting average (TBCHT_KY1) of 0 leaves the stored one.</summary>
         Public Function CapNhat_TongHopDiemKy(ByVal Ky_phu As Integer, ByVal ID_sv As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String, ByVal ID_xep_loai As Integer, ByVal TBCHT_KY1 As Double, ByVal TBCHT_KY_Max As Double) As Integer
-            Return Connect.Execute("UPDATE MARK_TongHopDiemKy SET ID_xep_loai = @ID_xep_loai, TBCHT_KY1 = @TBCHT_KY1, TBCHT_KY_Max = @TBCHT_KY_Max WHERE Ky_phu = @Ky_phu AND ID_sv = @ID_sv AND Hoc_ky = @Hoc_ky AND Nam_hoc = @Nam_hoc",
+            Return Connect.Execute("UPDATE MARK_TongHopDiemKy SET ID_xep_loai = @ID_xep_loai, TBCHT_KY1 = CASE WHEN @TBCHT_KY1 = 0 THEN TBCHT_KY1 ELSE @TBCHT_KY1 END, TBCHT_KY_Max = @TBCHT_KY_Max WHERE Ky_phu = @Ky_phu AND ID_sv = @ID_sv AND Hoc_ky = @Hoc_ky AND Nam_hoc = @Nam_hoc",
                                    {P("@Ky_phu", Ky_phu), P("@ID_sv", ID_sv), P("@Hoc_ky", Hoc_ky), P("@Nam_hoc", Nam_hoc), P("@ID_xep_loai", ID_xep_loai), P("@TBCHT_KY1", TBCHT_KY1), P("@TBCHT_KY_Max", TBCHT_KY_Max)})
         End Function
         Public Function CheckExist_Mark_DiemNam(ByVal ID_sv As String, ByVal Nam_hoc As String) As DataTable
@@ -286,63 +287,110 @@ Namespace DataAccess
             Return Connect.Execute("INSERT INTO MARK_TongHopDiemNam (ID_sv, Nam_hoc, ID_xep_loai, TBCHT_KY1, TBCHT_KY_Max) VALUES (@ID_sv, @Nam_hoc, @ID_xep_loai, @TBCHT_KY1, @TBCHT_KY_Max)",
                                    {P("@ID_sv", ID_sv), P("@Nam_hoc", Nam_hoc), P("@ID_xep_loai", ID_xep_loai), P("@TBCHT_KY1", TBCHT_KY1), P("@TBCHT_KY_Max", TBCHT_KY_Max)})
         End Function
+        ''' <summary>A first-sitting average (TBCHT_KY1) of 0 leaves the stored one.</summary>
         Public Function CapNhat_TongHopDiemNam(ByVal ID_sv As String, ByVal Nam_hoc As String, ByVal ID_xep_loai As Integer, ByVal TBCHT_KY1 As Double, ByVal TBCHT_KY_Max As Double) As Integer
-            Return Connect.Execute("UPDATE MARK_TongHopDiemNam SET ID_xep_loai = @ID_xep_loai, TBCHT_KY1 = @TBCHT_KY1, TBCHT_KY_Max = @TBCHT_KY_Max WHERE ID_sv = @ID_sv AND Nam_hoc = @Nam_hoc",
+            Return Connect.Execute("UPDATE MARK_TongHopDiemNam SET ID_xep_loai = @ID_xep_loai, TBCHT_KY1 = CASE WHEN @TBCHT_KY1 = 0 THEN TBCHT_KY1 ELSE @TBCHT_KY1 END, TBCHT_KY_Max = @TBCHT_KY_Max WHERE ID_sv = @ID_sv AND Nam_hoc = @Nam_hoc",
                                    {P("@ID_sv", ID_sv), P("@Nam_hoc", Nam_hoc), P("@ID_xep_loai", ID_xep_loai), P("@TBCHT_KY1", TBCHT_KY1), P("@TBCHT_KY_Max", TBCHT_KY_Max)})
         End Function
         Public Function Mark_TongHopDiemKy_TinhDiem(ByVal ID_sv As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String, ByVal Lan_thi As Integer, ByVal Ky_phu As Boolean) As DataTable
-            Throw New NotImplementedException("G7 (issue 9)")
+            Return Connect.SelectTable("SELECT d.ID_sv, SUM(c.So_hoc_trinh) AS So_tin_chi, SUM(x.Diem_so * c.So_hoc_trinh) / SUM(c.So_hoc_trinh) AS TBCHT, SUM(x.TBCMH * c.So_hoc_trinh) / SUM(c.So_hoc_trinh) AS TBCHT10 " &
+                "FROM (SELECT ID_diem, MAX(Diem_so) AS Diem_so, MAX(TBCMH) AS TBCMH FROM MARK_DiemThi WHERE Hoc_ky = @Hoc_ky AND Nam_hoc = @Nam_hoc AND Ky_phu = @Ky_phu AND Lan_thi <= @Lan_thi AND Diem_so IS NOT NULL GROUP BY ID_diem) x " &
+                "JOIN MARK_Diem d ON d.ID_diem = x.ID_diem JOIN PLAN_ChuongTrinhDaoTaoChiTiet c ON c.ID_dt = d.ID_dt AND c.ID_mon = d.ID_mon AND c.Khong_tinh_TBCHT = 0 WHERE d.ID_sv = @ID_sv GROUP BY d.ID_sv",
+                {P("@ID_sv", ID_sv), P("@Hoc_ky", Hoc_ky), P("@Nam_hoc", Nam_hoc), P("@Lan_thi", Lan_thi), P("@Ky_phu", Ky_phu)})
+        End Function
+        Public Function ThemMoi_TongHopDiemToanKhoa(ByVal ID_sv As String, ByVal ID_xep_loai As Integer, ByVal TBCHT_TL As Double) As Integer
+            Return Connect.Execute("INSERT INTO MARK_TongHopDiemToanKhoa (ID_sv, ID_xep_loai, TBCHT_TL) VALUES (@ID_sv, @ID_xep_loai, @TBCHT_TL)", {P("@ID_sv", ID_sv), P("@ID_xep_loai", ID_xep_loai), P("@TBCHT_TL", TBCHT_TL)})
+        End Function
+#End Region
+
+#Region "Distributions of results and transcripts"
+        ' Saved term summaries of the students of a training system (ID_he) in a year.
+        Private Const KQHT As String = "k.ID_xep_loai, COUNT(*) AS So_sv"
+        Private Function PhanLoai(ByVal Cot As String, ByVal DieuKien As String, ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer) As DataTable
+            Return Connect.SelectTable("SELECT " & Cot & " FROM MARK_TongHopDiemKy k JOIN STU_HoSoSinhVien s ON s.ID_sv = k.ID_sv JOIN STU_Lop l ON l.ID_lop = s.ID_lop LEFT JOIN dmKhoa kh ON kh.ID_khoa = l.ID_khoa " &
+                "WHERE l.ID_he = @ID_he AND k.Nam_hoc = @Nam_hoc" & DieuKien, {P("@ID_he", ID_he), P("@Nam_hoc", Nam_hoc), P("@Hoc_ky", Hoc_ky)})
+        End Function
+        ''' <summary>The classes of the list with their numbers of students (Tong_so).</summary>
+        Private Function PhanLoaiLop(ByVal ID_lops As String) As DataTable
+            Dim Params As New List(Of SqlParameter)
+            Dim ds As String = DanhSach("lop", ID_lops, Params)
+            Return Connect.SelectTable("SELECT l.ID_lop, l.Ten_lop, COUNT(s.ID_sv) AS Tong_so FROM STU_Lop l LEFT JOIN STU_HoSoSinhVien s ON s.ID_lop = l.ID_lop WHERE " &
+                If(ds = "", "1 = 0", "l.ID_lop IN (" & ds & ")") & " GROUP BY l.ID_lop, l.Ten_lop ORDER BY l.Ten_lop", Params.ToArray)
+        End Function
+        ' The credit classes the students of a training system registered in, in a term; with HOC_PHAN their modules and periods.
+        Private Const HOC_PHAN As String = "COUNT(DISTINCT x.ID_mon) AS So_HP, COALESCE(SUM(COALESCE(m.Ly_thuyet, 0) + COALESCE(m.Thuc_hanh, 0) + COALESCE(m.Bai_tap, 0) + COALESCE(m.Bai_tap_lon, 0)), 0) AS TongSo_Tiet " &
+            "FROM (SELECT DISTINCT r.ID_lop_tc, r.ID_mon FROM PLAN_SinhVienDangKy_TC r"
+        Private Function DangKyTinChi(ByVal Cot As String, ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer, ByVal Ky_phu As Boolean) As DataTable
+            Dim sql As String = "SELECT " & Cot & " JOIN STU_HoSoSinhVien s ON s.ID_sv = r.ID_sv JOIN STU_Lop l ON l.ID_lop = s.ID_lop WHERE l.ID_he = @ID_he AND r.Nam_hoc = @Nam_hoc AND r.Hoc_ky = @Hoc_ky AND r.Ky_phu = @Ky_phu"
+            If Cot = HOC_PHAN Then sql &= ") x LEFT JOIN PLAN_LopTinChi_TC t ON t.ID_lop_tc = x.ID_lop_tc LEFT JOIN PLAN_MonTinChi_TC m ON m.ID_mon_tc = t.ID_mon_tc"
+            Return Connect.SelectTable(sql, {P("@ID_he", ID_he), P("@Nam_hoc", Nam_hoc), P("@Hoc_ky", Hoc_ky), P("@Ky_phu", Ky_phu)})
+        End Function
+        ''' <summary>Every sitting of a student's grade records (ID_dv "" and ID_dt 0: all), in the order given.</summary>
+        Private Function ChiTietBangDiem(ByVal ID_dv As String, ByVal ID_sv As String, ByVal ID_dt As Integer, ByVal Thu_tu As String) As DataTable
+            Return Connect.SelectTable("SELECT d.ID_diem, d.ID_mon, m.Ky_hieu, m.Ten_mon, c.So_hoc_trinh, d.Hoc_ky, d.Nam_hoc, t.Lan_thi, t.Hoc_ky AS Hoc_ky_thi, t.Nam_hoc AS Nam_hoc_thi, t.Ky_phu, " &
+                "t.Diem_thi, t.TBCMH, t.Diem_chu, t.Diem_so, t.Ghi_chu FROM MARK_Diem d JOIN dmMonHoc m ON m.ID_mon = d.ID_mon LEFT JOIN PLAN_ChuongTrinhDaoTaoChiTiet c ON c.ID_dt = d.ID_dt AND c.ID_mon = d.ID_mon " &
+                "LEFT JOIN MARK_DiemThi t ON t.ID_diem = d.ID_diem WHERE d.ID_sv = @ID_sv AND (@ID_dv = '' OR d.ID_dv = @ID_dv) AND (@ID_dt = 0 OR d.ID_dt = @ID_dt) ORDER BY " & Thu_tu & ", m.Ky_hieu, t.Lan_thi",
+                {P("@ID_sv", ID_sv), P("@ID_dv", ID_dv), P("@ID_dt", ID_dt)})
+        End Function
+        ''' <summary>
+        ''' A student's terms: the credits scored in each and their credit-weighted average of Diem
+        ''' ("TBCMH" on 10 points, "Diem_so" on 4), each record by its best sitting of the term.
+        ''' </summary>
+        Private Function TongHopDiemKySinhVien(ByVal ID_sv As String, ByVal Diem As String) As DataTable
+            Return Connect.SelectTable("SELECT x.Nam_hoc, x.Hoc_ky, SUM(c.So_hoc_trinh) AS So_tin_chi, ROUND(SUM(x.Diem * c.So_hoc_trinh) / SUM(c.So_hoc_trinh), 2) AS TBCHT " &
+                "FROM (SELECT ID_diem, Hoc_ky, Nam_hoc, MAX(" & Diem & ") AS Diem FROM MARK_DiemThi WHERE " & Diem & " IS NOT NULL GROUP BY ID_diem, Hoc_ky, Nam_hoc) x JOIN MARK_Diem d ON d.ID_diem = x.ID_diem " &
+                "JOIN PLAN_ChuongTrinhDaoTaoChiTiet c ON c.ID_dt = d.ID_dt AND c.ID_mon = d.ID_mon AND c.Khong_tinh_TBCHT = 0 WHERE d.ID_sv = @ID_sv GROUP BY x.Nam_hoc, x.Hoc_ky ORDER BY x.Nam_hoc, x.Hoc_ky", {P("@ID_sv", ID_sv)})
         End Function
 #End Region
 
 #Region "Later grade issues: their SQL comes with their jobs"
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap(ByVal ID_lops As String) As DataTable
-            Throw New NotImplementedException("G8")
+            Return PhanLoaiLop(ID_lops)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap(ByVal ID_he As Integer, ByVal Nam_hoc As String) As DataTable
-            Throw New NotImplementedException("G8")
+            Return PhanLoai("k.Hoc_ky, COUNT(*) AS So_SV", " AND k.Ky_phu = 0 GROUP BY k.Hoc_ky ORDER BY k.Hoc_ky", ID_he, Nam_hoc, 0)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_KhoiLuongGiangDay(ByVal ID_he As Integer, ByVal Nam_hoc As String) As DataTable
-            Throw New NotImplementedException("G8")
+            Return PhanLoai("k.Hoc_ky, CONVERT(BIT, k.Ky_phu) AS Ky_phu, COUNT(*) AS So_SV", " GROUP BY k.Hoc_ky, k.Ky_phu ORDER BY k.Ky_phu, k.Hoc_ky", ID_he, Nam_hoc, 0)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_KQHT(ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer) As DataTable
-            Throw New NotImplementedException("G8")
+            Return PhanLoai(KQHT, " AND k.Hoc_ky = @Hoc_ky AND k.Ky_phu = 0 GROUP BY k.ID_xep_loai", ID_he, Nam_hoc, Hoc_ky)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_KQHT_KyPhu_(ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer) As DataTable
-            Throw New NotImplementedException("G8")
+            Return PhanLoai(KQHT, " AND k.Hoc_ky = @Hoc_ky AND k.Ky_phu <> 0 GROUP BY k.ID_xep_loai", ID_he, Nam_hoc, Hoc_ky)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_KQHT_NEW(ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer) As DataTable
-            Throw New NotImplementedException("G8")
+            Return HienThi_TELVILIOPhanLoaiKetQuaHocTap_KQHT(ID_he, Nam_hoc, Hoc_ky)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_SoLopTinChi(ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer) As DataTable
-            Throw New NotImplementedException("G8")
+            Return DangKyTinChi("COUNT(DISTINCT r.ID_lop_tc) AS So_lop FROM PLAN_SinhVienDangKy_TC r", ID_he, Nam_hoc, Hoc_ky, False)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_SoLopTinChi_KyPhu_(ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer) As DataTable
-            Throw New NotImplementedException("G8")
+            Return DangKyTinChi("COUNT(DISTINCT r.ID_lop_tc) AS So_lop FROM PLAN_SinhVienDangKy_TC r", ID_he, Nam_hoc, Hoc_ky, True)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_SoHocPhanTinChi(ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer) As DataTable
-            Throw New NotImplementedException("G8")
+            Return DangKyTinChi(HOC_PHAN, ID_he, Nam_hoc, Hoc_ky, False)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_SoHocPhanTinChi_KyPhu_(ByVal ID_he As Integer, ByVal Nam_hoc As String, ByVal Hoc_ky As Integer) As DataTable
-            Throw New NotImplementedException("G8")
+            Return DangKyTinChi(HOC_PHAN, ID_he, Nam_hoc, Hoc_ky, True)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_TheoKhoa(ByVal ID_he As Integer, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String) As DataTable
-            Throw New NotImplementedException("G8")
+            Return PhanLoai("l.ID_khoa, kh.Ten_khoa, COUNT(*) AS So_sv_khoa", " AND k.Hoc_ky = @Hoc_ky AND k.Ky_phu = 0 GROUP BY l.ID_khoa, kh.Ten_khoa ORDER BY l.ID_khoa", ID_he, Nam_hoc, Hoc_ky)
         End Function
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap_TheoKy(ByVal ID_he As Integer, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String) As DataTable
-            Throw New NotImplementedException("G8")
+            Return PhanLoai("l.ID_khoa, k.ID_xep_loai, COUNT(*) AS So_sv", " AND k.Hoc_ky = @Hoc_ky AND k.Ky_phu = 0 GROUP BY l.ID_khoa, k.ID_xep_loai", ID_he, Nam_hoc, Hoc_ky)
         End Function
         Public Function HienThi_ChiTietBangDiemSinhVien(ByVal ID_dv As String, ByVal ID_sv As String, ByVal ID_dt As Integer) As DataTable
-            Throw New NotImplementedException("G9")
+            Return ChiTietBangDiem(ID_dv, ID_sv, ID_dt, "d.Nam_hoc, d.Hoc_ky")
         End Function
         Public Function HienThi_ChiTietBangDiemSinhVien_TheoKy(ByVal ID_sv As String) As DataTable
-            Throw New NotImplementedException("G9")
+            Return ChiTietBangDiem("", ID_sv, 0, "t.Nam_hoc, t.Hoc_ky")
         End Function
         Public Function HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy(ByVal ID_sv As String) As DataTable
-            Throw New NotImplementedException("G9")
+            Return TongHopDiemKySinhVien(ID_sv, "TBCMH")
         End Function
         Public Function HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy_He4(ByVal ID_sv As String) As DataTable
-            Throw New NotImplementedException("G9")
+            Return TongHopDiemKySinhVien(ID_sv, "Diem_so")
         End Function
         Public Function DanhSachKhongDuDieuKienDuThi_TheoHocPhi(ByVal ID_mon As Integer, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String, ByVal Lan_thi As Integer, ByVal ID_mon_tc As Integer, ByVal ID_lop_tc As Integer) As DataTable
             Throw New NotImplementedException("G10")
