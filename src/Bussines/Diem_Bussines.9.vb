@@ -239,7 +239,7 @@ Partial Public Class Diem_Bussines
                             End If
                         Else
                             If obj_diem.dsDiemThi.Diem_thi_max(Hoc_ky, Nam_hoc).ToString() <> "" Then
-                                dt.Rows(i)("T" & ID_mon.ToString() & "Thi") = Math.Round(obj_diem.dsDiemThi.Diem_thi_max(0, "") + 0.00001, Lam_tron_TBCMH)
+                                dt.Rows(i)("T" & ID_mon.ToString() & "Thi") = Math.Round(obj_diem.dsDiemThi.Diem_thi_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                             End If
                         End If
 

@@ -137,9 +137,10 @@ Public Class GradesSummaryTests
     <Fact>
     Public Sub G7_TermVariantReadsTheTermNotOtherTerms()
         Seed()
-        ' A later improvement sitting of Bình's TOAN in term 2 (A, 4) is not part of term 1.
-        Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, TBCMH, Diem_chu, Diem_so) VALUES (3, 3, 2, '" & NAM & "', 9, 'A', 4)")
+        ' A later improvement sitting of Bình's TOAN in term 2 (exam 9.5, A, 4) is not part of term 1.
+        Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (3, 3, 2, '" & NAM & "', 9.5, 9, 'A', 4)")
         Assert.Equal("1.8", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_New(2, 2, False, False, 1, NAM), 2), "TBCHT"))
+        Assert.Equal("1.8 5", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_NEW11(False, 2, 2, False, True, 1, NAM), 2), "TBCHT", "T1Thi"))
     End Sub
 
     <Fact>
