@@ -214,6 +214,23 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
+    Public Sub G12_ElectiveGroupQuotaAndReplacementSubject()
+        SeedTotNghiep()
+        ' Elective group 1 (TC1, TC2) asks for one subject; LY1 may be replaced by LY1B.
+        Exec("INSERT INTO dmMonHoc (Ky_hieu, Ten_mon, ID_bm) VALUES ('TC1', N'Tự chọn 1', 0), ('TC2', N'Tự chọn 2', 0), ('LY1B', N'Vật lý 1B', 0)")
+        Exec("INSERT INTO PLAN_ChuongTrinhDaoTaoChiTiet (ID_dt, ID_mon, So_hoc_trinh, Ky_thu, Nhom_tu_chon) VALUES (1, 4, 2, 2, 1), (1, 5, 2, 2, 1)")
+        Exec("INSERT INTO PLAN_NhomTuChon (ID_dt, Nhom_tu_chon, So_mon_dang_ky) VALUES (1, 1, 1)")
+        Exec("UPDATE PLAN_ChuongTrinhDaoTaoChiTiet SET Id_mon_td = 6 WHERE ID_mon = 2")
+        Diem(1, 4, "1 9 A 4") : Diem(1, 5, "1 7.5 B 3") : Diem(2, 6, "1 7 B 3")
+        Dim dt As DataTable = XetTotNghiep()
+        ' SV01: only the best elective counts, (34 + 4 x 2) / 11; SV01 has no LY1B, so LY1 stands.
+        Assert.Equal(11.0, CDbl(dt.Rows(0)("So_hoc_trinh_tl")))
+        Assert.Equal(3.82, CDbl(dt.Rows(0)("TBCHT")))
+        ' SV02's accumulated LY1B (B, 3) stands in for LY1 (D, 1): 3 x 2 / 2.
+        Assert.Equal(3.0, CDbl(dt.Rows(1)("TBCHT")))
+    End Sub
+
+    <Fact>
     Public Sub G13_CertificateAverageAndOwedSubjects()
         Seed()
         Exec("INSERT INTO MARK_LoaiChungChi_MonHoc (ID_chung_chi, ID_dt, ID_mon) VALUES (1, 1, 1), (1, 1, 2)")
