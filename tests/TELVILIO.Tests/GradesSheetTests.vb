@@ -61,7 +61,7 @@ Public Class GradesSheetTests
     End Function
     ''' <summary>The named cells of a row as text, joined by "|".</summary>
     Private Shared Function V(ByVal r As DataRow, ByVal ParamArray Cot() As String) As String
-        Return String.Join("|", Cot.Select(Function(c) r(c).ToString))
+        Return String.Join("|", Cot.Select(Function(c) Convert.ToString(r(c), Globalization.CultureInfo.InvariantCulture)))
     End Function
     Private Shared Function Lan(ByVal ID_diem As Integer, ByVal Lan_thi As Integer) As DataRow
         Return Query("SELECT Diem_thi, TBCMH, Diem_chu, Ghi_chu FROM MARK_DiemThi WHERE ID_diem = " & ID_diem & " AND Lan_thi = " & Lan_thi).Rows(0)
