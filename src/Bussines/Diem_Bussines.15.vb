@@ -431,7 +431,7 @@ Partial Public Class Diem_Bussines
             If objDiem.dsDiemThi.Ghi_chu_lan(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu) = "VC" Or objDiem.dsDiemThi.Ghi_chu_lan(Lan_thi, Hoc_ky, Nam_hoc, Ky_phu) = "B" Then
                 'Phần thi thiếu điều kiện và bỏ thi
                 If Mon_chung_chi Then
-                    Return dsDiemQuyDoi.QuyDoiDiemChu(Math.Round(TBC_CMH_1, Lam_tron_TBCMH_Chung_chi))
+                    Return dsDiemQuyDoi.QuyDoiDiemChu(Math.Round(DiemThiTrong, Lam_tron_TBCMH_Chung_chi))
                 Else
                     Return dsDiemQuyDoi.QuyDoiDiemChu(Math.Round(DiemThiTrong, Lam_tron_TBCMH))
                 End If

@@ -212,6 +212,15 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
+    Public Sub G5_SaveSitting_VCGradedFromTheExam_ForACertificateSubjectToo()
+        ' No component chosen for the class: a VC sitting of a certificate subject is graded from its exam alone.
+        Dim bll As Diem_Bussines = Mon("DELETE FROM MARK_ThanhPhanMon_Lop")
+        bll(0).dsDiemThi(0).Ghi_chu = "VC"
+        bll.LuuDiemThi(1, 1, NAM, DanhSachSinhVien().DefaultView, False, True)
+        Assert.Equal("7|7|B|VC", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
+    End Sub
+
+    <Fact>
     Public Sub G5_SaveImprovementSittingAndImport()
         Dim bll As Diem_Bussines = Mon()
         ' Improvement (NC) on SV01: sitting 2 scored 3 is below sitting 1 (7), so the two are averaged:
