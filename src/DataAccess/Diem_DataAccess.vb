@@ -341,9 +341,6 @@ Namespace DataAccess
                 "FROM (SELECT ID_diem, Hoc_ky, Nam_hoc, MAX(" & Diem & ") AS Diem FROM MARK_DiemThi WHERE " & Diem & " IS NOT NULL GROUP BY ID_diem, Hoc_ky, Nam_hoc) x JOIN MARK_Diem d ON d.ID_diem = x.ID_diem " &
                 "JOIN PLAN_ChuongTrinhDaoTaoChiTiet c ON c.ID_dt = d.ID_dt AND c.ID_mon = d.ID_mon AND c.Khong_tinh_TBCHT = 0 WHERE d.ID_sv = @ID_sv GROUP BY x.Nam_hoc, x.Hoc_ky ORDER BY x.Nam_hoc, x.Hoc_ky", {P("@ID_sv", ID_sv)})
         End Function
-#End Region
-
-#Region "Later grade issues: their SQL comes with their jobs"
         Public Function HienThi_TELVILIOPhanLoaiKetQuaHocTap(ByVal ID_lops As String) As DataTable
             Return PhanLoaiLop(ID_lops)
         End Function

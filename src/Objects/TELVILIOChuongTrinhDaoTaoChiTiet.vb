@@ -26,9 +26,6 @@ Namespace Objects
         Public Sub Add(ByVal item As TELVILIOChuongTrinhDaoTaoChiTiet)
             mList.Add(item)
         End Sub
-        Public Sub Remove(ByVal idx As Integer)
-            mList.RemoveAt(idx)
-        End Sub
         Default Public Property Item(ByVal idx As Integer) As TELVILIOChuongTrinhDaoTaoChiTiet
             Get
                 Return mList(idx)

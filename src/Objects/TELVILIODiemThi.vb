@@ -27,9 +27,6 @@ Namespace Objects
         Public Sub Add(ByVal item As TELVILIODiemThi)
             mList.Add(item)
         End Sub
-        Public Sub Remove(ByVal idx As Integer)
-            mList.RemoveAt(idx)
-        End Sub
         Default Public Property TELVILIODiemThi(ByVal idx As Integer) As TELVILIODiemThi
             Get
                 Return mList(idx)

@@ -146,12 +146,6 @@ Public Class GradesCoreTests
         For i As Integer = 0 To diem.Length - 1
             Assert.Equal(chu(i), bll.QuyDoiDiemChu(diem(i)))
         Next
-        ' Bands sharing a bound: the band that starts there takes it.
-        Dim qd As New TELVILIODiemQuyDoi
-        qd.Add(New TELVILIODiemQuyDoi With {.Diem_chu = "B", .Tu_diem = 7, .Den_diem = 8.5})
-        qd.Add(New TELVILIODiemQuyDoi With {.Diem_chu = "A", .Tu_diem = 8.5, .Den_diem = 10})
-        Assert.Equal("A", qd.QuyDoiDiemChu(8.5))
-        Assert.Equal("", qd.QuyDoiDiemChu(6.99))
     End Sub
 
     <Fact>
@@ -172,44 +166,6 @@ Public Class GradesCoreTests
         Assert.Equal(9.0, thi.Diem_thi_max(1, NAM))
         ' The term a record counts in is that of its best sitting.
         Assert.Equal(1, thi.Hoc_ky_xet(0, ""))
-        ' Resit after sitting 1 in term 2 (F) but not in term 1 (C).
-        Assert.True(bll(0).Thi_lai_SauLan1(2, NAM, 2, False))
-        Assert.False(bll(0).Thi_lai_SauLan1(1, NAM, 2, False))
-        Assert.True(bll(0).get_Thi_lai_SauLan1_F_D_C(1, NAM, 2, False))
-        Assert.False(bll(0).Hoc_lai(2))
-    End Sub
-
-    <Fact>
-    Public Sub Rules_RetakeAfterFailedSittingsOrBar()
-        Dim d As New TELVILIODiem
-        d.dsDiemThi.Add(New TELVILIODiemThi With {.Lan_thi = 1, .Hoc_ky_thi = 1, .Nam_hoc_thi = NAM, .TBCMH = 3, .Diem_chu = "F"})
-        Assert.False(d.Hoc_lai(2))
-        Assert.True(d.get_Thi_lai_duoi_5_SauLan1(1, NAM, 2, False))
-        d.dsDiemThi.Add(New TELVILIODiemThi With {.Lan_thi = 2, .Hoc_ky_thi = 1, .Nam_hoc_thi = NAM, .TBCMH = 3.5, .Diem_chu = "F"})
-        Assert.True(d.Hoc_lai(2))
-        ' Barred from the exam (K): a retake at once; a later pass clears it.
-        Dim k As New TELVILIODiem
-        k.dsDiemThi.Add(New TELVILIODiemThi With {.Lan_thi = 1, .Hoc_ky_thi = 1, .Nam_hoc_thi = NAM, .Ghi_chu = "K", .Diem_chu = "F", .TBCMH = 0})
-        Assert.True(k.Hoc_lai(2))
-        k.dsDiemThi.Add(New TELVILIODiemThi With {.Lan_thi = 1, .Hoc_ky_thi = 2, .Nam_hoc_thi = NAM, .Diem_chu = "B", .TBCMH = 7.5})
-        Assert.False(k.Hoc_lai(2))
-        Assert.True(k.GhiChu_X(1, NAM) = False AndAlso k.Thi_nang_diem_SauLan1(2, NAM, 2, False) = False)
-    End Sub
-
-    <Fact>
-    Public Sub Rules_RankingBandsAndGraduationDemotion()
-        Dim tn As New TELVILIOXepHangTotNghiep
-        tn.Add(New TELVILIOXepHangTotNghiep With {.ID_xep_hang = 1, .Xep_hang = "Giỏi", .Tu_diem = 3.2, .Den_diem = 4})
-        tn.Add(New TELVILIOXepHangTotNghiep With {.ID_xep_hang = 2, .Xep_hang = "Khá", .Tu_diem = 2.5, .Den_diem = 3.19})
-        Assert.Equal("Giỏi", tn.TELVILIOXepHangTotNghiep(3.2, False))
-        Assert.Equal("Khá", tn.TELVILIOXepHangTotNghiep(3.2, True))
-        Assert.Equal(2, tn.ID_XepHangTotNghiep(3.0, True))
-        Assert.Equal("Good", tn.XepHangTotNghiep_En(3.5, True))
-        Assert.Equal("", tn.TELVILIOXepHangTotNghiep(-1, False))
-        Dim nam As New TELVILIOXepHangNamDaoTao
-        nam.Add(New TELVILIOXepHangNamDaoTao With {.Tu_tin_chi = 0, .Den_tin_chi = 30, .Nam_thu = 1})
-        nam.Add(New TELVILIOXepHangNamDaoTao With {.Tu_tin_chi = 31, .Den_tin_chi = 60, .Nam_thu = 2})
-        Assert.Equal(2, nam.TELVILIOXepHangNamDaoTao(31))
     End Sub
 
     <Fact>

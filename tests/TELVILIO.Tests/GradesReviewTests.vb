@@ -330,7 +330,7 @@ Public Class GradesReviewTests
     <Fact>
     Public Sub G17_ImprovementRegistrationAddedApprovedRemoved()
         Seed()
-        Exec("INSERT INTO MARK_DotThi (Hoc_ky, Nam_hoc, Ten_dot_thi) VALUES (2, '" & NAM & "', N'Thi cải thiện')")
+        Exec("INSERT INTO MARK_DotThi (Hoc_ky, Nam_hoc) VALUES (2, '" & NAM & "')")
         Dim bll As New ToChucThiDangKyCaiThienDiem_Bussines
         Assert.Equal(1, bll.ThemMoi_TELVILIOToChucThiDangKyCaiThienDiem("2", 2, NAM, 1, 0))
         Assert.Equal(0, bll.ThemMoi_TELVILIOToChucThiDangKyCaiThienDiem("2", 2, NAM, 1, 0))

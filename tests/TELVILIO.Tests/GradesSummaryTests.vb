@@ -81,6 +81,10 @@ Public Class GradesSummaryTests
         ky = Query("SELECT TBCHT_KY1, TBCHT_KY_Max FROM MARK_TongHopDiemKy WHERE ID_sv = 2 AND Hoc_ky = 1")
         Assert.Equal(1, ky.Rows.Count)
         Assert.Equal("1.2 1.8", Cac(ky.Rows(0), "TBCHT_KY1", "TBCHT_KY_Max"))
+        ' Summed again after LY's first sitting is corrected to A (4): the first-sitting average follows, (0 + 8) / 5.
+        Exec("UPDATE MARK_DiemThi SET TBCMH = 9, Diem_chu = 'A', Diem_so = 4 WHERE ID_diem = 4")
+        Lop(1, NAM).TongHopDiemHocKy_NEW11(False, 1, 2, False, False, 1, NAM)
+        Assert.Equal("1.6 1.6", Cac(Query("SELECT TBCHT_KY1, TBCHT_KY_Max FROM MARK_TongHopDiemKy WHERE ID_sv = 2 AND Hoc_ky = 1").Rows(0), "TBCHT_KY1", "TBCHT_KY_Max"))
     End Sub
 
     <Fact>
@@ -92,6 +96,10 @@ Public Class GradesSummaryTests
         Assert.Equal(7.0, Hang(TongNam, 1)("So_hoc_trinh"))
         Dim row As DataRow = Query("SELECT ID_xep_loai, TBCHT_KY1, TBCHT_KY_Max FROM MARK_TongHopDiemNam WHERE ID_sv = 1").Rows(0)
         Assert.Equal("3 3.14 3.14", Cac(row, "ID_xep_loai", "TBCHT_KY1", "TBCHT_KY_Max"))
+        ' Summed again after An's HOA is corrected to A (4): (12 + 6 + 8) / 7 = 3.71 for both.
+        Exec("UPDATE MARK_DiemThi SET TBCMH = 9, Diem_chu = 'A', Diem_so = 4 WHERE ID_diem = 7")
+        Lop(0, NAM).TongHopDiemNamHoc_NEW(0, NAM, 1, 2, False, False)
+        Assert.Equal("3.71 3.71", Cac(Query("SELECT TBCHT_KY1, TBCHT_KY_Max FROM MARK_TongHopDiemNam WHERE ID_sv = 1").Rows(0), "TBCHT_KY1", "TBCHT_KY_Max"))
         ' The variants that save nothing.
         Dim tk As DataTable = Lop(1, NAM).TongHopDiemHocKy_New(1, 2, False, False, 1, NAM)
         Assert.Equal("3.6 7.96", Cac(Hang(tk, 1), "TBCHT", "TBCHT10"))
@@ -139,7 +147,7 @@ Public Class GradesSummaryTests
         Seed()
         ' A later improvement sitting of Bình's TOAN in term 2 (exam 9.5, A, 4) is not part of term 1.
         Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (3, 3, 2, '" & NAM & "', 9.5, 9, 'A', 4)")
-        Assert.Equal("1.8", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_New(2, 2, False, False, 1, NAM), 2), "TBCHT"))
+        Assert.Equal("1.8 6", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_New(2, 2, False, False, 1, NAM), 2), "TBCHT", "TBCHT10"))
         Assert.Equal("1.8 5", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_NEW11(False, 2, 2, False, True, 1, NAM), 2), "TBCHT", "T1Thi"))
     End Sub
 
