@@ -3,7 +3,6 @@ Namespace Bussines
     ''' Room types of dmPhong.ID_loai_phong.
     ''' </summary>
     Public Class PhongHoc_Const
-        Public Const LOAI_PHONG_LY_THUYET As Integer = 1
         Public Const LOAI_PHONG_THUC_HANH As Integer = 2
     End Class
 End Namespace

@@ -28,9 +28,5 @@ Public Class LiGiaoVienPhong
     Public Property Data As List(Of GiaoVienPhong)
 End Class
 Public Class GiaoVienPhong
-    Public Property Phong_ID As Integer
-    Public Property Phong As String
-    Public Property So_lan As Integer
-    Public Property Ty_le As Integer
 End Class
 End Namespace
