@@ -262,9 +262,7 @@ CREATE TABLE PLAN_SuKienTinChi_TC (
     Nam_hoc NVARCHAR(20) NULL,
     Locked BIT NOT NULL DEFAULT 0,
     CreateUserName NVARCHAR(50) NULL,
-    CreateDate DATETIME NULL,
-    ModifyUserName NVARCHAR(50) NULL,
-    ModifyDate DATETIME NULL
+    ModifyUserName NVARCHAR(50) NULL
 )
 GO
 CREATE TABLE PLAN_LichThi_TC (
@@ -325,9 +323,9 @@ CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_INSERT
 AS
 BEGIN
     INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
-        Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+        Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName)
     VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
-        @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+        @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName)
     SELECT SCOPE_IDENTITY() AS ID
 END
 GO
@@ -338,9 +336,9 @@ CREATE PROCEDURE PLAN_SuKienTinChi_INSERT_V2
 AS
 BEGIN
     INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
-        Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+        Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName)
     VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
-        @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+        @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName)
     SELECT SCOPE_IDENTITY() AS ID
 END
 GO
@@ -351,9 +349,9 @@ CREATE PROCEDURE PLAN_SuKienTinChi_PCQ_INSERT
 AS
 BEGIN
     INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan,
-        Tu_nam, Den_nam, Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName, CreateDate)
+        Tu_nam, Den_nam, Tu_ngay, Den_ngay, ID_loai_doi_tuong, CreateUserName)
     VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan,
-        @Tu_nam, @Den_nam, @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName, GETDATE())
+        @Tu_nam, @Den_nam, @Tu_ngay, @Den_ngay, @ID_loai_doi_tuong, @CreateUserName)
     SELECT SCOPE_IDENTITY() AS ID
 END
 GO
@@ -362,8 +360,8 @@ CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_INSERT_IMPORT_TKB
     @Loai_tiet INT, @Tu_tuan INT, @Den_tuan INT, @ID_kh INT
 AS
 BEGIN
-    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan, ID_kh, CreateDate)
-    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan, @ID_kh, GETDATE())
+    INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan, ID_kh)
+    VALUES (@ID_lop_tc, @Thu, @Tiet, @ID_phong, @So_tiet, @Da_xep_lich, NULLIF(@ID_cb, ''), @Loai_tiet, @Tu_tuan, @Den_tuan, @ID_kh)
     SELECT SCOPE_IDENTITY() AS ID
 END
 GO
@@ -375,7 +373,7 @@ AS
 BEGIN
     UPDATE PLAN_SuKienTinChi_TC SET ID_lop_tc = @ID_lop_tc, Thu = @Thu, Tiet = @Tiet, ID_phong = @ID_phong, So_tiet = @So_tiet,
         Da_xep_lich = @Da_xep_lich, ID_cb = NULLIF(@ID_cb, ''), Loai_tiet = @Loai_tiet, Tu_tuan = @Tu_tuan, Den_tuan = @Den_tuan,
-        Nam_hoc = @Nam_hoc, ID_loai_doi_tuong = @ID_loai_doi_tuong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE()
+        Nam_hoc = @Nam_hoc, ID_loai_doi_tuong = @ID_loai_doi_tuong, ModifyUserName = @ModifyUserName
     WHERE ID = @ID
 END
 GO
@@ -389,7 +387,7 @@ BEGIN
     UPDATE PLAN_SuKienTinChi_TC SET ID_lop_tc = @ID_lop_tc, Thu = @Thu, Tiet = @Tiet, ID_phong = @ID_phong, So_tiet = @So_tiet,
         Da_xep_lich = @Da_xep_lich, ID_cb = NULLIF(@ID_cb, ''), Loai_tiet = @Loai_tiet, Tu_tuan = @Tu_tuan, Den_tuan = @Den_tuan,
         Nam_hoc = @Nam_hoc, Tu_nam = @Tu_nam, Den_nam = @Den_nam, Tu_ngay = @Tu_ngay, Den_ngay = @Den_ngay, Ghi_chu = @Ghi_chu,
-        ID_loai_doi_tuong = @ID_loai_doi_tuong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE()
+        ID_loai_doi_tuong = @ID_loai_doi_tuong, ModifyUserName = @ModifyUserName
     WHERE ID = @ID
 END
 GO
@@ -397,21 +395,21 @@ CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_UPDATE_PHONGHOC
     @ID_phong INT, @ID INT, @ModifyUserName NVARCHAR(50) = NULL
 AS
 BEGIN
-    UPDATE PLAN_SuKienTinChi_TC SET ID_phong = @ID_phong, ModifyUserName = @ModifyUserName, ModifyDate = GETDATE() WHERE ID = @ID
+    UPDATE PLAN_SuKienTinChi_TC SET ID_phong = @ID_phong, ModifyUserName = @ModifyUserName WHERE ID = @ID
 END
 GO
 CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_UPDATE_GIAOVIEN
     @ID_cb NVARCHAR(20), @ID INT, @ModifyUserName NVARCHAR(50) = NULL
 AS
 BEGIN
-    UPDATE PLAN_SuKienTinChi_TC SET ID_cb = NULLIF(@ID_cb, ''), ModifyUserName = @ModifyUserName, ModifyDate = GETDATE() WHERE ID = @ID
+    UPDATE PLAN_SuKienTinChi_TC SET ID_cb = NULLIF(@ID_cb, ''), ModifyUserName = @ModifyUserName WHERE ID = @ID
 END
 GO
 CREATE PROCEDURE PLAN_Update_SuKienKhauBai
     @ID INT, @ID_cb NVARCHAR(20)
 AS
 BEGIN
-    UPDATE PLAN_SuKienTinChi_TC SET ID_cb_khau_bai = NULLIF(@ID_cb, ''), ModifyDate = GETDATE() WHERE ID = @ID
+    UPDATE PLAN_SuKienTinChi_TC SET ID_cb_khau_bai = NULLIF(@ID_cb, '') WHERE ID = @ID
 END
 GO
 CREATE PROCEDURE PLAN_SuKienTinChi_SYVEREL_DELETE
@@ -528,8 +526,7 @@ CREATE TABLE E_DangKyDayBu (
     Status INT NOT NULL DEFAULT 0,
     Trang_thai NVARCHAR(50) NULL,
     Nguoi_duyet NVARCHAR(50) NULL,
-    Ly_do_khong_duyet NVARCHAR(500) NULL,
-    Ngay_duyet DATETIME NULL
+    Ly_do_khong_duyet NVARCHAR(500) NULL
 )
 GO
 CREATE TABLE PLAN_PhongHoc_DaoTao (
@@ -631,7 +628,7 @@ CREATE PROCEDURE E_DangkyDayBu_Select_BySTATUS
 AS
 BEGIN
     SELECT d.ID, d.ID_lop_tc, d.ID_cb, d.Ngay_day_bu, d.Tiet, d.So_tiet, d.ID_phong, d.Hoc_ky, d.Nam_hoc,
-        d.Status, d.Trang_thai, d.Nguoi_duyet, d.Ly_do_khong_duyet, d.Ngay_duyet
+        d.Status, d.Trang_thai, d.Nguoi_duyet, d.Ly_do_khong_duyet
     FROM E_DangKyDayBu d
     WHERE d.Status = @Status AND d.Hoc_ky = @Hoc_ky AND d.Nam_hoc = @Nam_hoc
     ORDER BY d.Ngay_day_bu, d.Tiet
@@ -644,8 +641,7 @@ CREATE PROCEDURE E_DangkyDayBu_Duyet_Update
     @ID INT
 AS
 BEGIN
-    UPDATE E_DangKyDayBu SET Status = @Status, Nguoi_duyet = @Nguoi_duyet, Ly_do_khong_duyet = @Ly_do_khong_duyet,
-        Ngay_duyet = GETDATE()
+    UPDATE E_DangKyDayBu SET Status = @Status, Nguoi_duyet = @Nguoi_duyet, Ly_do_khong_duyet = @Ly_do_khong_duyet
     WHERE ID = @ID
 END
 GO

@@ -17,9 +17,9 @@ Namespace DataAccess
             "WHERE mtc.Ky_dang_ky = @Ky_dang_ky "
         Private Const SQL_ORDER As String = " ORDER BY mh.Ten_mon, ltc.STT_lop, ltc.ID_lop_tc"
         Private Const SQL_COPY As String = "INSERT INTO PLAN_SuKienTinChi_TC (ID_lop_tc, Thu, Tiet, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan, " &
-            "Tu_nam, Den_nam, Tu_ngay, Den_ngay, Ghi_chu, ID_loai_doi_tuong, CreateDate) " &
+            "Tu_nam, Den_nam, Tu_ngay, Den_ngay, Ghi_chu, ID_loai_doi_tuong) " &
             "SELECT @ID_lop_tc_paste, Thu, {0}, ID_phong, So_tiet, Da_xep_lich, ID_cb, Loai_tiet, Tu_tuan, Den_tuan, " &
-            "Tu_nam, Den_nam, Tu_ngay, Den_ngay, Ghi_chu, ID_loai_doi_tuong, GETDATE() FROM PLAN_SuKienTinChi_TC WHERE ID_lop_tc = @ID_lop_tc_copy"
+            "Tu_nam, Den_nam, Tu_ngay, Den_ngay, Ghi_chu, ID_loai_doi_tuong FROM PLAN_SuKienTinChi_TC WHERE ID_lop_tc = @ID_lop_tc_copy"
 
         ''' <summary>Classes taught in some week of Tu_tuan..Den_tuan.</summary>
         Public Function HienThi_TELVILIOLopTinChi_DanhSach_TKB_TuanThu(Ky_dang_ky As Integer, Tu_tuan As Integer, Den_tuan As Integer) As DataTable
