@@ -192,6 +192,9 @@ Public Class TimetableTests
         Assert.Equal(New Object() {2, 30}, New Object() {dt.Rows(0)("ID_phong"), dt.Rows(0)("Suc_chua")})
         Assert.True(dt.Rows(0)("isThucHanh"))
         Assert.Equal("Tuần 1-4" & vbNewLine & "Dai so-1" & vbNewLine & "1-5", CStr(dt.Rows(0)("T.1")))
+        dt = tkb.LoadLichMoPhong()
+        Assert.Equal({"A101", "B202"}, dt.Rows.Cast(Of DataRow).Select(Function(x) x("So_phong").ToString))
+        Assert.Equal(vbNewLine & "Vat ly-1", CStr(dt.Rows(0)("T.0.5")))
 
         dt = tkb.LichBanGiaoVienFullGiaiDoan(#1/6/2025#, #2/2/2025#, "1", -1, tkb.dtGioHoc)
         Assert.Equal("Giai tich-1: 1-5 (07:00-11:50)" & vbNewLine & "Vat ly-1: 6-10 (12:00-16:50)", CStr(dt.Rows(0)("T_0")))
