@@ -61,7 +61,7 @@ Public Class GradesSheetTests
     End Function
     ''' <summary>The named cells of a row as text, joined by "|".</summary>
     Private Shared Function V(ByVal r As DataRow, ByVal ParamArray Cot() As String) As String
-        Return String.Join("|", Cot.Select(Function(c) r(c).ToString))
+        Return String.Join("|", Cot.Select(Function(c) Convert.ToString(r(c), Globalization.CultureInfo.InvariantCulture)))
     End Function
     Private Shared Function Lan(ByVal ID_diem As Integer, ByVal Lan_thi As Integer) As DataRow
         Return Query("SELECT Diem_thi, TBCMH, Diem_chu, Ghi_chu FROM MARK_DiemThi WHERE ID_diem = " & ID_diem & " AND Lan_thi = " & Lan_thi).Rows(0)
@@ -209,6 +209,15 @@ Public Class GradesSheetTests
         Assert.Equal(5, d.ID_diem)
         ' With its components still unmarked, the exam alone gives the average and the sitting is noted I.
         Assert.Equal("6|6||I", V(Lan(5, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
+    End Sub
+
+    <Fact>
+    Public Sub G5_SaveSitting_VCGradedFromTheExam_ForACertificateSubjectToo()
+        ' No component chosen for the class: a VC sitting of a certificate subject is graded from its exam alone.
+        Dim bll As Diem_Bussines = Mon("DELETE FROM MARK_ThanhPhanMon_Lop")
+        bll(0).dsDiemThi(0).Ghi_chu = "VC"
+        bll.LuuDiemThi(1, 1, NAM, DanhSachSinhVien().DefaultView, False, True)
+        Assert.Equal("7|7|B|VC", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
     End Sub
 
     <Fact>
