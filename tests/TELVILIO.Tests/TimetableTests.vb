@@ -120,6 +120,8 @@ Public Class TimetableTests
         Assert.False(tkb.isPhongHocOK(sk, 2, 2, 0))
         Assert.Equal("Trùng lịch với lịch thi", tkb.isPhongHocOK_Message(sk, 2, 2, 0, 1, 4, False))
         Assert.Equal("Trùng lịch với lịch mượn phòng", tkb.isPhongHocOK_Message(sk, 1, 4, 0, 1, 4))
+        ' A workspace of another constructor takes the loans in through KhoiTaoLich.
+        Assert.Equal("Trùng lịch với lịch mượn phòng", New ThoiKhoaBieu_SYVEREL(1, 1, 4).isPhongHocOK_Message(sk, 1, 4, 0, #1/6/2025#, #2/2/2025#))
     End Sub
 
     <Fact>
