@@ -120,6 +120,8 @@ Public Class TimetableTests
         Assert.False(tkb.isPhongHocOK(sk, 2, 2, 0))
         Assert.Equal("Trùng lịch với lịch thi", tkb.isPhongHocOK_Message(sk, 2, 2, 0, 1, 4, False))
         Assert.Equal("Trùng lịch với lịch mượn phòng", tkb.isPhongHocOK_Message(sk, 1, 4, 0, 1, 4))
+        ' A workspace of another constructor takes the loans in through KhoiTaoLich.
+        Assert.Equal("Trùng lịch với lịch mượn phòng", New ThoiKhoaBieu_SYVEREL(1, 1, 4).isPhongHocOK_Message(sk, 1, 4, 0, #1/6/2025#, #2/2/2025#))
     End Sub
 
     <Fact>
@@ -192,6 +194,9 @@ Public Class TimetableTests
         Assert.Equal(New Object() {2, 30}, New Object() {dt.Rows(0)("ID_phong"), dt.Rows(0)("Suc_chua")})
         Assert.True(dt.Rows(0)("isThucHanh"))
         Assert.Equal("Tuần 1-4" & vbNewLine & "Dai so-1" & vbNewLine & "1-5", CStr(dt.Rows(0)("T.1")))
+        dt = tkb.LoadLichMoPhong()
+        Assert.Equal({"A101", "B202"}, dt.Rows.Cast(Of DataRow).Select(Function(x) x("So_phong").ToString))
+        Assert.Equal(vbNewLine & "Vat ly-1", CStr(dt.Rows(0)("T.0.5")))
 
         dt = tkb.LichBanGiaoVienFullGiaiDoan(#1/6/2025#, #2/2/2025#, "1", -1, tkb.dtGioHoc)
         Assert.Equal("Giai tich-1: 1-5 (07:00-11:50)" & vbNewLine & "Vat ly-1: 6-10 (12:00-16:50)", CStr(dt.Rows(0)("T_0")))
