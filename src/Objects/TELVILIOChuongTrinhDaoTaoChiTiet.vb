@@ -26,21 +26,15 @@ Namespace Objects
         Public Sub Add(ByVal item As TELVILIOChuongTrinhDaoTaoChiTiet)
             mList.Add(item)
         End Sub
-        Default Public Property Item(ByVal idx As Integer) As TELVILIOChuongTrinhDaoTaoChiTiet
+        Default Public ReadOnly Property Item(ByVal idx As Integer) As TELVILIOChuongTrinhDaoTaoChiTiet
             Get
                 Return mList(idx)
             End Get
-            Set(ByVal value As TELVILIOChuongTrinhDaoTaoChiTiet)
-                mList(idx) = value
-            End Set
         End Property
-        Public Property TELVILIOChuongTrinhDaoTaoChiTiet(ByVal idx As Integer) As TELVILIOChuongTrinhDaoTaoChiTiet
+        Public ReadOnly Property TELVILIOChuongTrinhDaoTaoChiTiet(ByVal idx As Integer) As TELVILIOChuongTrinhDaoTaoChiTiet
             Get
                 Return mList(idx)
             End Get
-            Set(ByVal value As TELVILIOChuongTrinhDaoTaoChiTiet)
-                mList(idx) = value
-            End Set
         End Property
     End Class
 End Namespace

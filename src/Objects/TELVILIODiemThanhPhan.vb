@@ -22,13 +22,10 @@ Namespace Objects
         Public Sub Add(ByVal item As TELVILIODiemThanhPhan)
             mList.Add(item)
         End Sub
-        Default Public Property TELVILIODiemThanhPhan(ByVal idx As Integer) As TELVILIODiemThanhPhan
+        Default Public ReadOnly Property TELVILIODiemThanhPhan(ByVal idx As Integer) As TELVILIODiemThanhPhan
             Get
                 Return mList(idx)
             End Get
-            Set(ByVal value As TELVILIODiemThanhPhan)
-                mList(idx) = value
-            End Set
         End Property
         ''' <summary>
         ''' Position of the mark of a component in a term (Hoc_ky 0 / Nam_hoc "" match any term),

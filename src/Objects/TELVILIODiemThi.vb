@@ -27,13 +27,10 @@ Namespace Objects
         Public Sub Add(ByVal item As TELVILIODiemThi)
             mList.Add(item)
         End Sub
-        Default Public Property TELVILIODiemThi(ByVal idx As Integer) As TELVILIODiemThi
+        Default Public ReadOnly Property TELVILIODiemThi(ByVal idx As Integer) As TELVILIODiemThi
             Get
                 Return mList(idx)
             End Get
-            Set(ByVal value As TELVILIODiemThi)
-                mList(idx) = value
-            End Set
         End Property
 
         Private Shared Function Trong_ky(ByVal x As TELVILIODiemThi, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String) As Boolean
