@@ -64,7 +64,7 @@ Public Class GradesSheetTests
         Return String.Join("|", Cot.Select(Function(c) Convert.ToString(r(c), Globalization.CultureInfo.InvariantCulture)))
     End Function
     Private Shared Function Lan(ByVal ID_diem As Integer, ByVal Lan_thi As Integer) As DataRow
-        Return Query("SELECT Diem_thi, TBCMH, Diem_chu, Ghi_chu FROM MARK_DiemThi WHERE ID_diem = " & ID_diem & " AND Lan_thi = " & Lan_thi).Rows(0)
+        Return Query("SELECT Diem_thi, TBCMH, Diem_chu, Diem_so, Ghi_chu FROM MARK_DiemThi WHERE ID_diem = " & ID_diem & " AND Lan_thi = " & Lan_thi).Rows(0)
     End Function
 
     <Fact>
@@ -193,6 +193,19 @@ Public Class GradesSheetTests
         dt.Rows.Remove(Dong(dt, 1))
         bll.LuuDiemThi(1, 1, NAM, dt.DefaultView, False, False)
         Assert.Equal("9", V(Lan(1, 1), "Diem_thi"))
+    End Sub
+
+    <Fact>
+    Public Sub G5_SaveSitting_Stores4PointScoreOfTheNewLetter()
+        Dim bll As Diem_Bussines = Mon()
+        ' SV01's exam raised from 7 to 8: (8 x 10 + 6 x 20 + 8 x 70) / 100 = 7.6, a B, worth 3 (not the C's 2).
+        bll(0).dsDiemThi(0).Diem_thi = 8
+        bll.LuuDiemThi(1, 1, NAM, DanhSachSinhVien().DefaultView, False, False)
+        Assert.Equal("8|7.6|B|3", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Diem_so"))
+        ' A new sitting 2 scored 10: 9, an A, worth 4.
+        bll(0).dsDiemThi.Add(New TELVILIODiemThi With {.Lan_thi = 2, .Hoc_ky_thi = 1, .Nam_hoc_thi = NAM, .Diem_thi = 10})
+        bll.LuuDiemThi(2, 1, NAM, DanhSachSinhVien().DefaultView, False, False)
+        Assert.Equal("10|9|A|4", V(Lan(1, 2), "Diem_thi", "TBCMH", "Diem_chu", "Diem_so"))
     End Sub
 
     <Fact>
