@@ -51,12 +51,6 @@ Namespace Bussines
         Public Property Den_tuan_trong_dot As Integer
         Public Property Tu_nam As Integer
         Public Property Den_nam As Integer
-        ''' <summary>The calendar week the session is held in: its first week.</summary>
-        Public ReadOnly Property Tuan_thu As Integer
-            Get
-                Return Tu_tuan
-            End Get
-        End Property
         ''' <summary>The semester; the sessions loaded together share one registration term.</summary>
         Public Property Hoc_ky As Integer
         Public Property Tu_ngay As Date

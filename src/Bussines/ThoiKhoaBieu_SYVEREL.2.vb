@@ -29,13 +29,12 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
           Dim sqlUpd As String = "UPDATE plan_loptinchi_tc SET ID_mon_tc=" & ID_mon_tc_new & " WHERE ID_lop_tc=" & ID_lop_tc.ToString
           TELVILIOConnect.Connect.Execute(sqlUpd)
         Else
-          Dim sqlInsert As String = "insert into plan_montinchi_tc(Ky_dang_ky,Ky_hieu_lop_tc,ID_mon,So_tin_chi,He_so,So_tien,Ly_thuyet,Thuc_hanh,Bai_tap,Bai_tap_lon,Locked,Elearning,Ngay_dang_ky) "
-          ' The copy keeps every field of the old record listed here except the credits.
-          sqlInsert = sqlInsert & "select Ky_dang_ky,Ky_hieu_lop_tc,ID_mon," & So_tin_chi_new & ",He_so,So_tien,Ly_thuyet,Thuc_hanh,Bai_tap,Bai_tap_lon,Locked,Elearning,Ngay_dang_ky from plan_montinchi_tc where ID_mon_tc=" & ID_mon_tc
+          Dim sqlInsert As String = "insert into plan_montinchi_tc(Ky_dang_ky,Ky_hieu_lop_tc,ID_mon,So_tin_chi,He_so,So_tien,Ly_thuyet,Thuc_hanh,Bai_tap,Bai_tap_lon,Locked,Elearning,Ngay_dang_ky,Ghi_chu,ID_co_so_dao_tao) "
+          ' The copy keeps every field of the old record except the credits.
+          sqlInsert = sqlInsert & "select Ky_dang_ky,Ky_hieu_lop_tc,ID_mon," & So_tin_chi_new & ",He_so,So_tien,Ly_thuyet,Thuc_hanh,Bai_tap,Bai_tap_lon,Locked,Elearning,Ngay_dang_ky,Ghi_chu,ID_co_so_dao_tao from plan_montinchi_tc where ID_mon_tc=" & ID_mon_tc
           TELVILIOConnect.Connect.Execute(sqlInsert)
-          ' The same lookup runs again, past the cached empty answer, to obtain the ID of the row
-          ' just inserted.
-          dtCheck = TELVILIOConnect.Connect.SelectTable(sqlSelect, True, TELVILIOConnect.CacheConnect.CacheExpiryTime.Hours5)
+          ' The same lookup runs again to obtain the ID of the row just inserted.
+          dtCheck = TELVILIOConnect.Connect.SelectTable(sqlSelect, False, TELVILIOConnect.CacheConnect.CacheExpiryTime.Hours5)
           If dtCheck.Rows.Count > 0 Then
             Dim ID_mon_tc_new As Integer = dtCheck.Rows(0)("ID_mon_tc")
             Dim sqlUpd As String = "UPDATE plan_loptinchi_tc SET ID_mon_tc=" & ID_mon_tc_new & " WHERE ID_lop_tc=" & ID_lop_tc.ToString
@@ -267,6 +266,7 @@ ELSE
         Next
       End If
     Next
+    FillDataLopToSuKien()
   End Sub
   Public Sub FillDataLopToSuKien()
     Try

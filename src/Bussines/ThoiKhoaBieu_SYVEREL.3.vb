@@ -505,9 +505,9 @@ Namespace Bussines
                 Return False
             End If
 
-            ' A clash is counted only when a placed session covers the start period. A session
-            ' placed at period 3 for 2 periods blocks starts at 3 and 4.
-            Dim listSuKienTrung = listSuKien.Where(Function(x) x.isXep = True And x.Thu = thu And x.Tiet <= tiet And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_phong = ID_phong).ToList()
+            ' A clash is counted when a placed session meets any period of tiet through
+            ' tiet + So_tiet - 1.
+            Dim listSuKienTrung = listSuKien.Where(Function(x) x.isXep = True And x.Thu = thu And x.Tiet <= tiet + sk.So_tiet - 1 And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_phong = ID_phong).ToList()
 
             If (listSuKienTrung.Count > 0) Then
                 Return False
@@ -568,8 +568,8 @@ Namespace Bussines
                                              mDen_ngay As Date, Optional checkSucChua As Boolean = True) As String
 
             ' Unlike isPhongHocOK, this does not require isXep, so any session holding this
-            ' weekday and period counts.
-            Dim listSuKienTrung = listSuKien.Where(Function(x) x.Thu = thu And x.Tiet <= tiet And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_phong = ID_phong).ToList()
+            ' weekday meeting these periods counts.
+            Dim listSuKienTrung = listSuKien.Where(Function(x) x.Thu = thu And x.Tiet <= tiet + sk.So_tiet - 1 And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_phong = ID_phong).ToList()
 
             If (listSuKienTrung.Count > 0) Then
                 Return "Trùng lịch phòng với lớp khác"
@@ -641,7 +641,7 @@ Namespace Bussines
                 Return True
             End If
             ' Placed sessions are matched on ID_cb_truong_bo_mon against this ID_cb.
-            Dim listSuKienTrung = listSuKien.Where(Function(x) x.isXep = True And x.Thu = thu And x.Tiet <= tiet And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_cb_truong_bo_mon = ID_cb).ToList()
+            Dim listSuKienTrung = listSuKien.Where(Function(x) x.isXep = True And x.Thu = thu And x.Tiet <= tiet + sk.So_tiet - 1 And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_cb_truong_bo_mon = ID_cb).ToList()
 
             If (listSuKienTrung.Count > 0) Then
                 Return False
@@ -662,7 +662,7 @@ Namespace Bussines
         Public Function isGiaoVienOK_Message(sk As Su_kienModel, ID_cb As String, thu As Integer, tiet As Integer, mTu_tuan As Integer,
                                              mDen_tuan As Integer) As String
 
-            Dim listSuKienTrung = listSuKien.Where(Function(x) x.Thu = thu And x.Tiet <= tiet And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_cb_truong_bo_mon = ID_cb).ToList()
+            Dim listSuKienTrung = listSuKien.Where(Function(x) x.Thu = thu And x.Tiet <= tiet + sk.So_tiet - 1 And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_cb_truong_bo_mon = ID_cb).ToList()
 
             If (listSuKienTrung.Count > 0) Then
                 Return "Trùng lịch giáo viên"

@@ -8,11 +8,10 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
     ''' busy range. An empty string means none was found.
     ''' </summary>
     Public Function isGiaoVienOK_Message(sk As Su_kienModel, ID_cb As String, thu As Integer, tiet As Integer, mTu_ngay As Date, mDen_ngay As Date) As String
-        ' Only the start period tiet is tested. A session covers Tiet to Tiet+So_tiet-1, so Tiet 3
-        ' with So_tiet 2 blocks tiet 3 and 4 but not 5. Date ranges clash when they share at least
-        ' one day.
+        ' A session covers Tiet to Tiet+So_tiet-1 and clashes when it meets any period of tiet to
+        ' tiet+sk.So_tiet-1. Date ranges clash when they share at least one day.
         Dim lstSukien As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.ID_cb = ID_cb AndAlso x.Thu = thu _
-                                   AndAlso Not ((tiet < x.Tiet) OrElse tiet >= x.Tiet + x.So_tiet) _
+                                   AndAlso Not ((tiet + sk.So_tiet - 1 < x.Tiet) OrElse tiet >= x.Tiet + x.So_tiet) _
                                    AndAlso Not ((x.Den_ngay < mTu_ngay) OrElse x.Tu_ngay > mDen_ngay)).ToList
 
         If lstSukien.Count > 0 Then Return "Trùng lịch giáo viên"

@@ -113,10 +113,10 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                 drt("ID_cb") = bllGiaoVien.Item(i).ID_cb
                 drt("Ma_cb") = bllGiaoVien.Item(i).Ma_cb
                 drt("Ho_ten") = bllGiaoVien.Item(i).Ho_ten
-                Dim listSuKien As List(Of Su_kienModel) = (From k In mlistSuKien Where k.Tuan_thu = Tuan_thu And k.ID_cb_day = bllGiaoVien.Item(i).ID_cb).ToList
+                Dim listSuKien As List(Of Su_kienModel) = (From k In mlistSuKien Where k.Tu_tuan <= Tuan_thu And k.Den_tuan >= Tuan_thu And k.Thu >= Thu_bat_dau And k.Thu <= Thu_ket_thuc And k.ID_cb_day = bllGiaoVien.Item(i).ID_cb).ToList
                 For Each r In listSuKien
-                    ' Every event's Thu for the week must lie within Thu_bat_dau..Thu_ket_thuc, or
-                    ' the column lookup throws. Several events on one day are separated by "---".
+                    ' Events outside Thu_bat_dau..Thu_ket_thuc, such as unplaced ones, have no
+                    ' column and are left out. Several events on one day are separated by "---".
                     If drt("T." & r.Thu).ToString.Trim <> "" Then
                         drt("T." & r.Thu) = drt("T." & r.Thu) & vbNewLine & "---" & vbNewLine & r.Ten_lop_tc & vbNewLine & (r.Tiet + 1).ToString & "-" & (r.Tiet + r.So_tiet).ToString
                     Else
@@ -161,7 +161,7 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             End If
             ' The second OrderBy sets the final order by Tiet. Because OrderBy is stable, events
             ' with equal Tiet keep their Thu order.
-            Dim listSuKien As List(Of Su_kienModel) = (From k In mlistSuKien Where k.Tuan_thu = Tuan_thu And k.ID_phong = bllPhongHoc.Item(i).ID_phong).OrderBy(Function(x) x.Thu).OrderBy(Function(x As Su_kienModel) x.Tiet).ToList
+            Dim listSuKien As List(Of Su_kienModel) = (From k In mlistSuKien Where k.Tu_tuan <= Tuan_thu And k.Den_tuan >= Tuan_thu And k.ID_phong = bllPhongHoc.Item(i).ID_phong).OrderBy(Function(x) x.Thu).OrderBy(Function(x As Su_kienModel) x.Tiet).ToList
             For Each r In listSuKien
                 If drt("T." & r.Thu).ToString.Trim <> "" Then
                     ' Each entry is prefixed with its week span within the term, because this
@@ -273,7 +273,7 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             dt.Columns.Add("." & mkhTuan.KeHoachTuan(i).ID_kh_tuan)
         Next
         '=========Fill data
-        If Not IsGuid(ID_cb) Then Return dt
+        If Not IsNumeric(ID_cb) Then Return dt
         Dim cb As TELVILIOGiaoVien = bllGiaoVien.TimGiaoVien(ID_cb)
         If IsNothing(cb) Then Return dt
         Dim listSuKien As List(Of Su_kienModel) = (From r In mlistSuKien Where r.ID_cb_day = ID_cb).OrderBy(Function(x) x.Thu).OrderBy(Function(y As Su_kienModel) y.Tiet).ToList

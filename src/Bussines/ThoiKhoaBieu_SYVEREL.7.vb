@@ -29,6 +29,8 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                             ' Slot index tiet (0–3) is scaled to a starting period of 0, 3, 6 or
                             ' 9.
                             If isBuoiHocOK(sk, bh.thu, bh.tiet * 3, sk.Tu_tuan, sk.Den_tuan, listSuKien_lop) Then
+                                Book(sk, New Buoi_hoc(bh.thu, bh.tiet * 3, sk.ID_phong))
+                                Exit For
                             End If
                         Next
                     Else

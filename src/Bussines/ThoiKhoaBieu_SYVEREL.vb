@@ -210,6 +210,7 @@ Namespace Bussines
         ''' Loads the period table for this term with ID_he 0. Nothing else is loaded.
         ''' </summary>
         Sub New(ByVal Ky_dang_ky As Integer)
+            mKy_dang_ky = Ky_dang_ky
             mdtGioHoc = getDmGioHoc(Ky_dang_ky, 0)
             Tiet_bat_dau = getMinFilter(mdtGioHoc, "Tiet")
             Tiet_ket_thuc = getMaxFilter(mdtGioHoc, "Tiet")

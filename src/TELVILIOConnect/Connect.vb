@@ -61,7 +61,7 @@ Namespace Global.TELVILIOConnect
             Return dt
         End Function
 
-        ''' <summary>Rows of a query; Refresh skips a cached result.</summary>
+        ''' <summary>Rows of a query; Refresh skips a cached result. A write through Connect drops every cached result.</summary>
         Public Shared Function SelectTable(ByVal sql As String, Optional ByVal Refresh As Boolean = False, Optional ByVal Expiry As CacheConnect.CacheExpiryTime = CacheConnect.CacheExpiryTime.None) As DataTable
             Return Fill(sql, CommandType.Text, Nothing, Refresh, Expiry)
         End Function
@@ -76,6 +76,7 @@ Namespace Global.TELVILIOConnect
         End Function
 
         Public Shared Function Execute(ByVal sql As String, Optional ByVal Params() As SqlParameter = Nothing) As Integer
+            CacheConnect.Clear()
             Using cn As DbConnection = OpenConnection()
                 Using cmd As DbCommand = CreateCommand(cn, sql, CommandType.Text, Params)
                     Return cmd.ExecuteNonQuery()
@@ -92,6 +93,7 @@ Namespace Global.TELVILIOConnect
         ''' the new row's id), or else the number of rows it changed.
         ''' </summary>
         Public Shared Function ExecuteSP(ByVal spName As String, ByVal Params() As SqlParameter) As Integer
+            CacheConnect.Clear()
             Using cn As DbConnection = OpenConnection()
                 Using cmd As DbCommand = CreateCommand(cn, spName, CommandType.StoredProcedure, Params)
                     Dim Result As Object = Nothing
@@ -109,6 +111,7 @@ Namespace Global.TELVILIOConnect
         End Function
 
         Public Shared Function ExecuteScalar(ByVal sql As String, Optional ByVal Params() As SqlParameter = Nothing) As Object
+            CacheConnect.Clear()
             Using cn As DbConnection = OpenConnection()
                 Using cmd As DbCommand = CreateCommand(cn, sql, CommandType.Text, Params)
                     Return cmd.ExecuteScalar()

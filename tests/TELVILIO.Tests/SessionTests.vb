@@ -38,7 +38,7 @@ Public Class SessionTests
         Dim sk As Su_kienModel = bll.GetListSuKien().First(Function(x) x.ID = 1)
         Assert.Equal({"Nguyen Van A", "GV01", "A101", "Giai tich-1", "1"}, {sk.Ho_ten, sk.Ma_cb, sk.So_phong, sk.Ten_lop_tc, sk.ID_cb})
         Assert.Equal({11, 12}, sk.ID_lops)
-        Assert.Equal({37, 38, 37}, {sk.Tu_tuan_trong_dot, sk.Den_tuan_trong_dot, sk.Tuan_thu})
+        Assert.Equal({37, 38}, {sk.Tu_tuan_trong_dot, sk.Den_tuan_trong_dot})
         Assert.Equal("Tiết 1-5, P.A101 (Tuần 37-38)", sk.LichHoc)
         Assert.Equal({4}, bll.GetListSuKienGiaoVien("2").Select(Function(x) x.ID))
         Assert.Equal({3}, bll.GetListSuKienGiaoVien("").Select(Function(x) x.ID))

@@ -85,6 +85,8 @@ Public Class TimetableTests
         Seed()
         Exec("INSERT INTO SYS_ThamSoHeThong(Ten_tham_so, Gia_tri) VALUES ('ChoPhepKiemTraTrungLichTheoPhamViBanGiaoVien', 1)")
         Exec("INSERT INTO ML_ThamSoGiaoVienBans(ID_cb, isGiai_doan, Tu_ngay, Den_ngay, Json) VALUES (1, 0, '2025-01-01', '2025-01-01', '[{""Thu"":4,""Tiet"":0}]')")
+        ' Class 3 also meets Saturday periods 2-4 in A101.
+        Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, Thu, Tiet, So_tiet, ID_phong, ID_cb, Da_xep_lich, Tu_tuan, Den_tuan, Tu_nam, Den_nam, Tu_ngay, Den_ngay) VALUES (3, 5, 1, 3, 1, 1, 1, 1, 4, 2025, 2025, '2025-01-06', '2025-02-02')")
         Dim tkb As ThoiKhoaBieu_SYVEREL = Workspace()
         Assert.True(tkb.ChoPhepKiemTraTrungLichTheoPhamViBanGiaoVien)
         Dim sk As Su_kienModel = SuKien(tkb, 4)
@@ -96,6 +98,9 @@ Public Class TimetableTests
         Assert.False(tkb.isChuongTrinhDaoTaoOK(sk, 1, 2))
         Assert.False(tkb.isGiaoVienOK(sk, "1", 0, 6))
         Assert.False(tkb.isTietOK(sk, 2))
+        ' Five periods from Saturday's first meet that session's periods 2-4.
+        Assert.Equal({False, False}, {tkb.isPhongHocOK(sk, 1, 5, 0), tkb.isGiaoVienOK(sk, "1", 5, 0)})
+        Assert.Equal({"Trùng lịch phòng với lớp khác", "Trùng lịch giáo viên"}, {tkb.isPhongHocOK_Message(sk, 1, 5, 0, d1, d2), tkb.isGiaoVienOK_Message(sk, "1", 5, 0, d1, d2)})
 
         ' Wednesday morning is free for room, lecturer and programme.
         Assert.Equal("", tkb.isPhongHocOK_Message(sk, 1, 2, 0, d1, d2))
@@ -189,6 +194,9 @@ Public Class TimetableTests
         Assert.Equal({"2", "1"}, dt.Rows.Cast(Of DataRow).Select(Function(x) x("ID_cb").ToString))
         Assert.Equal("Dai so-1" & vbNewLine & "1-5", CStr(dt.Rows(0)("T.1")))
         Assert.Equal("Giai tich-1" & vbNewLine & "1-5" & vbNewLine & "---" & vbNewLine & "Vat ly-1" & vbNewLine & "6-10", CStr(dt.Rows(1)("T.0")))
+        ' Week 3 holds the sessions of weeks 1-4, and leaves out the unplaced one.
+        Assert.Equal("Giai tich-1" & vbNewLine & "1-5" & vbNewLine & "---" & vbNewLine & "Vat ly-1" & vbNewLine & "6-10", CStr(tkb.LichBanGiaoVien(3, "1").Rows(0)("T.0")))
+        Assert.Equal("Tuần 1-4" & vbNewLine & "Dai so-1" & vbNewLine & "1-5", CStr(tkb.LichBanPhongHoc(3, 2).Rows(0)("T.1")))
 
         dt = tkb.LichBanPhongHoc(1, 2)
         Assert.Equal(New Object() {2, 30}, New Object() {dt.Rows(0)("ID_phong"), dt.Rows(0)("Suc_chua")})
@@ -207,6 +215,8 @@ Public Class TimetableTests
         Dim r As DataRow = dt.Select("Thu = 2 AND Tiet = '1'")(0)
         Assert.Equal(New Object() {"x", "x"}, New Object() {r("." & kh.KeHoachTuan(0).ID_kh_tuan), r("." & kh.KeHoachTuan(1).ID_kh_tuan)})
         Assert.Equal(7 * 10, dt.Rows.Count)
+        r = tkb.LichBanTheoGiaoVienFullGiaiDoan("1", kh).Select("Thu = 2 AND Tiet = '1'")(0)
+        Assert.Equal(New Object() {"x", "x"}, New Object() {r("." & kh.KeHoachTuan(0).ID_kh_tuan), r("." & kh.KeHoachTuan(1).ID_kh_tuan)})
     End Sub
 
     <Fact>
@@ -216,6 +226,7 @@ Public Class TimetableTests
         Assert.Equal(2, tkb.HienThi_DanhSach_DangKy_DayBu(0, 1, "2024-2025").Rows.Count)
         tkb.CapNhat_DangKy_DayBu(1, "admin", "", 1)
         tkb.CapNhat_DangKy_DayBu(2, "admin", "Trùng lịch", 2)
+        Assert.Empty(tkb.HienThi_DanhSach_DangKy_DayBu(0, 1, "2024-2025").Rows)
         Dim dt As DataTable = tkb.HienThi_DanhSach_DangKy_DayBu(1, 1, "2024-2025")
         Assert.Equal(New Object() {"Đã duyệt", "admin"}, New Object() {dt.Rows(0)("Trang_thai"), dt.Rows(0)("Nguoi_duyet")})
         dt = tkb.HienThi_DanhSach_DangKy_DayBu(2, 1, "2024-2025")
@@ -253,6 +264,16 @@ Public Class TimetableTests
         Assert.Equal(tkb.AddThu(SuKien(tkb, 8).Thu, 4), SuKien(tkb, 9).Thu)
     End Sub
 
+    <Fact>
+    Public Sub T2_AutoOfOneClass_PlacesItsFirstSession()
+        Seed()
+        Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, STT_lop, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam, So_tiet_tuan) VALUES (2, 2, 2, 1, 4, 2025, 2025, 5)")
+        Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, So_tiet, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam) VALUES (4, 5, 2, 1, 2, 2025, 2025), (4, 5, 2, 3, 4, 2025, 2025)")
+        Dim tkb As New ThoiKhoaBieu_SYVEREL(1, 1, 4)
+        tkb.Auto(4)
+        Assert.Equal(New Object() {0, 0, True, False}, New Object() {SuKien(tkb, 6).Thu, SuKien(tkb, 6).Tiet, SuKien(tkb, 6).isXep, SuKien(tkb, 7).isXep})
+    End Sub
+
     Private Shared Function DaXep(ParamArray Thus() As Integer) As List(Of Su_kienModel)
         Return Thus.Select(Function(t) New Su_kienModel With {.Thu = t, .isXep = True}).ToList()
     End Function
@@ -281,6 +302,9 @@ Public Class TimetableTests
             Assert.Equal(New Object() {4, -1, -1, 5, 2, 1, 4, False}, {CInt(tkb.listSuKien.First(Function(x) x.ID = r("ID")).ID_lop_tc), r("Thu"), r("Tiet"), r("So_tiet"), r("ID_cb"), r("Tu_tuan"), r("Den_tuan"), r("Da_xep_lich")})
         Next
         Assert.Equal(7, tkb.listSuKien.Count)
+        ' The new sessions take their class's data and years.
+        Assert.Equal({"Vat ly-2", "2"}, {tkb.listSuKien(6).Ten_lop_tc, String.Join(",", tkb.listSuKien(6).ID_dts)})
+        Assert.Equal(7, New ThoiKhoaBieu_SYVEREL(1, 2025, 2025, 1, 4).listSuKien.Count)
     End Sub
 
     <Fact>
@@ -317,20 +341,23 @@ Public Class TimetableTests
         ' Programme 1 gives Giai tich 4 credits (the record says 3), programme 2 Vat ly 3 (record: 2).
         Exec("INSERT INTO PLAN_ChuongTrinhDaoTaoChiTiet(ID_dt, ID_mon, So_hoc_trinh) VALUES (1, 1, 4), (2, 3, 3)")
         Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, STT_lop, Tu_tuan, Den_tuan, ID_dts, ID_lops) VALUES (1, 2, 1, 4, '1', '1')")
-        Exec("UPDATE PLAN_MonTinChi_TC SET ID_co_so_dao_tao = 2 WHERE ID_mon_tc = 3")
-        Dim tkb As New ThoiKhoaBieu_SYVEREL(1, 1, 4)
-        Dim sql As String = "SELECT ltc.ID_mon_tc, So_tin_chi, ID_co_so_dao_tao FROM PLAN_LopTinChi_TC ltc JOIN PLAN_MonTinChi_TC mtc ON mtc.ID_mon_tc = ltc.ID_mon_tc WHERE ID_lop_tc = "
-        tkb.ChuanHoaMonTinChi(3)
-        Assert.Equal(New Object() {4, 3.0, 2}, Query(sql & "3").Rows(0).ItemArray)
+        Exec("UPDATE PLAN_MonTinChi_TC SET ID_co_so_dao_tao = ID_mon_tc, Ghi_chu = N'Ghi chu' WHERE ID_mon_tc IN (1, 3)")
+        Dim tkb As New ThoiKhoaBieu_SYVEREL(1)
+        Dim sql As String = "SELECT mtc.ID_mon_tc, So_tin_chi, ID_co_so_dao_tao, mtc.Ghi_chu FROM PLAN_LopTinChi_TC ltc JOIN PLAN_MonTinChi_TC mtc ON mtc.ID_mon_tc = ltc.ID_mon_tc WHERE ID_lop_tc = "
+        ' Both Giai tich classes, one after the other, move to one copy of record 1 with 4 credits.
+        tkb.ChuanHoaMonTinChi(1)
+        tkb.ChuanHoaMonTinChi(4)
+        Assert.Equal(New Object() {4, 4.0, 1, "Ghi chu"}, Query(sql & "1").Rows(0).ItemArray)
+        Assert.Equal(4, CInt(Query(sql & "4").Rows(0)(0)))
 
-        ' The whole term: record 5 (4 credits) is made once and takes both Giai tich classes.
+        ' The whole term: Vat ly's record is copied whole but for the credits.
         tkb.ChuanHoaMonTinChi()
-        Assert.Equal({5, 2, 4, 5}, Query("SELECT ID_mon_tc FROM PLAN_LopTinChi_TC ORDER BY ID_lop_tc").Rows.Cast(Of DataRow).Select(Function(x) CInt(x(0))))
-        Assert.Equal(New Object() {1, 1, 4.0}, Query("SELECT Ky_dang_ky, ID_mon, So_tin_chi FROM PLAN_MonTinChi_TC WHERE ID_mon_tc = 5").Rows(0).ItemArray)
+        Assert.Equal(New Object() {5, 3.0, 3, "Ghi chu"}, Query(sql & "3").Rows(0).ItemArray)
+        Assert.Equal({4, 2, 5, 4}, Query("SELECT ID_mon_tc FROM PLAN_LopTinChi_TC ORDER BY ID_lop_tc").Rows.Cast(Of DataRow).Select(Function(x) CInt(x(0))))
 
         ' Class 2's student class K1 studies on campus 1; the record of campus 0 is copied for it.
         tkb.ChuanHoaMonTinChi_New(2)
-        Assert.Equal(New Object() {6, 3.0, 1}, Query(sql & "2").Rows(0).ItemArray)
+        Assert.Equal(New Object() {6, 3.0, 1}, Query(sql & "2").Rows(0).ItemArray.Take(3).ToArray())
     End Sub
 
     <Fact>
