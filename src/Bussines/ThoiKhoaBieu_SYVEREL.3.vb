@@ -567,7 +567,7 @@ Namespace Bussines
         Public Function isPhongHocOK_Message(sk As Su_kienModel, ID_phong As Integer, thu As Integer, tiet As Integer, mTu_ngay As Date,
                                              mDen_ngay As Date, Optional checkSucChua As Boolean = True) As String
 
-            ' Unlike isPhongHocOK, this does not require isXep, so any session holding this
+            ' Unlike isPhongHocOK, this does not require isXep, so any session on this
             ' weekday meeting these periods counts.
             Dim listSuKienTrung = listSuKien.Where(Function(x) x.Thu = thu And x.Tiet <= tiet + sk.So_tiet - 1 And x.Tiet + x.So_tiet - 1 >= tiet And x.ID_phong = ID_phong).ToList()
 
