@@ -189,6 +189,8 @@ Namespace DataAccess
             Connect.Execute("DELETE FROM MARK_DiemThi WHERE ID_diem = @ID_diem", {P("@ID_diem", ID_diem)})
             Return Connect.Execute("DELETE FROM MARK_Diem WHERE ID_diem = @ID_diem", {P("@ID_diem", ID_diem)})
         End Function
+        ''' <summary>The 4-point score that the conversion table gives the sitting's letter; NULL for a letter it does not hold.</summary>
+        Private Const DIEM_SO_CUA_CHU As String = "(SELECT TOP 1 Diem_so FROM MARK_DiemQuyDoi WHERE Diem_chu = @Diem_chu ORDER BY Tu_diem DESC)"
         Private Shared Function ThamSoThi(ByVal ID_diem As Integer, ByVal obj As TELVILIODiemThi) As SqlParameter()
             Return {P("@ID_diem", ID_diem), P("@Lan_thi", obj.Lan_thi), P("@Hoc_ky", obj.Hoc_ky_thi), P("@Nam_hoc", obj.Nam_hoc_thi), P("@Ky_phu", obj.Ky_phu),
                     P("@Diem_thi", If(obj.Diem_thi < 0, Nothing, CObj(obj.Diem_thi))), P("@TBCMH", If(obj.TBCMH < 0, Nothing, CObj(obj.TBCMH))), P("@Diem_chu", obj.Diem_chu),
@@ -197,13 +199,13 @@ Namespace DataAccess
         ''' <summary>Stores a sitting of a grade record (scores of -1 as none); gives back its new id.</summary>
         Public Function ThemMoi_TELVILIODiemThi(ByVal ID_diem As Integer, ByVal obj As TELVILIODiemThi) As Integer
             Return ThemMoi("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Ky_phu, Diem_thi, TBCMH, Diem_chu, Diem_so, Ghi_chu, Locked, So_bao_danh, So_phach) " &
-                           "VALUES (@ID_diem, @Lan_thi, @Hoc_ky, @Nam_hoc, @Ky_phu, @Diem_thi, @TBCMH, @Diem_chu, (SELECT TOP 1 Diem_so FROM MARK_DiemQuyDoi WHERE Diem_chu = @Diem_chu ORDER BY Tu_diem DESC), @Ghi_chu, @Locked, @So_bao_danh, @So_phach)", ThamSoThi(ID_diem, obj))
+                           "VALUES (@ID_diem, @Lan_thi, @Hoc_ky, @Nam_hoc, @Ky_phu, @Diem_thi, @TBCMH, @Diem_chu, " & DIEM_SO_CUA_CHU & ", @Ghi_chu, @Locked, @So_bao_danh, @So_phach)", ThamSoThi(ID_diem, obj))
         End Function
         ''' <summary>Rewrites the scores of sitting Lan_thi in the sitting's term; a locked sitting stays as it is.</summary>
         Public Function CapNhat_TELVILIODiemThi(ByVal obj As TELVILIODiemThi, ByVal ID_diem As Integer, ByVal Lan_thi As Integer) As Integer
             Dim Params() As SqlParameter = ThamSoThi(ID_diem, obj)
             Params(1).Value = Lan_thi
-            Return Connect.Execute("UPDATE MARK_DiemThi SET Diem_thi = @Diem_thi, TBCMH = @TBCMH, Diem_chu = @Diem_chu, Diem_so = (SELECT TOP 1 Diem_so FROM MARK_DiemQuyDoi WHERE Diem_chu = @Diem_chu ORDER BY Tu_diem DESC), Ghi_chu = @Ghi_chu " &
+            Return Connect.Execute("UPDATE MARK_DiemThi SET Diem_thi = @Diem_thi, TBCMH = @TBCMH, Diem_chu = @Diem_chu, Diem_so = " & DIEM_SO_CUA_CHU & ", Ghi_chu = @Ghi_chu " &
                                    "WHERE ID_diem = @ID_diem AND Lan_thi = @Lan_thi AND Hoc_ky = @Hoc_ky AND Nam_hoc = @Nam_hoc AND Ky_phu = @Ky_phu AND Locked = 0", Params)
         End Function
         Public Function CapNhat_TELVILIODiemThiLock(ByVal ID_diem As Integer, ByVal Locked As Integer, ByVal Lan_thi As Integer) As Integer
