@@ -541,7 +541,7 @@ Namespace Bussines
         End Function
 
         Private Function isPhongHocOK_ByThuTiet(ID_phong As Integer, Thu As Integer, Tiet As Integer, So_tiet As Integer, Tu_tuan As Integer, Den_tuan As Integer) As Boolean
-            Dim listSuKienTrung = listSuKien.Where(Function(x) x.Thu = Thu And x.Tiet <= Tiet And x.Tiet + x.So_tiet - 1 >= Tiet And x.ID_phong = ID_phong).ToList()
+            Dim listSuKienTrung = listSuKien.Where(Function(x) x.Thu = Thu And x.Tiet <= Tiet + So_tiet - 1 And x.Tiet + x.So_tiet - 1 >= Tiet And x.Tu_tuan <= Den_tuan And x.Den_tuan >= Tu_tuan And x.ID_phong = ID_phong).ToList()
 
             If (listSuKienTrung.Count > 0) Then
                 Return False

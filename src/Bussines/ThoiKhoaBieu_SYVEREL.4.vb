@@ -37,10 +37,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
         Return String.Empty
     End Function
     Public Function isGiaoVienCoSoOK_Message(sk As Su_kienModel, ID_cb As String, thu As Integer, tiet As Integer, mTu_tuan As Integer, mDen_tuan As Integer) As String
-        ' Tests sk.Tiet, not the tiet argument. The returned text is a question, so a hit asks the
-        ' user whether to place anyway.
+        ' The returned text is a question, so a hit asks the user whether to place anyway.
         Dim lstSukien As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.ID_cb = ID_cb AndAlso x.Thu = thu _
-                                   AndAlso Not ((sk.Tiet < x.Tiet) OrElse sk.Tiet >= x.Tiet + x.So_tiet) _
+                                   AndAlso Not ((tiet < x.Tiet) OrElse tiet >= x.Tiet + x.So_tiet) _
                                    AndAlso Not ((x.Den_tuan < mTu_tuan) OrElse x.Tu_tuan > mDen_tuan)).ToList
 
         If lstSukien.Count > 0 Then
@@ -59,7 +58,7 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
     End Function
     Public Function isGiaoVienCoSoOK_Message(sk As Su_kienModel, ID_cb As String, thu As Integer, tiet As Integer, mTu_ngay As Date, mDen_ngay As Date) As String
         Dim lstSukien As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.ID_cb = ID_cb AndAlso x.Thu = thu _
-                                   AndAlso Not ((sk.Tiet < x.Tiet) OrElse sk.Tiet >= x.Tiet + x.So_tiet) _
+                                   AndAlso Not ((tiet < x.Tiet) OrElse tiet >= x.Tiet + x.So_tiet) _
                                    AndAlso Not ((x.Den_ngay < mTu_ngay) OrElse x.Tu_ngay > mDen_ngay)).ToList
 
         If lstSukien.Count > 0 Then

@@ -60,12 +60,12 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             If s.ID <> sk.ID Then
                 ' Week ranges also touch-overlap. For example, weeks 1–8 and 8–15 count as
                 ' overlapping.
-                If sk.Tu_tuan <= s.Den_tuan And sk.Den_tuan >= s.Tu_tuan Then
-                    If sk.Thu = s.Thu Then
+                If Tu_tuan <= s.Den_tuan And Den_tuan >= s.Tu_tuan Then
+                    If thu = s.Thu Then
                         ' Period ranges are inclusive at both ends, so back-to-back sessions
                         ' clash. For example, s.Tiet = 1 and So_tiet = 3 reach period 4, so
-                        ' sk.Tiet = 4 is rejected.
-                        If sk.Tiet <= s.Tiet + s.So_tiet And sk.Tiet + sk.So_tiet >= s.Tiet Then
+                        ' tiet = 4 is rejected.
+                        If tiet <= s.Tiet + s.So_tiet And tiet + sk.So_tiet >= s.Tiet Then
                             Return False
                         End If
                     End If

@@ -101,6 +101,9 @@ Public Class TimetableTests
         ' Five periods from Saturday's first meet that session's periods 2-4.
         Assert.Equal({False, False}, {tkb.isPhongHocOK(sk, 1, 5, 0), tkb.isGiaoVienOK(sk, "1", 5, 0)})
         Assert.Equal({"Trùng lịch phòng với lớp khác", "Trùng lịch giáo viên"}, {tkb.isPhongHocOK_Message(sk, 1, 5, 0, d1, d2), tkb.isGiaoVienOK_Message(sk, "1", 5, 0, d1, d2)})
+        ' The lecturer teaches class 3 on Monday afternoons: the candidate's period asks, not sk's own.
+        Dim coSo As String = "Lớp này học tại cơ sở: " & sk.ID_co_so & " giáo viên đã có lịch ở cơ sở: " & SuKien(tkb, 3).ID_co_so & ", trong thời điểm này! Bạn vẫn muốn xếp không?"
+        Assert.Equal({coSo, coSo}, {tkb.isGiaoVienCoSoOK_Message(sk, "1", 0, 6, 1, 4), tkb.isGiaoVienCoSoOK_Message(sk, "1", 0, 6, d1, d2)})
 
         ' Wednesday morning is free for room, lecturer and programme.
         Assert.Equal("", tkb.isPhongHocOK_Message(sk, 1, 2, 0, d1, d2))
@@ -137,6 +140,9 @@ Public Class TimetableTests
         Assert.Equal(1, tkb.TimPhongTrong(2, 0, 5, 1, 4, "", New List(Of Integer) From {2}))
         Assert.Equal(1, tkb.TimPhongTrong(2, 0, 5, 1, 4, "A%1"))
         Assert.Equal(0, tkb.TimPhongTrong(1, 0, 5, 1, 4, "B"))
+        ' Wednesday 2-6, weeks 2-4: A101 is busy at period 6; B202's period-2 class ended in week 1.
+        Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, Thu, Tiet, So_tiet, ID_phong, ID_cb, Da_xep_lich, Tu_tuan, Den_tuan, Tu_nam, Den_nam) VALUES (3, 2, 6, 2, 1, 1, 1, 2, 4, 2025, 2025), (2, 2, 2, 2, 2, 2, 1, 1, 1, 2025, 2025)")
+        Assert.Equal(2, Workspace().TimPhongTrong(2, 2, 5, 2, 4))
     End Sub
 
     <Fact>
@@ -268,7 +274,7 @@ Public Class TimetableTests
     Public Sub T2_AutoOfOneClass_PlacesItsFirstSession()
         Seed()
         Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, STT_lop, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam, So_tiet_tuan) VALUES (2, 2, 2, 1, 4, 2025, 2025, 5)")
-        Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, So_tiet, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam) VALUES (4, 5, 2, 1, 2, 2025, 2025), (4, 5, 2, 3, 4, 2025, 2025)")
+        Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, So_tiet, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam) VALUES (4, 5, 2, 1, 4, 2025, 2025), (4, 5, 2, 1, 4, 2025, 2025)")
         Dim tkb As New ThoiKhoaBieu_SYVEREL(1, 1, 4)
         tkb.Auto(4)
         Assert.Equal(New Object() {0, 0, True, False}, New Object() {SuKien(tkb, 6).Thu, SuKien(tkb, 6).Tiet, SuKien(tkb, 6).isXep, SuKien(tkb, 7).isXep})
