@@ -25,6 +25,7 @@ Partial Public Class Diem_Bussines
                 Else
                     ' -1 marks "no exam score" throughout this class.
                     objDiemThi.Lan_thi = Lan_thi
+                    objDiemThi.Ky_phu = Ky_phu
                     objDiemThi.Diem_thi = -1
                 End If
                 ' An ID_diem of 0 or below means the record is not stored yet. The ID returned by

@@ -132,7 +132,16 @@ Partial Public Class Diem_Bussines
                                     End If
                                     table.DefaultView.RowFilter = "1=1"
                                     table.DefaultView.RowFilter = "Lan_thi=2"
-                                    If id_diem_main_lan1 > 0 Then
+                                    ' A stored second attempt is reported as existing, paired
+                                    ' with its stored row, as a first attempt is below.
+                                    If table.DefaultView.Count > 0 Then
+                                        dtDiem_Sai.DefaultView.Sort = "ID_sv"
+                                        dtDiem_MoiChuan.DefaultView.Sort = "ID_sv"
+                                        If (dtDiem_Sai.DefaultView.Find(iID_sv) < 0 And dtDiem_MoiChuan.DefaultView.Find(iID_sv) < 0) Then
+                                            AddRowTable(dtDiem_MoiTonTai, iID_sv, sMaSV, table.DefaultView(0)("Hoc_ky"), table.DefaultView(0)("Nam_hoc").ToString, Lan_thi, ID_dv, ID_mon, ID_thanh_phan, Ty_le, sDiem, "Dữ liệu điểm đã có trong CSDL", iIDdiem, sHoTen, sLop, 0, table.DefaultView(0)("ID_diem").ToString, table.DefaultView(0)("ID_diem_main").ToString)
+                                            AddRowTable(dtDiem_TonTai, iID_sv, sMaSV, table.DefaultView(0)("Hoc_ky"), table.DefaultView(0)("Nam_hoc").ToString, Lan_thi, ID_dv, ID_mon, ID_thanh_phan, Ty_le, table.DefaultView(0)("Diem_thi").ToString, "Dữ liệu điểm trong CSDL", iIDdiem, sHoTen, sLop, table.DefaultView(0)("Locked").ToString, table.DefaultView(0)("ID_diem").ToString, table.DefaultView(0)("ID_diem_main").ToString)
+                                        End If
+                                    ElseIf id_diem_main_lan1 > 0 Then
                                         dtDiem_Sai.DefaultView.Sort = "ID_sv"
                                         dtDiem_MoiTonTai.DefaultView.Sort = "ID_sv"
                                         If (dtDiem_Sai.DefaultView.Find(iID_sv) < 0 And dtDiem_MoiTonTai.DefaultView.Find(iID_sv) < 0) Then

@@ -134,7 +134,18 @@ Namespace Bussines
                                             If dtdiem.DefaultView.Count > 0 Then ID_diem_m = dtdiem.DefaultView.Item(0)("ID_diem_main")
                                             dtdiem.DefaultView.RowFilter = "1=1"
                                             dtdiem.DefaultView.RowFilter = "Lan_thi=2"
-                                            If ID_diem_m > 0 Then
+                                            ' A stored attempt 2 is reported as existing, paired
+                                            ' with its stored row, as attempt 1 is below.
+                                            If dtdiem.DefaultView.Count > 0 Then
+                                                dtDiem_Sai.DefaultView.Sort = "ID_sv"
+                                                dtDiem_MoiChuan.DefaultView.Sort = "ID_sv"
+                                                If dtDiem_Sai.DefaultView.Find(mstr_ID) < 0 And dtDiem_MoiChuan.DefaultView.Find(mstr_ID) < 0 Then
+                                                    AddRowTable(dtDiem_MoiTonTai, mstr_ID, Ma, dtdiem.DefaultView.Item(0)("Hoc_ky"), dtdiem.DefaultView.Item(0)("Nam_hoc").ToString(), Lan_thi, ID_dv, ID_mon, _
+                                                   ID_thanh_phan, Ty_le, Diem_Tinh, "Dữ liệu điểm đã có trong CSDL", dt_Tach, Ten_lop, Ngay_sinh)
+                                                    AddRowTable(dtDiem_TonTai, mstr_ID, Ma, dtdiem.DefaultView.Item(0)("Hoc_ky"), dtdiem.DefaultView.Item(0)("Nam_hoc").ToString(), Lan_thi, ID_dv, ID_mon, _
+                                                      ID_thanh_phan, Ty_le, dtdiem.DefaultView.Item(0)("Diem_thi").ToString(), "Dữ liệu điểm trong CSDL", dt_Tach, Ten_lop, Ngay_sinh, dtdiem.DefaultView.Item(0)("Locked").ToString(), dtdiem.DefaultView.Item(0)("ID_diem").ToString(), dtdiem.DefaultView.Item(0)("ID_diem_main").ToString())
+                                                End If
+                                            ElseIf ID_diem_m > 0 Then
                                                 dtDiem_Sai.DefaultView.Sort = "ID_sv"
                                                 dtDiem_MoiTonTai.DefaultView.Sort = "ID_sv"
                                                 If dtDiem_Sai.DefaultView.Find(mstr_ID) < 0 And dtDiem_MoiTonTai.DefaultView.Find(mstr_ID) < 0 Then

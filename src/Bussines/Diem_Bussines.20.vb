@@ -36,11 +36,11 @@ Partial Public Class Diem_Bussines
         ' With no matching component marks the student is never flagged, even if an attendance
         ' mark would be 0.
         If Co_du_lieu Then
-            ' True when some checked component has data and either the weighted sum of the
-            ' non-attendance components is below 4, or an attendance component scored 0. For
-            ' example, one component with Diem 3 and Ty_le 1 gives T_tong 3, so the result is
-            ' True.
-            If T_tong < 4 Or Rt Then
+            ' True when some checked component has data and either the weighted average
+            ' T_tong / Ty_le_tong of the non-attendance components is below 4, or an attendance
+            ' component scored 0. For example, Diem 3 at Ty_le 30 and Diem 3 at Ty_le 70 give
+            ' 300 / 100 = 3, so the result is True.
+            If T_tong < 4 * Ty_le_tong Or Rt Then
                 Return True
             Else
                 Return False

@@ -305,7 +305,7 @@ Partial Public Class Diem_Bussines
                 dr.Item("TBCHT") = Format(TBCHT, "##.00")
                 dr.Item("TBCHT10") = Format(TBCHT10, "##.00")
                 dr.Item("ID_xep_loai") = dsXepLoaiHocTap.IDXepLoaiHocTap(TBCHT)
-                dr.Item("Xep_loai") = dsXepHangHocLuc.TELVILIOXepHangHocLuc(TBCHT)
+                dr.Item("Xep_loai") = dsXepLoaiHocTap.TELVILIOXepLoaiHocTap(TBCHT)
                 dr.Item("Nam_thu") = dsXepHangNamDaoTao.TELVILIOXepHangNamDaoTao(tong_hoc_trinh_)
                 If dem > 0 Then
                     dr.Item("So_mon_no") = dem

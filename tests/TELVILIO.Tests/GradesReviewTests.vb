@@ -87,7 +87,7 @@ Public Class GradesReviewTests
         ' By study: a zero attendance (MTC) or no component mark at all.
         Assert.Equal("SV03:MTC,SV04:Chưa có điểm TP", Ma(bll.DanhSachKhongDuDieuKienDuThi_TheoHocTap(1, False).DefaultView, "Ly_do"))
         Assert.Equal("SV01", Ma(bll.DanhSachDuDieuKienDuThi_TheoHocTap(1).DefaultView))
-        ' The exam bar only stops a zero attendance or a weighted test sum below 4.
+        ' The exam bar only stops a zero attendance or a weighted test average below 4.
         Assert.Equal("SV01,SV02", Ma(bll.DanhSachDuDieuKienDuThi(1).DefaultView))
         ' By fees owed for the sitting; a credit class the student is not in lists nobody.
         Exec("INSERT INTO MARK_NoHocPhi (ID_sv, ID_mon, Hoc_ky, Nam_hoc, Lan_thi) VALUES (2, 1, 1, '" & NAM & "', 1)")
@@ -96,6 +96,9 @@ Public Class GradesReviewTests
         ' The credit-class context pools the flat component marks: SV03 (0 x 10 + 2 x 20) / 30.
         Dim tc As New Diem_Bussines("P1", 1, NAM, 1, 0, 0, DanhSachSinhVien())
         Assert.Equal("SV03:Do điểm kiểm tra 1.33", Ma(tc.DanhSachKhongDuDieuKienDuThi(1, 5).DefaultView, "Ly_do"))
+        ' SV02's test at 3 (of weight 20) averages 3, below 4: the exam bar stops SV02 too.
+        Exec("UPDATE MARK_DiemThanhPhan SET Diem = 3 WHERE ID_diem = 4 AND ID_thanh_phan = 2")
+        Assert.Equal("SV01", Ma(New Diem_Bussines("P1", 1, NAM, 1, "1", DanhSachSinhVien()).DanhSachDuDieuKienDuThi(1).DefaultView))
     End Sub
 
     <Fact>
@@ -314,13 +317,21 @@ Public Class GradesReviewTests
         bll.CapNhat_ESSdata(xls, "P1", "1", NAM, 2, 1, "Ma", "Diem", TonTai, MoiTonTai, Sai, MoiChuan)
         Assert.Equal("SV01", Ma(MoiChuan.DefaultView))
         Assert.Equal("SV04:Phải chuyển về điểm lần thi 1", Ma(Sai.DefaultView, "Ghi_chu"))
+        ' A second sitting already stored (4) is reported as existing, not as new.
+        Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi) VALUES (1, 2, 1, '" & NAM & "', 4)")
+        bll.CapNhat_ESSdata(xls, "P1", "1", NAM, 2, 1, "Ma", "Diem", TonTai, MoiTonTai, Sai, MoiChuan)
+        Assert.Equal("SV01:4|", Ma(TonTai.DefaultView, "Diem") & "|" & Ma(MoiChuan.DefaultView))
         ' By candidate number.
         Dim thi As DataTable = Query("SELECT 101 AS So_bao_danh, s.Ma_sv, s.ID_dt, s.ID_sv, s.Ho_ten, l.Ten_lop FROM STU_HoSoSinhVien s JOIN STU_Lop l ON l.ID_lop = s.ID_lop WHERE s.Ma_sv = 'SV01'")
         Dim sbd As New DataTable
         sbd.Columns.Add("SBD") : sbd.Columns.Add("Diem")
+        Dim sbd2 As DataTable = sbd.Clone
         sbd.Rows.Add("101", "8")
         bll.CapNhat_ESSdata_Diem_SBD(thi, sbd, "P1", "1", NAM, 1, 1, "SBD", "Diem", TonTai, MoiTonTai, Sai, MoiChuan)
         Assert.Equal("SV01", Ma(MoiTonTai.DefaultView))
+        sbd2.Rows.Add("101", "8")
+        bll.CapNhat_ESSdata_Diem_SBD(thi, sbd2, "P1", "1", NAM, 2, 1, "SBD", "Diem", TonTai, MoiTonTai, Sai, MoiChuan)
+        Assert.Equal("SV01:4|", Ma(TonTai.DefaultView, "Diem") & "|" & Ma(MoiChuan.DefaultView))
         ' The stored component marks, and the symbols with a blank one to clear a mark.
         Assert.Equal(2, bll.getDiemTP_Sinhvien("P1", 1, 1, 0).Rows.Count)
         Dim kh As DataTable = bll.HienThi_TELVILIODiemKyHieu_DanhSach()

@@ -252,5 +252,8 @@ Public Class GradesSheetTests
         Assert.Equal("9|8.3|B|", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
         Assert.Equal("R", V(Lan(2, 1), "Diem_chu"))
         Assert.Equal("2", V(Lan(3, 1), "Diem_thi"))
+        ' Import into the supplementary term: SV01 gets a sitting there; the regular one stays as it was.
+        bll.LuuDiemThi_ImportExcel(1, 1, NAM, True)
+        Assert.Equal("False:9|8.3|B,True:||X", String.Join(",", Query("SELECT Ky_phu, Diem_thi, TBCMH, Diem_chu FROM MARK_DiemThi WHERE ID_diem = 1 AND Lan_thi = 1 ORDER BY Ky_phu").AsEnumerable.Select(Function(r) r(0).ToString & ":" & V(r, "Diem_thi", "TBCMH", "Diem_chu"))))
     End Sub
 End Class

@@ -125,8 +125,10 @@ Public Class GradesSummaryTests
         Assert.Equal("Trung bình 7.2", Cac(Cuong, "Xep_loai", "M1"))
         Assert.Equal(2.43, Hang(dt, 2)("TBCTL"))
         Assert.Equal(1, Hang(dt, 1)("Nam_thu"))
+        ' The category id and its name come from the same table, whatever the ability ranks are called.
+        Exec("UPDATE MARK_XepLoai SET Xep_loai = N'Hạng' WHERE Loai = 'XepHangHocLuc'")
         Dim moi As DataTable = Lop(0, "").TongHopDiemTinChiTichLuy_New(2, False)
-        Assert.Equal("3.14 7.40", Cac(Hang(moi, 1), "TBCHT", "TBCHT10"))
+        Assert.Equal("3.14 7.40 3 Khá", Cac(Hang(moi, 1), "TBCHT", "TBCHT10", "ID_xep_loai", "Xep_loai"))
     End Sub
 
     <Fact>
