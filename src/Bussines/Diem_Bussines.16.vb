@@ -382,12 +382,13 @@ Partial Public Class Diem_Bussines
                 ' Exam attempts with a negative Diem_so are not copied.
                 If objDiem.dsDiemThi.TELVILIODiemThi(i).Diem_so >= 0 Then
                     Dim objDiemThi As New TELVILIODiemThi
-                    ' Ghi_chu is set on the cached exam object in arrDiem before it is saved, so
-                    ' the stored copy carries "R" and the in-memory record keeps that mark
-                    ' afterwards.
+                    ' Ghi_chu is set on the cached exam object in arrDiem while it is saved, so
+                    ' the stored copy carries "R"; the in-memory record gets its own note back.
+                    Dim Ghi_chu As String = objDiem.dsDiemThi.TELVILIODiemThi(i).Ghi_chu
                     objDiem.dsDiemThi.TELVILIODiemThi(i).Ghi_chu = "R"
                     objDiemThi = objDiem.dsDiemThi.TELVILIODiemThi(i)
                     ThemMoi_TELVILIODiemThi(ID_diem, objDiemThi)
+                    objDiem.dsDiemThi.TELVILIODiemThi(i).Ghi_chu = Ghi_chu
                 End If
 
             Next
@@ -415,11 +416,13 @@ Partial Public Class Diem_Bussines
             For i As Integer = 0 To objDiem.dsDiemThi.Count - 1
                 If objDiem.dsDiemThi.TELVILIODiemThi(i).Diem_so >= 0 Then
                     Dim objDiemThi As New TELVILIODiemThi
-                    ' Same object as in the "R" copy, so running both copies on one record leaves
-                    ' whichever mark was written last.
+                    ' As in the "R" copy, the mark is set on the cached object only while it is
+                    ' saved.
+                    Dim Ghi_chu As String = objDiem.dsDiemThi.TELVILIODiemThi(i).Ghi_chu
                     objDiem.dsDiemThi.TELVILIODiemThi(i).Ghi_chu = "R2"
                     objDiemThi = objDiem.dsDiemThi.TELVILIODiemThi(i)
                     ThemMoi_TELVILIODiemThi(ID_diem, objDiemThi)
+                    objDiem.dsDiemThi.TELVILIODiemThi(i).Ghi_chu = Ghi_chu
                 End If
 
             Next

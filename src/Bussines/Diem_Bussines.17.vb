@@ -101,7 +101,7 @@ Partial Public Class Diem_Bussines
                                 dc = New DataColumn("T" + ID_mon.ToString + .dsDiemThanhPhan.TELVILIODiemThanhPhan(i_Tp).ID_thanh_phan.ToString)
                                 If Not mdt_Return.Columns.Contains(dc.ColumnName) Then mdt_Return.Columns.Add(dc)
                                 If .dsDiemThanhPhan.TELVILIODiemThanhPhan(i_Tp).Diem.ToString <> "" Then
-                                    dr("T" + ID_mon.ToString + .dsDiemThanhPhan.TELVILIODiemThanhPhan(i_Tp).ID_thanh_phan.ToString) = Math.Round(.dsDiemThanhPhan.TELVILIODiemThanhPhan(i_Tp).Diem, Lam_tron_TBCMH)
+                                    dr("T" + ID_mon.ToString + .dsDiemThanhPhan.TELVILIODiemThanhPhan(i_Tp).ID_thanh_phan.ToString) = Math.Round(.dsDiemThanhPhan.TELVILIODiemThanhPhan(i_Tp).Diem + 0.00001, Lam_tron_TBCMH)
                                 End If
                             Next
                             dc = New DataColumn("T" + ID_mon.ToString + "Thi")

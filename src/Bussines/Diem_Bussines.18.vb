@@ -121,7 +121,7 @@ Partial Public Class Diem_Bussines
                                     dtDiem_MoiTonTai.DefaultView.Sort = "ID_sv"
                                     dtDiem_MoiChuan.DefaultView.Sort = "ID_sv"
                                     If (dtDiem_MoiTonTai.DefaultView.Find(iID_sv) < 0 And dtDiem_MoiChuan.DefaultView.Find(iID_sv) < 0) Then
-                                        AddRowTable(dtDiem_Sai, iID_sv, sMaSV, 0, "", Lan_thi, ID_dv, ID_mon, ID_thanh_phan, Ty_le, sDiem, "Chưa có điểm thi lần 1", iIDdiem, sHoTen, sLop, 0, 0, 0)
+                                        AddRowTable(dtDiem_Sai, iID_sv, sMaSV, Hoc_ky, Nam_hoc, Lan_thi, ID_dv, ID_mon, ID_thanh_phan, Ty_le, sDiem, "Chưa có điểm thi lần 1", iIDdiem, sHoTen, sLop, 0, 0, 0)
                                     End If
                                 Else
                                     table.DefaultView.RowFilter = "1=1"

@@ -116,13 +116,12 @@ Namespace Bussines
                                         dtdiem.DefaultView.RowFilter = "1=1"
                                         dtdiem.DefaultView.RowFilter = "Lan_thi=1"
                                         ' A retake needs a stored attempt 1 row, or it is
-                                        ' rejected. The rejected row carries Hoc_ky 0 and an empty
-                                        ' Nam_hoc instead of the import term.
+                                        ' rejected.
                                         If dtdiem.DefaultView.Count = 0 Then
                                             dtDiem_MoiTonTai.DefaultView.Sort = "ID_sv"
                                             dtDiem_MoiChuan.DefaultView.Sort = "ID_sv"
                                             If dtDiem_MoiTonTai.DefaultView.Find(mstr_ID) < 0 And dtDiem_MoiChuan.DefaultView.Find(mstr_ID) < 0 Then
-                                                AddRowTable(dtDiem_Sai, mstr_ID, Ma, 0, "", Lan_thi, ID_dv, ID_mon, ID_thanh_phan, Ty_le, Diem_Tinh, "Chưa có điểm thi lần 1", dt_Tach, Ten_lop, Ngay_sinh)
+                                                AddRowTable(dtDiem_Sai, mstr_ID, Ma, Hoc_ky, Nam_hoc, Lan_thi, ID_dv, ID_mon, ID_thanh_phan, Ty_le, Diem_Tinh, "Chưa có điểm thi lần 1", dt_Tach, Ten_lop, Ngay_sinh)
                                             End If
                                         Else
                                             dtdiem.DefaultView.RowFilter = "1=1"

@@ -73,9 +73,10 @@ Partial Public Class Diem_Bussines
                         Else
                             dt.Rows(i)("SL" & dt_xep_loai.Rows(j)("ID_xep_loai").ToString()) = 0
                         End If
-                        ' When the faculty total is empty or negative, PT is stored as 0.
-                        If dt.Rows(i)("So_sv_khoa").ToString() <> "" AndAlso dt.Rows(i)("So_sv_khoa") >= 0 Then
-                            dt.Rows(i)("PT" & dt_xep_loai.Rows(j)("ID_xep_loai").ToString()) = Math.Round(dt_temp.DefaultView(0)("So_sv") / dt.Rows(i)("So_sv_khoa"), 4)
+                        ' PT divides the count just stored. When the faculty total is empty, zero
+                        ' or negative, PT is stored as 0.
+                        If dt.Rows(i)("So_sv_khoa").ToString() <> "" AndAlso dt.Rows(i)("So_sv_khoa") > 0 Then
+                            dt.Rows(i)("PT" & dt_xep_loai.Rows(j)("ID_xep_loai").ToString()) = Math.Round(dt.Rows(i)("SL" & dt_xep_loai.Rows(j)("ID_xep_loai").ToString()) / dt.Rows(i)("So_sv_khoa"), 4)
                         Else
                             dt.Rows(i)("PT" & dt_xep_loai.Rows(j)("ID_xep_loai").ToString()) = 0
                         End If
@@ -179,11 +180,11 @@ Partial Public Class Diem_Bussines
                         dtt.Nam_hoc_thi = CType(r.Item("Nam_hoc_thi"), String)
                         dtt.Lan_thi = CType(r.Item("Lan_thi"), Integer)
                         dtt.Ky_dang_ky = CType(r.Item("ky_phu"), Integer)
-                        ' If TBCMH is not numeric, TryParse sets the value to 0 and no error is
-                        ' raised. The same applies to Diem_so.
-                        Double.TryParse(CType(r.Item("TBCMH"), String), dtt.TBCMH)
+                        ' If TBCMH is not numeric or is null, TryParse sets the value to 0 and no
+                        ' error is raised. The same applies to Diem_so.
+                        Double.TryParse(r.Item("TBCMH").ToString(), dtt.TBCMH)
                         dtt.Diem_chu = CType(r.Item("Diem_chu"), String)
-                        Double.TryParse(CType(r.Item("Diem_so"), String), dtt.Diem_so)
+                        Double.TryParse(r.Item("Diem_so").ToString(), dtt.Diem_so)
                         dd.dsDiemThi.Add(dtt)
                     Else
                         ' Nếu chưa có môn học
@@ -199,9 +200,9 @@ Partial Public Class Diem_Bussines
                         dtt.Nam_hoc_thi = CType(r.Item("Nam_hoc_thi"), String)
                         dtt.Lan_thi = CType(r.Item("Lan_thi"), Integer)
                         dtt.Ky_dang_ky = CType(r.Item("ky_phu"), Integer)
-                        Double.TryParse(CType(r.Item("TBCMH"), String), dtt.TBCMH)
+                        Double.TryParse(r.Item("TBCMH").ToString(), dtt.TBCMH)
                         dtt.Diem_chu = CType(r.Item("Diem_chu"), String)
-                        Double.TryParse(CType(r.Item("Diem_so"), String), dtt.Diem_so)
+                        Double.TryParse(r.Item("Diem_so").ToString(), dtt.Diem_so)
                         dd.dsDiemThi.Add(dtt)
                     End If
 
