@@ -28,8 +28,8 @@ Public Class SuKien_TinChi_SYVEREL
 
     ''' <summary>
     ''' The caller's table must have ID_lop_tc, ID, Thu, Tiet, ID_phong, So_tiet, ID_mon, ID_cb,
-    ''' So_phong, Tu_tuan, Den_tuan, Ten_lop_tc and Ho_ten. A row lacking any of them is dropped by
-    ''' Converting.
+    ''' So_phong, Tu_tuan, Den_tuan, Ten_lop_tc and Ho_ten. A table lacking any of them makes
+    ''' Converting throw.
     ''' </summary>
     Public Sub New(dtSK As DataTable, Ky_dang_ky As Integer, Tu_tuan As Integer, Den_tuan As Integer)
 
@@ -243,9 +243,8 @@ Public Class SuKien_TinChi_SYVEREL
     End Function
 
     ''' <summary>
-    ''' Any exception returns Nothing. This includes a missing required column, a non-numeric
-    ''' Loai_tiet or ID_co_so_dao_tao, and a failure in SetLichHoc. AddSuKien then drops the row
-    ''' without raising an error.
+    ''' Any exception reaches the caller. This includes a missing required column, a non-numeric
+    ''' Loai_tiet or ID_co_so_dao_tao, and a failure in SetLichHoc.
     ''' </summary>
     Private Function Converting(dr As DataRow) As Su_kienModel
 
@@ -284,9 +283,10 @@ Public Class SuKien_TinChi_SYVEREL
             obj.Ho_ten = dr("Ho_ten").ToString()
 
             If dr.Table.Columns.Contains("Ma_cb") Then obj.Ma_cb = dr("Ma_cb").ToString
-            If dr.Table.Columns.Contains("isMonChung") Then obj.isMonChung = dr("isMonChung")
+            ' A null flag keeps the default, as the numeric columns above do.
+            If dr.Table.Columns.Contains("isMonChung") AndAlso dr("isMonChung").ToString() <> "" Then obj.isMonChung = dr("isMonChung")
 
-            If dr.Table.Columns.Contains("Da_xep_lich") Then obj.isXep = dr("Da_xep_lich")
+            If dr.Table.Columns.Contains("Da_xep_lich") AndAlso dr("Da_xep_lich").ToString() <> "" Then obj.isXep = dr("Da_xep_lich")
 
             ' isXep is True only when Thu is within 0..6 and Tiet within 0..15, the bounds held in
             ' the fields at the top of the class.
@@ -312,7 +312,7 @@ Public Class SuKien_TinChi_SYVEREL
 
             If dr.Table.Columns.Contains("ID_co_so_dao_tao") Then
                 If dr("ID_co_so_dao_tao").ToString() <> "" Then
-                    ' CInt throws on non-numeric text, and that drops the whole row.
+                    ' CInt throws on non-numeric text, and that error reaches the caller.
                     obj.ID_co_so = CInt(dr("ID_co_so_dao_tao"))
                 End If
             End If
@@ -372,7 +372,7 @@ Public Class SuKien_TinChi_SYVEREL
             Return obj
 
         Catch ex As Exception
-            Return Nothing
+            Throw
         End Try
 
     End Function
@@ -465,8 +465,8 @@ Public Class SuKien_TinChi_SYVEREL
             Params(8) = New SqlParameter("@Tu_tuan", sk.Tu_tuan)
             Params(9) = New SqlParameter("@Den_tuan", sk.Den_tuan)
 
-            Params(10) = New SqlParameter("@Tu_ngay", sk.Tu_ngay)
-            Params(11) = New SqlParameter("@Den_ngay", sk.Den_ngay)
+            Params(10) = New SqlParameter("@Tu_ngay", IIf(sk.Tu_ngay = Date.MinValue, DBNull.Value, sk.Tu_ngay))
+            Params(11) = New SqlParameter("@Den_ngay", IIf(sk.Den_ngay = Date.MinValue, DBNull.Value, sk.Den_ngay))
             Params(12) = New SqlParameter("@ID_loai_doi_tuong", sk.ID_loai_doi_tuong)
 
             Params(13) = New SqlParameter("@CreateUserName", gobjUser.UserName)
@@ -500,8 +500,8 @@ Public Class SuKien_TinChi_SYVEREL
 
             Params(10) = New SqlParameter("@Tu_nam", sk.Tu_nam)
             Params(11) = New SqlParameter("@Den_nam", sk.Den_nam)
-            Params(12) = New SqlParameter("@Tu_ngay", sk.Tu_ngay)
-            Params(13) = New SqlParameter("@Den_ngay", sk.Den_ngay)
+            Params(12) = New SqlParameter("@Tu_ngay", IIf(sk.Tu_ngay = Date.MinValue, DBNull.Value, sk.Tu_ngay))
+            Params(13) = New SqlParameter("@Den_ngay", IIf(sk.Den_ngay = Date.MinValue, DBNull.Value, sk.Den_ngay))
 
             Params(14) = New SqlParameter("@ID_loai_doi_tuong", sk.ID_loai_doi_tuong)
 
@@ -575,8 +575,8 @@ Public Class SuKien_TinChi_SYVEREL
             Params(7) = New SqlParameter("@Loai_tiet", 0)
             Params(8) = New SqlParameter("@Tu_tuan", sk.Tu_tuan)
             Params(9) = New SqlParameter("@Den_tuan", sk.Den_tuan)
-            Params(10) = New SqlParameter("@Tu_ngay", sk.Tu_ngay)
-            Params(11) = New SqlParameter("@Den_ngay", sk.Den_ngay)
+            Params(10) = New SqlParameter("@Tu_ngay", IIf(sk.Tu_ngay = Date.MinValue, DBNull.Value, sk.Tu_ngay))
+            Params(11) = New SqlParameter("@Den_ngay", IIf(sk.Den_ngay = Date.MinValue, DBNull.Value, sk.Den_ngay))
 
             Return Connect.ExecuteSP("PLAN_SuKienTinChi_SYVEREL_INSERT", Params)
 
@@ -670,8 +670,8 @@ Public Class SuKien_TinChi_SYVEREL
 
             Params(12) = New SqlParameter("@Tu_nam", sk.Tu_nam)
             Params(13) = New SqlParameter("@Den_nam", sk.Den_nam)
-            Params(14) = New SqlParameter("@Tu_ngay", sk.Tu_ngay)
-            Params(15) = New SqlParameter("@Den_ngay", sk.Den_ngay)
+            Params(14) = New SqlParameter("@Tu_ngay", IIf(sk.Tu_ngay = Date.MinValue, DBNull.Value, sk.Tu_ngay))
+            Params(15) = New SqlParameter("@Den_ngay", IIf(sk.Den_ngay = Date.MinValue, DBNull.Value, sk.Den_ngay))
             Params(16) = New SqlParameter("@Ghi_chu", sk.Ghi_chu)
             Params(17) = New SqlParameter("@ID_loai_doi_tuong", sk.ID_loai_doi_tuong)
 

@@ -75,14 +75,14 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub ARowThatCannotBeRead_IsDropped_TheOthersLoad()
+    Public Sub ARowWithNullFlags_Loads_ATableLackingAColumn_Throws()
         Dim dt As DataTable = SessionTable(
             New Object() {1, 1, 0, 0, 0, 1, 1, "", "", 1, 1, "", "", False, True},
-            New Object() {1, 2, 0, 0, 0, 1, 1, "", "", 1, 1, "", "", DBNull.Value, True},
+            New Object() {1, 2, 0, 0, 0, 1, 1, "", "", 1, 1, "", "", DBNull.Value, DBNull.Value},
             New Object() {1, 3, 0, 0, 0, 1, 1, "", "", 1, 1, "", "", False, True})
-        Assert.Equal({1, 3}, New SuKien_TinChi_SYVEREL(dt, 1, 1, 1).GetListSuKien().Select(Function(x) x.ID))
+        Assert.Equal({1, 2, 3}, New SuKien_TinChi_SYVEREL(dt, 1, 1, 1).GetListSuKien().Select(Function(x) x.ID))
         dt.Columns.Remove("Ho_ten")
-        Assert.Empty(New SuKien_TinChi_SYVEREL(dt, 1, 1, 1).GetListSuKien())
+        Assert.Throws(Of ArgumentException)(Function() New SuKien_TinChi_SYVEREL(dt, 1, 1, 1))
     End Sub
 
     <Fact>
@@ -165,6 +165,10 @@ Public Class SessionTests
         Dim ID As Integer = bll.InsertPCQ_XepTheoTuan(sk)
         Dim dr As DataRow = Session(ID)
         Assert.Equal(New Object() {2024, 0, 4, DBNull.Value, DBNull.Value}, {dr("Tu_nam"), dr("Loai_tiet"), dr("ID_loai_doi_tuong"), dr("Tu_ngay"), dr("ID_cb")})
+        ' The other inserts and the update also save a session without dates, with NULL dates.
+        Assert.Equal({DBNull.Value, DBNull.Value, DBNull.Value}, {Session(bll.InsertPCQ(sk))("Tu_ngay"), Session(bll.InsertV2(sk))("Den_ngay"), Session(bll.InsertImportTkb(sk))("Tu_ngay")})
+        sk.ID = ID
+        Assert.Equal(1, bll.UpdatePCQ(sk, "2024-2025"))
 
         sk.Tu_ngay = #9/2/2024#
         sk.Den_ngay = #9/22/2024#
@@ -181,7 +185,7 @@ Public Class SessionTests
         Assert.Equal(New Object() {2025, #9/2/2024#, DBNull.Value}, {dr("Tu_nam"), dr("Tu_ngay"), dr("Ghi_chu")})
 
         Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, Thu) VALUES (1, 4), (2, 2)")
-        Assert.Equal(5, bll.Delete_XepTheoTuan(sk))
+        Assert.Equal(8, bll.Delete_XepTheoTuan(sk))
         Assert.Equal(2, Query("SELECT ID FROM PLAN_SuKienTinChi_TC").Rows.Count)
     End Sub
 
