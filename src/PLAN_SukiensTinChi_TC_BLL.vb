@@ -126,8 +126,8 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                     dt_nhom = XuLyNhom(dt_nhom)
                     Dim dt_lop As DataTable = Connect.SelectTable("Select ID_lop,Ten_lop FROM STU_Lop WHERE ID_lop=" & lop)
                     ' One row per specialisation group is made only when more than one group is
-                    ' left after XuLyNhom. Otherwise the class gets a single row with an empty
-                    ' group.
+                    ' left after XuLyNhom. Otherwise the class gets a single row, of the one group
+                    ' left or of none.
                     If dt_nhom.Rows.Count > 1 Then
                         For nhom_idx As Integer = 0 To dt_nhom.Rows.Count - 1
                             ' No row is made for the empty group. Events without a group still
@@ -152,7 +152,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                         r("PLAN_NhipHoc_Tu_tuan") = dt_nhip_hoc_lop.Rows(k)("Tu_tuan")
                         r("PLAN_NhipHoc_Den_tuan") = dt_nhip_hoc_lop.Rows(k)("Den_tuan")
                         r("PLAN_NhipHoc_Ten_nhip") = GetTenNhip(dt_nhip_hoc_lop.Rows(k)("Tu_tuan"), dt_nhip_hoc_lop.Rows(k)("Den_tuan"))
-                        r("Nhom_chuyen_nganh") = String.Empty
+                        r("Nhom_chuyen_nganh") = IIf(dt_nhom.Rows.Count = 1, dt_nhom.Rows(0)("Nhom_chuyen_nganh").ToString, String.Empty)
                         dt.Rows.Add(r)
                     End If
                     For j As Integer = 0 To dt_sukien_lop.Rows.Count - 1
@@ -366,7 +366,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                         r("PLAN_NhipHoc_Tu_tuan") = dt_nhip_hoc_lop.Rows(k)("Tu_tuan")
                         r("PLAN_NhipHoc_Den_tuan") = dt_nhip_hoc_lop.Rows(k)("Den_tuan")
                         r("PLAN_NhipHoc_Ten_nhip") = GetTenNhip(dt_nhip_hoc_lop.Rows(k)("Tu_tuan"), dt_nhip_hoc_lop.Rows(k)("Den_tuan"))
-                        r("Nhom_chuyen_nganh") = String.Empty
+                        r("Nhom_chuyen_nganh") = IIf(dt_nhom.Rows.Count = 1, dt_nhom.Rows(0)("Nhom_chuyen_nganh").ToString, String.Empty)
                         dt.Rows.Add(r)
                     End If
                     For j As Integer = 0 To dt_sukien_lop.Rows.Count - 1
@@ -546,8 +546,8 @@ Public Class PLAN_SukiensTinChi_TC_BLL
     End Function
 
     ''' <summary>
-    ''' Merges the events of every numeric class ID into the first table returned. Returns Nothing
-    ''' when no ID is numeric.
+    ''' Merges the events of every numeric class ID into the first table returned. Returns an empty
+    ''' table when no ID is numeric.
     ''' </summary>
     Public Function SuKienLop(ID_lops As String, Ky_dang_ky As Integer) As DataTable
         Dim ids As New List(Of Integer)
@@ -568,6 +568,8 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                 End If
             End If
         Next
+        ' No ID is numeric: class 0 has no events, and its table has the columns.
+        If IsNothing(dt) Then dt = New PLAN_SukiensTinChi_TC_DAL().SelectByLopHanhChinh(0, Ky_dang_ky)
         Return dt
 
     End Function

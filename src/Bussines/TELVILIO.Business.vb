@@ -194,8 +194,8 @@ Public Class Sukiens_TC
             If Sukien(i).Nhom_nganh = Nhom_nganh And Sukien(i).Thu = Thu Then
                 Dim start_tiet As Integer = Sukien(i).Tiet
                 ' The range is inclusive at both ends. An event at period 2 with 3 periods blocks
-                ' periods 2 through 5.
-                Dim end_tiet As Integer = start_tiet + Sukien(i).So_tiet
+                ' periods 2 through 4.
+                Dim end_tiet As Integer = start_tiet + Sukien(i).So_tiet - 1
 
                 ' nếu nằm trong
                 If Tiet >= start_tiet And Tiet <= end_tiet Then

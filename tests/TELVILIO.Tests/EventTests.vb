@@ -102,8 +102,8 @@ Public Class EventTests
         sks.Add(SkTC(1, 5, "A", 2, 2))
         sks.Add(SkTC(2, 5, "A", -1, -1))
         Assert.False(sks.CheckNhom_Thu_Tiet("A", 2, 2))
-        Assert.False(sks.CheckNhom_Thu_Tiet("A", 2, 5))
-        Assert.True(sks.CheckNhom_Thu_Tiet("A", 2, 6))
+        Assert.False(sks.CheckNhom_Thu_Tiet("A", 2, 4))
+        Assert.True(sks.CheckNhom_Thu_Tiet("A", 2, 5))
         Assert.True(sks.CheckNhom_Thu_Tiet("A", 2, 1))
         Assert.True(sks.CheckNhom_Thu_Tiet("B", 2, 3))
         Assert.True(sks.CheckNhom_Thu_Tiet("A", 3, 3))
@@ -173,6 +173,8 @@ Public Class EventTests
         Assert.Equal("Giai tich" & vbCrLf & "(Tuần 1-4)" & vbCrLf & "Lý thuyết" & vbCrLf & "PA101", pr.Rows(0)("T1_1").ToString)
         Assert.Equal("Vat ly" & vbCrLf & "(Tuần 2-3)" & vbCrLf & "Lý thuyết", pr.Rows(1)("T1_1").ToString)
         Assert.Equal(bll.GetTenNhip(1, 4), pr.Rows(2)("PLAN_NhipHoc_Ten_nhip").ToString)
+        ' No numeric class ID gives empty tables.
+        Assert.Equal({0, 0, 0}, {bll.ThoiKhoaBieuLop("", 1).Rows.Count, bll.ThoiKhoaBieuLop_Print("x", 1).Rows.Count, bll.Ten_mon("", 1).Rows.Count})
     End Sub
 
     <Fact>
@@ -180,7 +182,8 @@ Public Class EventTests
         Timetable()
         ' Exams on a Tuesday (Thu 1) for Giai tich and on a Wednesday for Vat ly-2.
         Exec("INSERT INTO PLAN_LopTinChi_KeHoachThi(ID_kh, ID_lop_tc, Ngay_thi) VALUES (1, 1, '2024-09-10'), (1, 3, '2024-09-11')")
-        Dim dt = New PLAN_SukiensTinChi_TC_BLL("2024-2025", 1).ThoiKhoaBieuLop("1", 1)
+        Dim bll As New PLAN_SukiensTinChi_TC_BLL("2024-2025", 1)
+        Dim dt = bll.ThoiKhoaBieuLop("1", 1)
         Assert.Equal({"1", "2"}, dt.AsEnumerable.Select(Function(x) x("Nhom_chuyen_nganh").ToString))
         Assert.Contains("Vat ly", dt.Rows(0)("T1_1").ToString)
         Assert.Equal("", dt.Rows(0)("T1_2").ToString)
@@ -189,6 +192,11 @@ Public Class EventTests
         Assert.Contains("(Tuần 1-2)", dt.Rows(1)("T1_2").ToString)
         Assert.Contains("Thi 10/09/2024", dt.Rows(1)("T1_1").ToString)
         Assert.DoesNotContain("Thi ", dt.Rows(1)("T1_2").ToString)
+        ' Class 2 has group 1's lessons only: its one row is group 1's, on screen and in print.
+        For Each r As DataRow In {bll.ThoiKhoaBieuLop("2", 1).Rows(0), bll.ThoiKhoaBieuLop_Print("2", 1).Rows(0)}
+            Assert.Equal("1", r("Nhom_chuyen_nganh").ToString)
+            Assert.Contains("Vat ly", r("T1_1").ToString)
+        Next
     End Sub
 
     <Fact>
