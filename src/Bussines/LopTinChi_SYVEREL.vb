@@ -145,7 +145,7 @@ Public Class LopTinChi_SYVEREL
             obj.Ten_lop_tc = dr("Ten_lop_tc").ToString
 
             obj.Ten_mon = dr("Ten_mon").ToString
-            obj.So_sv = IIf(IsNumeric(dr("So_sv_min").ToString), dr("So_sv_max"), 0)
+            obj.So_sv = IIf(IsNumeric(dr("So_sv_max").ToString), dr("So_sv_max"), 0)
             obj.ID_dts = GetListID_dtFromString(dr("ID_dts").ToString)
             obj.ID_lops = GetListID_dtFromString(dr("ID_lops").ToString)
             obj.Ho_ten = dr("Ho_ten").ToString
