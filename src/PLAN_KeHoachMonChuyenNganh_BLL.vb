@@ -122,7 +122,7 @@ Public Class PLAN_KeHoachMonChuyenNganh_BLL
 
     ''' <summary>
     ''' Creates a row for the week when none exists, then subtracts the given theory and practice
-    ''' from the remaining counts.
+    ''' from the remaining counts; a week that has a row gives its old periods back first.
     ''' </summary>
     Public Function SetValue(ByRef obj As PLAN_KeHoachMonChuyenNganh_Model, ID_kh_tuan As Integer, So_tiet_ly_thuyet As Integer, So_tiet_thuc_hanh As Integer) As Boolean
         Dim itemKeHoachChiTiet = (From p In obj.PLAN_KeHoachMonChuyenNganh_ChiTiet_Models
@@ -140,6 +140,9 @@ Public Class PLAN_KeHoachMonChuyenNganh_BLL
             obj.Thuc_hanh_con_lai -= itemKeHoachChiTiet.So_tiet_thuc_hanh
             obj.Con_lai = obj.Ly_thuyet_con_lai + obj.Thuc_hanh_con_lai
         Else
+            ' The week's old periods are given back before the new ones are taken.
+            obj.Ly_thuyet_con_lai += itemKeHoachChiTiet.So_tiet_ly_thuyet
+            obj.Thuc_hanh_con_lai += itemKeHoachChiTiet.So_tiet_thuc_hanh
             itemKeHoachChiTiet.So_tiet_ly_thuyet = So_tiet_ly_thuyet
             itemKeHoachChiTiet.So_tiet_thuc_hanh = So_tiet_thuc_hanh
 

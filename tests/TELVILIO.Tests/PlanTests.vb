@@ -66,6 +66,9 @@ Public Class PlanTests
         Assert.Equal(27, kh.Ly_thuyet_con_lai)
         Assert.Equal(14, kh.Thuc_hanh_con_lai)
         Assert.Equal(41, kh.Con_lai)
+        ' Setting a week again gives its old periods back first.
+        bll.SetValue(kh, 2, 3, 1)
+        Assert.Equal(41, kh.Con_lai)
         Assert.True(bll.Save())
         ' Saved rows are not written again.
         bll.Save()
