@@ -91,8 +91,8 @@ Module mdlCommon
         Next
     End Function
     ''' <summary>
-    ''' Values from dmGioHocRangBuoc override the dmGioHoc defaults through ISNULL. An ID_he of 0
-    ''' accepts overrides for every ID_he.
+    ''' Values from dmGioHocRangBuoc override the dmGioHoc defaults through ISNULL, only those of
+    ''' the semester asked for. An ID_he of 0 accepts overrides for every ID_he.
     ''' </summary>
     Public Function getDmGioHoc(ByVal Hoc_ky As Integer, Nam_hoc As String, Optional ID_he As Integer = 0) As DataTable
         Dim _strSQL = "WITH tbGioHoc AS( " & vbNewLine &
@@ -101,8 +101,9 @@ Module mdlCommon
             "ISNULL(ghrb.Ca,gh.Ca)Ca,ISNULL(ghrb.TimeStart,gh.TimeStart)TimeStart,ISNULL(ghrb.TimeEnd,gh.TimeEnd)TimeEnd," & vbNewLine &
             "ISNULL(ghrb.TimeStartPractice,gh.TimeStartPractice)TimeStartPractice,ISNULL(ghrb.TimeEndPractice,gh.TimeEndPractice)TimeEndPractice" & vbNewLine &
             "FROM dmGioHoc gh LEFT JOIN" & vbNewLine &
-            $"dmGioHocRangBuoc ghrb ON gh.Tiet = ghrb.Tiet AND ( {ID_he} = 0 OR ghrb.ID_he = {ID_he}) LEFT JOIN" & vbNewLine &
+            "(dmGioHocRangBuoc ghrb JOIN" & vbNewLine &
             $"PLAN_HocKyDangKy_TC c ON (ghrb.Hoc_ky = c.Hoc_ky And ghrb.Nam_hoc = c.Nam_hoc And c.Hoc_ky = {Hoc_ky} And c.Nam_hoc = '{Replace(Nam_hoc, "'", "''")}'))" & vbNewLine &
+            $"ON gh.Tiet = ghrb.Tiet AND ( {ID_he} = 0 OR ghrb.ID_he = {ID_he}))" & vbNewLine &
             "SELECT * FROM tbGioHoc JOIN " & vbNewLine &
             "dbo.dmCaHoc ca ON ca.Ca = tbGioHoc.Ca"
         Return TELVILIOConnect.Connect.SelectTable(_strSQL, True, TELVILIOConnect.CacheConnect.CacheExpiryTime.None)
@@ -114,8 +115,9 @@ Module mdlCommon
             "ISNULL(ghrb.Ca,gh.Ca)Ca,ISNULL(ghrb.TimeStart,gh.TimeStart)TimeStart,ISNULL(ghrb.TimeEnd,gh.TimeEnd)TimeEnd," & vbNewLine &
             "ISNULL(ghrb.TimeStartPractice,gh.TimeStartPractice)TimeStartPractice,ISNULL(ghrb.TimeEndPractice,gh.TimeEndPractice)TimeEndPractice" & vbNewLine &
             "FROM dmGioHoc gh LEFT JOIN" & vbNewLine &
-            $"dmGioHocRangBuoc ghrb ON gh.Tiet = ghrb.Tiet AND ( {ID_he} = 0 OR ghrb.ID_he = {ID_he}) LEFT JOIN" & vbNewLine &
+            "(dmGioHocRangBuoc ghrb JOIN" & vbNewLine &
             $"PLAN_HocKyDangKy_TC c ON (ghrb.Hoc_ky = c.Hoc_ky And ghrb.Nam_hoc = c.Nam_hoc And c.Ky_dang_ky = {Ky_dang_ky}))" & vbNewLine &
+            $"ON gh.Tiet = ghrb.Tiet AND ( {ID_he} = 0 OR ghrb.ID_he = {ID_he}))" & vbNewLine &
             "SELECT * FROM tbGioHoc JOIN " & vbNewLine &
             "dbo.dmCaHoc ca ON ca.Ca = tbGioHoc.Ca"
         Return TELVILIOConnect.Connect.SelectTable(_strSQL, True, TELVILIOConnect.CacheConnect.CacheExpiryTime.None)
@@ -135,7 +137,7 @@ Module mdlCommon
         Try
             Dim result As Integer = 0
             For Each r As DataRow In dtThanhPhanTongTiet.Rows
-                If dr.Table.Columns.Contains(r("Loai_tiet")) AndAlso Not String.IsNullOrEmpty(dr(r("Loai_tiet").ToString)) Then result += CInt(dr(r("Loai_tiet").ToString))
+                If dr.Table.Columns.Contains(r("Loai_tiet")) AndAlso Not String.IsNullOrEmpty(dr(r("Loai_tiet").ToString).ToString) Then result += CInt(dr(r("Loai_tiet").ToString))
             Next
             Return result
         Catch ex As Exception
@@ -157,7 +159,8 @@ Module mdlCommon
             If tD < r("Gia_tri") Then tD = r("Gia_tri")
         Next
         Dim dtogic As New DataTable
-        dtogic.Columns.Add("Toan_tu")
+        ' Typed as Integer, so the filter below compares numbers, not text ("10" < "9").
+        dtogic.Columns.Add("Toan_tu", GetType(Integer))
         ' Every integer from the smallest to the largest Gia_tri becomes a candidate.
         For v As Integer = tT To tD
             dtogic.Rows.Add(v)
@@ -176,6 +179,8 @@ Module mdlCommon
             sToanTu2 = rows(0)("Toan_tu")
         End If
         'filter sql
+        ' A bound missing from dt leaves its operator empty, and no value is chosen.
+        If sToanTu1 = "" Or sToanTu2 = "" Then Return 0
         rows = dtogic.Select("Toan_tu " & sToanTu2 & " " & ssql2 & " AND Toan_tu " & sToanTu1 & " " & ssql1)
         If rows.Length > 0 Then
             ' rows.Length is the exclusive bound, so the index always falls inside rows.
