@@ -147,10 +147,10 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
         Dim ID_mon As Integer = dt.Rows(0)("ID_mon")
         Dim So_tin_chi As Integer = dt.Rows(0)("So_tin_chi")
         Dim ID_co_so_dao_tao As Integer = dt.Rows(0)("ID_co_so_dao_tao")
-        Dim ID_he As Integer = 0
-        Dim ID_khoa As Integer = 0
-        Dim Khoa_hoc As Integer = 0
-        Dim ID_chuyen_nganh As Integer = 0
+        Dim ID_he As Integer = -1
+        Dim ID_khoa As Integer = -1
+        Dim Khoa_hoc As Integer = -1
+        Dim ID_chuyen_nganh As Integer = -1
         Dim Ky_dang_ky As Integer = dt.Rows(0)("Ky_dang_ky")
         Dim Ky_hieu As String = dt.Rows(0)("Ky_hieu").ToString
         For i As Integer = 0 To ID_lops.Length - 1
@@ -159,28 +159,28 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
           Dim rows() As DataRow = dtLopHeKhoaKhoaHoc.Select("ID_lop='" & LopStr & "'")
           If rows.Length > 0 Then
 
-            ' Each field keeps its value while the classes agree and drops to 0 on a mismatch. For
-            ' example, 5,5 gives 5 and 5,6 gives 0. A class that follows a 0 sets the value again,
-            ' so 5,6,6 gives 6.
-            If ID_he = 0 Then
+            ' Each field is -1 until a class sets it, keeps its value while the classes agree and
+            ' drops to 0 on a mismatch. For example, 5,5 gives 5, and 5,6 and 5,6,6 give 0. A field
+            ' no class set is written as 0.
+            If ID_he = -1 Then
               ID_he = rows(0)("ID_he")
             ElseIf ID_he <> rows(0)("ID_he") Then
               ID_he = 0
             End If
 
-            If ID_khoa = 0 Then
+            If ID_khoa = -1 Then
               ID_khoa = rows(0)("ID_khoa")
             ElseIf ID_khoa <> rows(0)("ID_khoa") Then
               ID_khoa = 0
             End If
 
-            If Khoa_hoc = 0 Then
+            If Khoa_hoc = -1 Then
               Khoa_hoc = rows(0)("Khoa_hoc")
             ElseIf Khoa_hoc <> rows(0)("Khoa_hoc") Then
               Khoa_hoc = 0
             End If
 
-            If ID_chuyen_nganh = 0 Then
+            If ID_chuyen_nganh = -1 Then
               ID_chuyen_nganh = rows(0)("ID_chuyen_nganh")
             ElseIf ID_chuyen_nganh <> rows(0)("ID_chuyen_nganh") Then
               ID_chuyen_nganh = 0
@@ -189,8 +189,7 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
         Next
         Try
           ' The scope is keyed on ID_mon_tc, so it is shared by every class on that course record.
-          ' ID_nganh is always written as 0. Failures of this write are swallowed, while errors
-          ' earlier in the method are rethrown.
+          ' ID_nganh is always written as 0. A failure of this write reaches the caller.
           TELVILIOConnect.Connect.Execute(String.Format("IF NOT EXISTS(SELECT * FROM PLAN_PhamViDangKy_TC WHERE ID_mon_tc = {0}) 
    BEGIN 
        INSERT INTO PLAN_PhamViDangKy_TC(ID_mon_tc, ID_he,ID_khoa,Khoa_hoc,ID_nganh,ID_chuyen_nganh) VALUES ({0},{1},{2},{3},{4},{5}) 
@@ -198,9 +197,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
 ELSE 
    BEGIN 
        UPDATE PLAN_PhamViDangKy_TC SET ID_he = {1}, ID_khoa = {2}, Khoa_hoc = {3}, ID_nganh = {4}, ID_chuyen_nganh = {5} WHERE ID_mon_tc = {0} 
-   END", ID_mon_tc, ID_he, ID_khoa, Khoa_hoc, 0, ID_chuyen_nganh))
+   END", ID_mon_tc, Math.Max(ID_he, 0), Math.Max(ID_khoa, 0), Math.Max(Khoa_hoc, 0), 0, Math.Max(ID_chuyen_nganh, 0)))
         Catch ex As Exception
-
+          Throw
         End Try
       End If
     Catch ex As Exception
@@ -331,25 +330,24 @@ ELSE
   End Function
   Private Function LaiGhep1(ByVal skP As Su_kienModel, ByVal skM As Su_kienModel) As Su_kienModel
     Dim sk As New Su_kienModel
-    sk = skP
+    sk = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Su_kienModel)(Newtonsoft.Json.JsonConvert.SerializeObject(skP))
     sk.ID_phong = skM.ID_phong
     Return sk
   End Function
   Private Function LaiGhep2(ByVal skP As Su_kienModel, ByVal skM As Su_kienModel) As Su_kienModel
     Dim sk As New Su_kienModel
-    sk = skP
+    sk = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Su_kienModel)(Newtonsoft.Json.JsonConvert.SerializeObject(skP))
     sk.Thu = skM.Thu
     sk.Tiet = skM.Tiet
     Return sk
   End Function
   Private Function DotBien(ByVal sk As Su_kienModel) As Su_kienModel
-    Dim skMoi As New Su_kienModel
+    Dim skMoi As Su_kienModel = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Su_kienModel)(Newtonsoft.Json.JsonConvert.SerializeObject(sk))
     If mlistSuKien.Where(Function(x) x.ID_lop_tc = sk.ID_lop_tc).Count() = 1 Then
       skMoi.Thu = AddThu(skMoi.Thu, 1)
     Else
       skMoi.Thu = AddThu(skMoi.Thu, CInt((Thu_ket_thuc - Thu_bat_dau) / mlistSuKien.Where(Function(x) x.ID_lop_tc = sk.ID_lop_tc).Count()))
     End If
-    skMoi = sk
     skMoi.Tiet = sk.Tiet
     Return skMoi
   End Function
@@ -397,7 +395,7 @@ ELSE
     For Each sk As Su_kienModel In listSuKien
       If Not sk.isXep Then
         sk.Thu = thu
-        AddThu(thu, 1)
+        thu = AddThu(thu, 1)
         sk.Tiet = tiet
         sk.ID_phong = bllPhongHoc(idxPhong).ID_phong
         idxPhong = idxPhong + 1

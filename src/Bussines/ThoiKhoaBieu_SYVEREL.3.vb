@@ -111,7 +111,7 @@ Namespace Bussines
                 ' Counts sessions that could not be placed, not those attempted.
                 Return count_KhongXepDuoc
             Catch ex As Exception
-                Auto = 0
+                Throw
             End Try
         End Function
 
@@ -326,7 +326,7 @@ Namespace Bussines
                         If (i = 0 AndAlso thu < listTam(i)) Then
                             max = listTam(i)
                             Exit For
-                        ElseIf (i = listTam.Count - 1 AndAlso thu > listTam(i)) Then
+                        ElseIf (i = listTam.Count - 1 AndAlso thu >= listTam(i)) Then
                             min = listTam(i)
                             Exit For
                         Else
@@ -355,34 +355,36 @@ Namespace Bussines
                         Dim max = Thu_ket_thuc
 
                         For i = 0 To listTam.Count - 1
-                            If (i = 0) Then
+                            If (i = 0 AndAlso thu < listTam(i)) Then
                                 max = listTam(i)
                                 Exit For
-                            ElseIf (i = listTam.Count - 1) Then
+                            ElseIf (i = listTam.Count - 1 AndAlso thu >= listTam(i)) Then
                                 min = listTam(i)
                                 Exit For
                             Else
-                                If (listTam(i) >= thu AndAlso i < listTam.Count - 2 AndAlso listTam(i + 1) > thu) Then
+                                If (listTam(i) <= thu AndAlso i < listTam.Count - 1 AndAlso listTam(i + 1) > thu) Then
                                     min = listTam(i)
                                     max = listTam(i + 1)
                                 End If
                             End If
                         Next
                         Dim soTuanCuaKhoangCach As Integer = 0
+                        ' Failing that, a weekday qualifies when it lies within soBuoiChenhLech of the
+                        ' gap from both min and max, the nearest first.
                         soTuanCuaKhoangCach = thu - min
-                        If (Not soTuanCuaKhoangCach = soTuanDanhCach - soBuoiChenhLech) Then
+                        If (soTuanCuaKhoangCach < soTuanDanhCach - soBuoiChenhLech) Then
                             Continue For
                         End If
                         soTuanCuaKhoangCach = max - thu
-                        If (Not soTuanCuaKhoangCach = soTuanDanhCach - soBuoiChenhLech) Then
+                        If (soTuanCuaKhoangCach < soTuanDanhCach - soBuoiChenhLech) Then
                             Continue For
                         End If
                         soTuanCuaKhoangCach = thu - min
-                        If (Not soTuanCuaKhoangCach = soTuanDanhCach + soBuoiChenhLech) Then
+                        If (soTuanCuaKhoangCach > soTuanDanhCach + soBuoiChenhLech) Then
                             Continue For
                         End If
                         soTuanCuaKhoangCach = max - thu
-                        If (Not soTuanCuaKhoangCach = soTuanDanhCach + soBuoiChenhLech) Then
+                        If (soTuanCuaKhoangCach > soTuanDanhCach + soBuoiChenhLech) Then
                             Continue For
                         End If
                         Return thu
@@ -576,15 +578,15 @@ Namespace Bussines
             End If
             ' A missing exam or booking table skips that check instead of failing.
             If Not IsNothing(mdtLichThi) Then
-                Dim mRow = mdtLichThi.Select(String.Format("ID_phong = {0} AND Thu = {1} AND Ngay_thi >= #{2}# AND Ngay_thi <= #{3}# AND Tu_tiet <= {4} AND Den_tiet >= {5}", ID_phong, thu, sk.Tu_ngay.ToString("MM-dd-yyyy"), sk.Den_ngay.ToString("MM-dd-yyyy"), sk.So_tiet + tiet, tiet))
+                Dim mRow = mdtLichThi.Select(String.Format("ID_phong = {0} AND Thu = {1} AND Ngay_thi >= #{2}# AND Ngay_thi <= #{3}# AND Tu_tiet <= {4} AND Den_tiet >= {5}", ID_phong, thu, mTu_ngay.ToString("MM-dd-yyyy"), mDen_ngay.ToString("MM-dd-yyyy"), sk.So_tiet + tiet, tiet))
                 If (mRow.Count > 0) Then
                     Return "Trùng lịch với lịch thi"
                 End If
             End If
             If Not IsNothing(mdtLichMuonPhong) Then
-                ' A booking overlaps when its borrow-to-return dates meet the session's date range
+                ' A booking overlaps when its borrow-to-return dates meet mTu_ngay..mDen_ngay
                 ' and its periods meet tiet through tiet + So_tiet.
-                Dim mRow = mdtLichMuonPhong.Select(String.Format("ID_phong = {0} AND Thu = {1} AND Ngay_tra >= #{2}# AND Ngay_muon <= #{3}# AND Tiet_bat_dau <= {4} AND Tiet_ket_thuc >= {5}", ID_phong, thu, sk.Tu_ngay.ToString("MM-dd-yyyy"), sk.Den_ngay.ToString("MM-dd-yyyy"), sk.So_tiet + tiet, tiet))
+                Dim mRow = mdtLichMuonPhong.Select(String.Format("ID_phong = {0} AND Thu = {1} AND Ngay_tra >= #{2}# AND Ngay_muon <= #{3}# AND Tiet_bat_dau <= {4} AND Tiet_ket_thuc >= {5}", ID_phong, thu, mTu_ngay.ToString("MM-dd-yyyy"), mDen_ngay.ToString("MM-dd-yyyy"), sk.So_tiet + tiet, tiet))
                 If (mRow.Count > 0) Then
                     Return "Trùng lịch với lịch mượn phòng"
                 End If
@@ -669,7 +671,7 @@ Namespace Bussines
             End If
 
 
-            Dim mRow = mdtLichThi.Select(String.Format("(ID_cb_coi_thi1 = '{0}' OR ID_cb_coi_thi2 = '{0}') AND Thu = {1} AND Ngay_thi >= #{2}# AND Ngay_thi <= #{3}# AND Tu_tiet <= {4} AND Den_tiet >= {5}", ID_cb, thu, sk.Tu_ngay.ToString("MM-dd-yyyy"), sk.Den_ngay.ToString("MM-dd-yyyy"), sk.So_tiet + tiet, tiet))
+            Dim mRow = mdtLichThi.Select(String.Format("(ID_cb_coi_thi1 = '{0}' OR ID_cb_coi_thi2 = '{0}') AND Thu = {1} AND Ngay_thi >= #{2}# AND Ngay_thi <= #{3}# AND Tu_tiet <= {4} AND Den_tiet >= {5}", ID_cb, thu, _khTuan(mTu_tuan).ToString("MM-dd-yyyy"), _khTuan.GetDenNgay(mDen_tuan).ToString("MM-dd-yyyy"), sk.So_tiet + tiet, tiet))
             If (mRow.Count > 0) Then
                 Return "Trùng lịch giáo viên với lịch thi"
             End If

@@ -18,7 +18,7 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
 
         'Kiem tra lich thi.Neu giao vien da co lich thi thi khong cho xep
         Dim LichThis As DataRow() = mdtLichThi.Select(String.Format("(ID_cb_coi_thi1 = '{0}' OR ID_cb_coi_thi2 = '{0}') AND Thu = {1} AND Ngay_thi >= #{2}# AND Ngay_thi <= #{3}# AND Tu_tiet <= {4} AND Den_tiet >= {5}",
-                                                                    ID_cb, thu, sk.Tu_ngay.ToString("MM-dd-yyyy"), sk.Den_ngay.ToString("MM-dd-yyyy"), sk.So_tiet + tiet, tiet))
+                                                                    ID_cb, thu, mTu_ngay.ToString("MM-dd-yyyy"), mDen_ngay.ToString("MM-dd-yyyy"), sk.So_tiet + tiet, tiet))
         If LichThis.Count > 0 Then Return "Trùng lịch giáo viên với lịch thi"
 
         If misChoPhepKiemTraTrungLichTheoPhamViBanGiaoVien Then
@@ -27,9 +27,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                 listPhamVi = DictionGvBan(ID_cb)
                 If listPhamVi.Count > 0 Then
                     ' A range lists its (Thu, Tiet) pairs; one for a phase (isGiai_doan) holds only
-                    ' while its dates meet sk's Tu_ngay/Den_ngay.
+                    ' while its dates meet mTu_ngay/mDen_ngay.
                     If listPhamVi.Any(Function(x) Not IsNothing(x.liPham_vi) AndAlso x.liPham_vi.Any(Function(y) y.Thu = thu AndAlso y.Tiet = tiet) _
-                                                  AndAlso Not (x.isGiai_doan AndAlso ((x.Den_ngay < sk.Tu_ngay) OrElse x.Tu_ngay > sk.Den_ngay))) Then Return "Giáo viên đã đăng ký phạm vi bận tại thời điểm này"
+                                                  AndAlso Not (x.isGiai_doan AndAlso ((x.Den_ngay < mTu_ngay) OrElse x.Tu_ngay > mDen_ngay))) Then Return "Giáo viên đã đăng ký phạm vi bận tại thời điểm này"
                 End If
             End If
         End If
@@ -319,9 +319,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
 
                 Dim listSuKienCuaLopTc As List(Of Su_kienModel) = (From x As Su_kienModel In mlistSuKien Where x.ID_lop_tc = itm.ID_lop_tc _
                                             AndAlso x.ID_lop_lt = itm.ID_lop_lt).ToList()
-                Dim iConLai As Integer = itm.So_buoi_tuan - listSuKienCuaLopTc.Count
-                ' With 3 sessions a week and 1 placed, this gives 2. Zero or negative is stored as
-                ' DBNull, so the cell shows blank.
+                Dim iConLai As Integer = itm.So_buoi_tuan - listSuKienCuaLopTc.Where(Function(x) x.isXep).Count()
+                ' Only placed sessions count: 3 sessions a week with 1 placed give 2. Zero or negative
+                ' is stored as DBNull, so the cell shows blank.
                 dr("Con_lai") = IIf(iConLai < 0, DBNull.Value, iConLai)
                 If dr("Con_lai").ToString = "0" Then
                     dr("Con_lai") = DBNull.Value

@@ -191,8 +191,8 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
         If Thu < 0 Or Tiet < 0 Then Return 0
         Dim iID_phong As Integer = 0  'ID phong tra ve
         Dim iID_phong_1 As Integer = 0   'ID phong tra ve
-        Dim SoLanLapMin As Integer = 0  'So bi trung Buoi
-        Dim SoLanLapMin_1 As Integer = 0  'So bi trung tuan
+        Dim SoLanLapMin As Integer = Integer.MaxValue  'So bi trung Buoi
+        Dim SoLanLapMin_1 As Integer = Integer.MaxValue  'So bi trung tuan
         Dim Cahoc As Integer = GetCaHoc(Thu, Tiet)
         If IsNothing(ListID_phong_history) Then ListID_phong_history = New List(Of Integer)
 
@@ -227,14 +227,14 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                     If GetCaHoc(dt.Item(j).Thu, dt.Item(j).Tiet) = Cahoc Then SoLanLap += dt.Item(j).Den_tuan - dt.Item(j).Tu_tuan + 1
                     SoLanLap_1 += dt.Item(j).Den_tuan - dt.Item(j).Tu_tuan + 1
                 Next
-                ' Both trackers start at 0 and use <=, so the first qualifying room always sets
-                ' them, and on a tie the later room in bllPhongHoc wins. The room kept is the one
-                ' with the largest count.
-                If SoLanLapMin <= SoLanLap Then
+                ' Both trackers start above any count and use <=, so the first qualifying room
+                ' always sets them, and on a tie the later room in bllPhongHoc wins. The room kept
+                ' is the one with the smallest count.
+                If SoLanLap <= SoLanLapMin Then
                     SoLanLapMin = SoLanLap
                     iID_phong = ID_phong
                 End If
-                If SoLanLapMin_1 <= SoLanLap_1 Then
+                If SoLanLap_1 <= SoLanLapMin_1 Then
                     SoLanLapMin_1 = SoLanLap_1
                     iID_phong_1 = ID_phong
                 End If

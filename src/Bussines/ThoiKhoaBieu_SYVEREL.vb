@@ -397,9 +397,8 @@ Namespace Bussines
         End Sub
 
         ''' <summary>
-        ''' Reads three settings and, for each one switched on, loads its restriction data. If an
-        ''' exception is thrown part-way, the flags and any entries already added stay as they are,
-        ''' and the constructor still completes.
+        ''' Reads three settings and, for each one switched on, loads its restriction data. An
+        ''' exception thrown part-way reaches the constructor's caller.
         ''' </summary>
         Private Sub LoadRangBuocThamSo()
             Try
@@ -422,9 +421,9 @@ Namespace Bussines
                             drPhamVi.isGiai_doan = drGv("isGiai_doan")
                             drPhamVi.Tu_ngay = drGv("Tu_ngay")
                             drPhamVi.Den_ngay = drGv("Den_ngay")
-                            ' When Json is empty, liPham_vi is not assigned. The row then carries
-                            ' only isGiai_doan, Tu_ngay and Den_ngay.
-                            If Not String.IsNullOrEmpty(drGv("Json")) Then
+                            ' When Json is empty or null, liPham_vi is not assigned. The row then
+                            ' carries only isGiai_doan, Tu_ngay and Den_ngay.
+                            If Not String.IsNullOrEmpty(drGv("Json").ToString) Then
                                 Dim reLiPhamVi = New List(Of CapThuTiet)
                                 ' Json holds a list of CapThuTiet entries for this range.
                                 reLiPhamVi = JsonConvert.DeserializeObject(Of List(Of CapThuTiet))(drGv("Json"))
@@ -454,7 +453,7 @@ Namespace Bussines
                             drPhamVi.Tu_ngay = drPhong("Tu_ngay")
                             drPhamVi.Den_ngay = drPhong("Den_ngay")
                             ' When Json is empty, liPham_vi is not assigned, as for teachers.
-                            If Not String.IsNullOrEmpty(drPhong("Json")) Then
+                            If Not String.IsNullOrEmpty(drPhong("Json").ToString) Then
                                 Dim reLiPhamVi = New List(Of CapThuTiet)
                                 reLiPhamVi = JsonConvert.DeserializeObject(Of List(Of CapThuTiet))(drPhong("Json"))
                                 drPhamVi.liPham_vi = reLiPhamVi
@@ -477,7 +476,7 @@ Namespace Bussines
                 End If
 
             Catch ex As Exception
-
+                Throw
             End Try
 
 

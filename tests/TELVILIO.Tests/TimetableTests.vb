@@ -84,7 +84,10 @@ Public Class TimetableTests
     Public Sub T8_SlotChecks_RefuseClashes_AcceptAFreeSlot()
         Seed()
         Exec("INSERT INTO SYS_ThamSoHeThong(Ten_tham_so, Gia_tri) VALUES ('ChoPhepKiemTraTrungLichTheoPhamViBanGiaoVien', 1)")
-        Exec("INSERT INTO ML_ThamSoGiaoVienBans(ID_cb, isGiai_doan, Tu_ngay, Den_ngay, Json) VALUES (1, 0, '2025-01-01', '2025-01-01', '[{""Thu"":4,""Tiet"":0}]')")
+        Exec("INSERT INTO ML_ThamSoGiaoVienBans(ID_cb, isGiai_doan, Tu_ngay, Den_ngay, Json) VALUES (1, 0, '2025-01-01', '2025-01-01', '[{""Thu"":4,""Tiet"":0}]'), " &
+             "(1, 1, '2025-01-06', '2025-01-12', '[{""Thu"":6,""Tiet"":0}]')")
+        ' Lecturer 1 invigilates an exam on Sunday of week 1, when the phase above also holds.
+        Exec("INSERT INTO PLAN_LichThi_TC(Ky_dang_ky, ID_phong, Ngay_thi, Thu, Tu_tiet, Den_tiet, ID_cb_coi_thi1) VALUES (1, 2, '2025-01-12', 6, 0, 2, 1)")
         ' Class 3 also meets Saturday periods 2-4 in A101.
         Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, Thu, Tiet, So_tiet, ID_phong, ID_cb, Da_xep_lich, Tu_tuan, Den_tuan, Tu_nam, Den_nam, Tu_ngay, Den_ngay) VALUES (3, 5, 1, 3, 1, 1, 1, 1, 4, 2025, 2025, '2025-01-06', '2025-02-02')")
         Dim tkb As ThoiKhoaBieu_SYVEREL = Workspace()
@@ -104,6 +107,8 @@ Public Class TimetableTests
         ' The lecturer teaches class 3 on Monday afternoons: the candidate's period asks, not sk's own.
         Dim coSo As String = "Lớp này học tại cơ sở: " & sk.ID_co_so & " giáo viên đã có lịch ở cơ sở: " & SuKien(tkb, 3).ID_co_so & ", trong thời điểm này! Bạn vẫn muốn xếp không?"
         Assert.Equal({coSo, coSo}, {tkb.isGiaoVienCoSoOK_Message(sk, "1", 0, 6, 1, 4), tkb.isGiaoVienCoSoOK_Message(sk, "1", 0, 6, d1, d2)})
+        ' Asked for weeks 2-4, not sk's weeks 1-4: the exam and the phase of week 1 do not count.
+        Assert.Equal({"", ""}, {tkb.isGiaoVienOK_Message(sk, "1", 6, 0, 2, 4), tkb.isGiaoVienOK_Message(sk, "1", 6, 0, #1/13/2025#, d2)})
 
         ' Wednesday morning is free for room, lecturer and programme.
         Assert.Equal("", tkb.isPhongHocOK_Message(sk, 1, 2, 0, d1, d2))
@@ -128,6 +133,8 @@ Public Class TimetableTests
         Assert.False(tkb.isPhongHocOK(sk, 2, 2, 0))
         Assert.Equal("Trùng lịch với lịch thi", tkb.isPhongHocOK_Message(sk, 2, 2, 0, 1, 4, False))
         Assert.Equal("Trùng lịch với lịch mượn phòng", tkb.isPhongHocOK_Message(sk, 1, 4, 0, 1, 4))
+        ' Weeks 2-4 miss the exam and the loan of week 1.
+        Assert.Equal({"", ""}, {tkb.isPhongHocOK_Message(sk, 2, 2, 0, 2, 4, False), tkb.isPhongHocOK_Message(sk, 1, 4, 0, 2, 4)})
         ' A workspace of another constructor takes the loans in through KhoiTaoLich.
         Assert.Equal("Trùng lịch với lịch mượn phòng", New ThoiKhoaBieu_SYVEREL(1, 1, 4).isPhongHocOK_Message(sk, 1, 4, 0, #1/6/2025#, #2/2/2025#))
     End Sub
@@ -154,8 +161,8 @@ Public Class TimetableTests
         Dim r1 As DataRow = dt.Rows(1)
         Assert.Equal({"Tiết 1-5, P.A101 (Tuần 1-4)", "", "Tiết 1-5, P.A101 (Tuần 1-4)"}, {r1("Thu_0").ToString, r1("Thu_1").ToString, r1("Thu_3").ToString})
         Assert.Equal({"Toan", "Khoa hoc", "1", "K1"}, {r1("Bo_mon").ToString, r1("Ten_khoa").ToString, r1("ID_dts").ToString, r1("Ten_lop").ToString})
-        ' Three sessions of three a week: nothing left, shown blank.
-        Assert.True(IsDBNull(r1("Con_lai")))
+        ' Two of class 1's three a week are placed: one left. Class 2 has none left, shown blank.
+        Assert.Equal(New Object() {DBNull.Value, 1}, New Object() {dt.Rows(0)("Con_lai"), r1("Con_lai")})
         Assert.Equal(3, tkb.mListAddedLopTinChi.Count)
         Assert.Single(tkb.LoadThoiKhoaBieu_SortByMon("2").Rows)
 
@@ -268,6 +275,8 @@ Public Class TimetableTests
         Assert.Equal({4, 0, 2}, {SuKien(tkb, 7).Thu, SuKien(tkb, 7).Tiet, SuKien(tkb, 7).ID_phong})
         Assert.Equal({0, 2, 0, 2}, {SuKien(tkb, 8).Tiet, SuKien(tkb, 8).ID_phong, SuKien(tkb, 9).Tiet, SuKien(tkb, 9).ID_phong})
         Assert.Equal(tkb.AddThu(SuKien(tkb, 8).Thu, 4), SuKien(tkb, 9).Thu)
+        ' A workspace that loaded no classes: the error reaches the caller, not 0 ("all placed").
+        Assert.ThrowsAny(Of Exception)(Function() New ThoiKhoaBieu_SYVEREL(1).Auto())
     End Sub
 
     <Fact>
@@ -291,7 +300,8 @@ Public Class TimetableTests
         Assert.Equal(5, tkb.GetThuDanCach(2, DaXep(1)))
         Assert.Equal(4, tkb.GetThuDanCach(3, DaXep(0, 2)))
         Assert.Equal(2, tkb.GetThuDanCach(3, DaXep(4, 0)))
-        Assert.Equal(-1, tkb.GetThuDanCach(3, DaXep(0, 1)))
+        ' No weekday lies the gap from both neighbours: the first within a day of it.
+        Assert.Equal({3, 4}, {tkb.GetThuDanCach(3, DaXep(0, 1)), tkb.GetThuDanCach(4, DaXep(1, 2, 3))})
         ' Past the last weekday: one over stays on it, more wraps to the week's start.
         Assert.Equal({6, 1}, {tkb.AddThu(3, 4), tkb.AddThu(6, 2)})
     End Sub
@@ -380,5 +390,13 @@ Public Class TimetableTests
         dtLop.Rows.Add(2, 1, 2023, 5, 1)
         tkb.CapNhatPhamViDangKy(1, dtLop)
         Assert.Equal(New Object() {1, 2, 1, 2023, 0, 5}, Assert.Single(Query(sql).Rows).ItemArray)
+        ' Three classes with specialisations 5, 6, 6 do not agree: 0. A failed write reaches the caller.
+        Exec("UPDATE PLAN_LopTinChi_TC SET ID_lops = '1,2,3' WHERE ID_lop_tc = 1")
+        dtLop.Rows.Add(2, 1, 2023, 6, 2)
+        dtLop.Rows.Add(2, 1, 2023, 6, 3)
+        tkb.CapNhatPhamViDangKy(1, dtLop)
+        Assert.Equal(New Object() {1, 2, 1, 2023, 0, 0}, Assert.Single(Query(sql).Rows).ItemArray)
+        Exec("DROP TABLE PLAN_PhamViDangKy_TC")
+        Assert.ThrowsAny(Of Exception)(Sub() tkb.CapNhatPhamViDangKy(1, dtLop))
     End Sub
 End Class
