@@ -354,7 +354,7 @@ Namespace Bussines
                         Next
                     End If
                     '*****************************************************************************************************
-                    Diem_thi = dltempDT.dsDiemThi.Diem_thi_lan(dltempDT.Hoc_ky, dltempDT.Nam_hoc, 2, False)
+                    Diem_thi = dltempDT.dsDiemThi.Diem_thi_lan(dltempDT.Hoc_ky, dltempDT.Nam_hoc, 2, Ky_phu)
                     ' The retake sheet reads attempt 2.
                     drData.Item("idx_diem_thi") = dltempDT.dsDiemThi.idx_diem_thi(dltempDT.Hoc_ky, dltempDT.Nam_hoc, 2, Ky_phu)
                     drData.Item("Hoc_ky") = dltempDT.Hoc_ky
@@ -367,24 +367,24 @@ Namespace Bussines
                         drData.Item("Diem_thi") = DBNull.Value
                     End If
                     drData.Item("ID_diem") = dltempDT.ID_diem
-                    drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False)
-                    If dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False) >= 0 Then
-                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False), CInt(Lam_tron_TBCMH))
+                    drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
+                    If dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu) >= 0 Then
+                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu), CInt(Lam_tron_TBCMH))
                     End If
-                    drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False)
-                    drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False)
+                    drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
+                    drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
                     ' Counts follow the same remark rules as the first-attempt sheet. This sheet
                     ' does not count pass, fail or X.
-                    If Not (dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False).ToUpper = "K" Or dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False).ToUpper = "P" Or dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False).ToUpper = "V") Then
+                    If Not (dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "K" Or dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "P" Or dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "V") Then
                         Tong_SV_Du_DKDT = Tong_SV_Du_DKDT + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False).ToUpper = "K" Then
+                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "K" Then
                         Tong_SV_KoDu_DKDT = Tong_SV_KoDu_DKDT + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False).ToUpper = "P" Then
+                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "P" Then
                         Tong_SV_VangThi_CoPhep = Tong_SV_VangThi_CoPhep + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, False).ToUpper = "V" Then
+                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "V" Then
                         Tong_SV_VangThi_KoPhep = Tong_SV_VangThi_KoPhep + 1
                     End If
                 Else
@@ -453,7 +453,7 @@ Namespace Bussines
                         Next
                     End If
                     '*****************************************************************************************************
-                    Diem_thi = dltempDT.dsDiemThi.Diem_thi_lan(Hoc_ky, Nam_hoc, 1, False)
+                    Diem_thi = dltempDT.dsDiemThi.Diem_thi_lan(Hoc_ky, Nam_hoc, 1, Ky_phu)
                     drData.Item("idx_diem_thi") = dltempDT.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, 1, Ky_phu)
                     ' A negative score is stored as DBNull. This sheet carries no totals, group
                     ' averages or exam numbers.
@@ -463,12 +463,12 @@ Namespace Bussines
                         drData.Item("Diem_thi") = DBNull.Value
                     End If
                     drData.Item("ID_diem") = dltempDT.ID_diem
-                    drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False)
-                    If dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) >= 0 Then
-                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False), CInt(Lam_tron_TBCMH))
+                    drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
+                    If dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
+                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), CInt(Lam_tron_TBCMH))
                     End If
-                    drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, False)
-                    drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, False)
+                    drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
+                    drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, Ky_phu)
                 Else
                     drData.Item("Diem_chu") = ""
                 End If

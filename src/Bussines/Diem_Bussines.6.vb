@@ -359,7 +359,7 @@ Partial Public Class Diem_Bussines
 
                 End If
 
-                Diem_thi_lan1 = dDiemSV.dsDiemThi.Diem_thi_lan(Hoc_ky, Nam_hoc, 1, False)
+                Diem_thi_lan1 = dDiemSV.dsDiemThi.Diem_thi_lan(Hoc_ky, Nam_hoc, 1, Ky_phu)
                 r("idx_diem_thi") = dDiemSV.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, 1, Ky_phu)
 
                 ' A negative first-attempt score means none was entered and is stored as DBNull.
@@ -373,15 +373,15 @@ Partial Public Class Diem_Bussines
 
                 r("ID_diem") = dDiemSV.ID_diem
 
-                r("Diem_chu") = dDiemSV.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False)
+                r("Diem_chu") = dDiemSV.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
 
-                If dDiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) >= 0 Then
-                    r("TBCMH") = Math.Round(dDiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False), Lam_tron_TBCMH)
+                If dDiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
+                    r("TBCMH") = Math.Round(dDiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
 
                 End If
 
-                r("Ghi_chu") = dDiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, False)
-                r("Locked") = dDiemSV.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, False)
+                r("Ghi_chu") = dDiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
+                r("Locked") = dDiemSV.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, Ky_phu)
             Else
 
                 r("Diem_chu") = ""

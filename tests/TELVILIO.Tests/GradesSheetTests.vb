@@ -118,9 +118,14 @@ Public Class GradesSheetTests
 
     <Fact>
     Public Sub G2_RetakeSheetOfTheSupplementaryTermPointsAtItsSitting()
-        Dim dt As DataTable = Mon("UPDATE MARK_DiemThi SET Ky_phu = 1 WHERE Lan_thi = 2").DanhSachDiemThiLan(2, 1, -1, 1, NAM, False, True)
+        Dim bll As Diem_Bussines = Mon("UPDATE MARK_DiemThi SET Ky_phu = 1 WHERE ID_diem = 3")
+        Dim dt As DataTable = bll.DanhSachDiemThiLan(2, 1, -1, 1, NAM, False, True)
         Dim r As DataRow = Dong(dt, 3)
         Assert.Equal("6|1", V(r, "Diem_thi", "idx_diem_thi"))
+        ' The improvement, exam-organisation and older sheets read SV03's marks of that term too.
+        Assert.Equal("6|6.5|C|1", V(Dong(bll.DanhSachDiemThiCaiThien(1, True), 3), "Diem_thi", "TBCMH", "Diem_chu", "idx_diem_thi"))
+        Assert.Equal("2|3.7|F|True|0", V(Dong(bll.DanhSachDiemThiLan1_ToChucThi(1, 1, NAM, True), 3), "Diem_thi", "TBCMH", "Diem_chu", "Locked", "idx_diem_thi"))
+        Assert.Equal("2|3.7|F|True|0", V(Dong(bll.DanhSachDiemThiLan1_Sai(1, True, 1, NAM, True), 3), "Diem_thi", "TBCMH", "Diem_chu", "Locked", "idx_diem_thi"))
     End Sub
 
     <Fact>
