@@ -856,7 +856,7 @@ Namespace Bussines
                                         If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Mon_tot_nghiep Then
                                             TBCHT_tong += Diem_so * So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                             TBCHT10 += TBCMH_BB * So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
-                                            TBCDA_tong += TBCMH_BB * So_hoc_trinh_BB
+                                            TBCDA_tong += Diem_so * So_hoc_trinh_BB
                                             So_hoc_trinh_tl_heso += So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                             So_hoc_trinh_tl += So_hoc_trinh_BB
                                             So_hoc_trinh_DA += So_hoc_trinh_BB

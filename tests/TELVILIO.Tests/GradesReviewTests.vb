@@ -164,6 +164,8 @@ Public Class GradesReviewTests
         Assert.Equal("Xuất sắc", a("Xep_loai").ToString)
         Assert.Equal("", a("Ly_do").ToString)
         Assert.True(IsDBNull(a("No_Chuan_Dau_Ra")))
+        ' The thesis average is on the 4-point scale: DA's A is worth 4.
+        Assert.Equal(4.0, CDbl(a("TBCDA")))
         ' SV02 owes TOAN1, has no thesis mark and 2 credits: an average of 1 and no rank.
         Dim b As DataRow = dt.Rows(1)
         Assert.Equal(1.0, CDbl(b("TBCHT")))
