@@ -10,7 +10,7 @@ Namespace Bussines
             Dim dt_Sinhvien_DiemHT As DataTable = New DataTable
             Dim Diem_chu As String
             Dim idx, Id_mon_xet As Integer
-            Dim TBCHT_tong, TBCHT10, So_hoc_trinh_tl_ht, Diem_rl, Diem_so, TBCDA_tong, So_hoc_trinh_tl_heso, So_hoc_trinh_tl, So_hoc_trinh_DA, So_hoc_trinh_HP_bb, So_hoc_trinh_tu_chon As Double
+            Dim TBCHT_tong, TBCHT10, So_hoc_trinh_tl_ht, Diem_rl, Diem_so, TBCDA_tong, So_hoc_trinh_tl_heso, So_hoc_trinh_tl, So_hoc_trinh_DA, So_hoc_trinh_HP_bb, So_hoc_trinh_tu_chon, So_hoc_trinh_tl_TBCHT As Double
             Dim Dat_ketqua_thongtin_HocTap As Boolean = False
             Dim So_mon_HP_bb As Integer = 0
 
@@ -188,6 +188,7 @@ Namespace Bussines
                 So_hoc_trinh_tl_ht = 0
                 So_hoc_trinh_tl_heso = 0
                 So_hoc_trinh_tl = 0
+                So_hoc_trinh_tl_TBCHT = 0
                 ' From here ID_dt is the student's own program for every data-layer call; dtCTDT
                 ' is not reloaded.
                 ID_dt = drSV("ID_dt")
@@ -682,16 +683,17 @@ Namespace Bussines
                                         Else
                                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Mon_tot_nghiep Then
                                                 ' Graduation courses are weighted by He_so_diem in
-                                                ' the grade sums and in So_hoc_trinh_tl_heso, but
-                                                ' not in So_hoc_trinh_tl. For example, 4 credits
-                                                ' with coefficient 2 and Diem_so 3 add 24 to
-                                                ' TBCHT_tong, 8 to So_hoc_trinh_tl_heso and 4 to
-                                                ' So_hoc_trinh_tl.
+                                                ' the grade sums, So_hoc_trinh_tl_heso and
+                                                ' So_hoc_trinh_tl_TBCHT, but not in So_hoc_trinh_tl.
+                                                ' For example, 4 credits with coefficient 2 and
+                                                ' Diem_so 3 add 24 to TBCHT_tong, 8 to both weighted
+                                                ' totals and 4 to So_hoc_trinh_tl.
                                                 TBCHT_tong += Diem_so * So_hoc_trinh_TuChon * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                                 TBCHT10 += TBCMH_TuChon * So_hoc_trinh_TuChon * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                                 TBCDA_tong += Diem_so * So_hoc_trinh_TuChon
                                                 So_hoc_trinh_DA += So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tl_heso += So_hoc_trinh_TuChon * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
+                                                So_hoc_trinh_tl_TBCHT += So_hoc_trinh_TuChon * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                                 So_hoc_trinh_tl += So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tu_chon += So_hoc_trinh_TuChon
                                                 Chi_tiet_tich_luy = Chi_tiet_tich_luy & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "-" & So_hoc_trinh_tl_heso.ToString & vbCrLf
@@ -699,6 +701,7 @@ Namespace Bussines
                                                 TBCHT_tong += Diem_so * So_hoc_trinh_TuChon
                                                 TBCHT10 += TBCMH_TuChon * So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tl_heso += So_hoc_trinh_TuChon
+                                                So_hoc_trinh_tl_TBCHT += So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tl += So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tu_chon += So_hoc_trinh_TuChon
                                                 Chi_tiet_tich_luy = Chi_tiet_tich_luy & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "-" & So_hoc_trinh_tl_heso.ToString & vbCrLf
@@ -858,6 +861,7 @@ Namespace Bussines
                                             TBCHT10 += TBCMH_BB * So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                             TBCDA_tong += Diem_so * So_hoc_trinh_BB
                                             So_hoc_trinh_tl_heso += So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
+                                            So_hoc_trinh_tl_TBCHT += So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                             So_hoc_trinh_tl += So_hoc_trinh_BB
                                             So_hoc_trinh_DA += So_hoc_trinh_BB
                                             So_hoc_trinh_HP_bb += So_hoc_trinh_BB
@@ -866,6 +870,7 @@ Namespace Bussines
                                             TBCHT_tong += Diem_so * So_hoc_trinh_BB
                                             TBCHT10 += TBCMH_BB * So_hoc_trinh_BB
                                             So_hoc_trinh_tl_heso += So_hoc_trinh_BB
+                                            So_hoc_trinh_tl_TBCHT += So_hoc_trinh_BB
                                             So_hoc_trinh_tl += So_hoc_trinh_BB
                                             So_hoc_trinh_HP_bb += So_hoc_trinh_BB
                                             So_mon_HP_bb += 1
@@ -1278,11 +1283,12 @@ Namespace Bussines
                     End If
 
                     If So_hoc_trinh_tl > 0 Then
-                        ' TBCHT divides the coefficient-weighted grade sum by So_hoc_trinh_tl,
-                        ' while TBCHT10 divides by So_hoc_trinh_tl_heso. For ordinary courses
-                        ' only, 3 credits at 3.0 and 2 credits at 2.0 give (9 + 4) / 5 = 2.6. When
-                        ' nothing was passed, TBCHT stays 0.
-                        TBCHT = Math.Round(TBCHT_tong / So_hoc_trinh_tl + 0.000001, LamTron_Diem_TongHop, MidpointRounding.AwayFromZero)
+                        ' TBCHT divides the coefficient-weighted grade sum by the passed credits
+                        ' weighted alike (So_hoc_trinh_tl_TBCHT), while TBCHT10 divides by
+                        ' So_hoc_trinh_tl_heso. For ordinary courses only, 3 credits at 3.0 and 2
+                        ' credits at 2.0 give (9 + 4) / 5 = 2.6. When nothing was passed, TBCHT
+                        ' stays 0.
+                        TBCHT = Math.Round(TBCHT_tong / So_hoc_trinh_tl_TBCHT + 0.000001, LamTron_Diem_TongHop, MidpointRounding.AwayFromZero)
                         TBCHT10 = Math.Round(TBCHT10 / So_hoc_trinh_tl_heso + 0.000001, LamTron_Diem_TongHop, MidpointRounding.AwayFromZero)
                     End If
                     ' The bonus from dvRL is added to TBCHT only, after rounding, and capped at 4.

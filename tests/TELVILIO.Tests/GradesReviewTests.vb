@@ -185,6 +185,9 @@ Public Class GradesReviewTests
         Assert.Equal(1, CInt(lv(0)("So_mon_no")))
         Assert.Equal(7, CInt(lv(0)("So_hoc_trinh")))
         Assert.Equal("0", lv(0)("M2").ToString)
+        ' A thesis coefficient of 2 weighs its credits alike: (12 + 6 + 4 x 4 x 2) / (3 + 2 + 4 x 2).
+        Exec("UPDATE PLAN_ChuongTrinhDaoTaoChiTiet SET He_so_diem = 2 WHERE ID_mon = 3")
+        Assert.Equal(3.85, CDbl(XetTotNghiep().Rows(0)("TBCHT")))
     End Sub
 
     <Fact>
