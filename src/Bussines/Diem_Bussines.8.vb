@@ -95,6 +95,14 @@ Namespace Bussines
             End If
             ctdt = New ChuongTrinhDaoTao_Bussines
             dtCTDT = ctdt.HienThi_TELVILIOChuongTrinhDaoTao(ID_dt)
+            ' The requirement totals are that programme's: its compulsory credits and subjects, and
+            ' the credits its elective groups ask for.
+            If dtCTDT.Rows.Count > 0 Then
+                Tong_SoTC_HP_batbuoc = dtCTDT.Rows(0)("So_tin_chi_bat_buoc")
+                Tong_SoTC = Tong_SoTC_HP_batbuoc
+                So_mon_batbuoc = dtCTDT.Rows(0)("So_mon_bat_buoc")
+                Tong_SoTC_tu_chon = dtCTDT.Rows(0)("So_tin_chi_tu_chon")
+            End If
 
             HP_tuchon_Nhom1 = 0
             HP_tuchon_Nhom2 = 0

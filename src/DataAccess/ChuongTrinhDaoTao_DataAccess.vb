@@ -44,9 +44,16 @@ Namespace DataAccess
             Dim ds As String = DanhSach("dt", dsID_dt, Params)
             Return Connect.SelectTable(SQL_MON & If(ds = "", "", " AND c.ID_dt IN (" & ds & ")") & " ORDER BY c.ID_dt, c.Ky_thu, c.STT_mon, c.ID_mon", Params.ToArray)
         End Function
-        ''' <summary>A programme with its total credits (So_hoc_trinh).</summary>
+        ''' <summary>
+        ''' A programme with its total credits (So_hoc_trinh); the credits and number of its
+        ''' compulsory subjects counted in TBCHT (a course replacing the thesis, Kien_thuc 6, is an
+        ''' alternative, not a requirement); and the elective credits its groups ask for.
+        ''' </summary>
         Public Function HienThi_TELVILIOChuongTrinhDaoTao(ByVal ID_dt As Integer) As DataTable
-            Return Connect.SelectTable("SELECT ID_dt, SUM(So_hoc_trinh) AS So_hoc_trinh FROM PLAN_ChuongTrinhDaoTaoChiTiet WHERE ID_dt = @ID_dt GROUP BY ID_dt", {P("@ID_dt", ID_dt)})
+            Const BAT_BUOC As String = "c.Tu_chon = 0 AND c.Nhom_tu_chon = 0 AND c.Khong_tinh_TBCHT = 0 AND c.Kien_thuc <> 6"
+            Return Connect.SelectTable("SELECT c.ID_dt, SUM(c.So_hoc_trinh) AS So_hoc_trinh, SUM(CASE WHEN " & BAT_BUOC & " THEN c.So_hoc_trinh ELSE 0 END) AS So_tin_chi_bat_buoc, " &
+                "SUM(CASE WHEN " & BAT_BUOC & " THEN 1 ELSE 0 END) AS So_mon_bat_buoc, COALESCE((SELECT SUM(n.So_tin_chi_tu_chon) FROM PLAN_NhomTuChon n WHERE n.ID_dt = c.ID_dt), 0) AS So_tin_chi_tu_chon " &
+                "FROM PLAN_ChuongTrinhDaoTaoChiTiet c WHERE c.ID_dt = @ID_dt GROUP BY c.ID_dt", {P("@ID_dt", ID_dt)})
         End Function
     End Class
 End Namespace

@@ -164,12 +164,15 @@ Public Class GradesReviewTests
         Assert.Equal("Xuất sắc", a("Xep_loai").ToString)
         Assert.Equal("", a("Ly_do").ToString)
         Assert.True(IsDBNull(a("No_Chuan_Dau_Ra")))
+        ' The programme asks for its 3 compulsory subjects, 9 credits.
+        Assert.Equal("9(3)/9(3)|9|True", Txt(a, "Thong_tin_tin_chi_hoc_phan", "Tin_chi_bat_buoc", "Dat_tin_chi_hoc_phan_bat_buoc"))
         ' The thesis average is on the 4-point scale: DA's A is worth 4.
         Assert.Equal(4.0, CDbl(a("TBCDA")))
         ' SV02 owes TOAN1, has no thesis mark and 2 credits: an average of 1 and no rank.
         Dim b As DataRow = dt.Rows(1)
         Assert.Equal(1.0, CDbl(b("TBCHT")))
-        Assert.Equal("TBCHT tích luỹ < 2.0", b("Ly_do").ToString)
+        Assert.Equal("2(1)/9(3)", b("Thong_tin_tin_chi_hoc_phan").ToString)
+        Assert.Equal("Tín chỉ bắt buộc; Tín chỉ HP bắt buộc; TBCHT tích luỹ < 2.0", b("Ly_do").ToString)
         Assert.Equal("TOAN1 - Toán 1: (TBCMH=3)", b("LyDo_no_mon").ToString)
         Assert.StartsWith("TOAN1 - Toán 1", b("LyDo_mon_batbuoc").ToString)
         Assert.Equal("Chưa có điểm môn Tốt nghiệp.", b("No_Chuan_Dau_Ra").ToString)
@@ -224,7 +227,7 @@ Public Class GradesReviewTests
         ' Elective group 1 (TC1, TC2) asks for one subject; LY1 may be replaced by LY1B.
         Exec("INSERT INTO dmMonHoc (Ky_hieu, Ten_mon, ID_bm) VALUES ('TC1', N'Tự chọn 1', 0), ('TC2', N'Tự chọn 2', 0), ('LY1B', N'Vật lý 1B', 0)")
         Exec("INSERT INTO PLAN_ChuongTrinhDaoTaoChiTiet (ID_dt, ID_mon, So_hoc_trinh, Ky_thu, Nhom_tu_chon) VALUES (1, 4, 2, 2, 1), (1, 5, 2, 2, 1)")
-        Exec("INSERT INTO PLAN_NhomTuChon (ID_dt, Nhom_tu_chon, So_mon_dang_ky) VALUES (1, 1, 1)")
+        Exec("INSERT INTO PLAN_NhomTuChon (ID_dt, Nhom_tu_chon, So_mon_dang_ky, So_tin_chi_tu_chon) VALUES (1, 1, 1, 2)")
         Exec("UPDATE PLAN_ChuongTrinhDaoTaoChiTiet SET Id_mon_td = 6 WHERE ID_mon = 2")
         Diem(1, 4, "1 9 A 4") : Diem(1, 5, "1 7.5 B 3") : Diem(2, 6, "1 7 B 3")
         Dim dt As DataTable = XetTotNghiep()
@@ -233,6 +236,9 @@ Public Class GradesReviewTests
         Assert.Equal(3.82, CDbl(dt.Rows(0)("TBCHT")))
         ' SV02's accumulated LY1B (B, 3) stands in for LY1 (D, 1): 3 x 2 / 2.
         Assert.Equal(3.0, CDbl(dt.Rows(1)("TBCHT")))
+        ' The group asks for 2 elective credits: SV01 has them, SV02 none.
+        Assert.Equal("True|", Txt(dt.Rows(0), "Dat_tin_chi_tu_chon_bat_buoc", "Tin_chi_tu_chon_thieu"))
+        Assert.Equal("False|2", Txt(dt.Rows(1), "Dat_tin_chi_tu_chon_bat_buoc", "Tin_chi_tu_chon_thieu"))
     End Sub
 
     <Fact>
