@@ -31,7 +31,7 @@ Partial Public Class Diem_Bussines
         Me.HienThi_TELVILIOXepHangNamDaoTao()
         Me.HienThi_TELVILIOXepHangTotNghiep()
         Me.HienThi_TELVILIOMonHocTrongDiem(ID_dv, dsID_lop, ID_bm_chinh, Hoc_ky, Nam_hoc, 0, ID_dt)
-        Me.HienThi_TELVILIODiem(ID_dv, dsID_lop, Hoc_ky, Nam_hoc, "", 0, 0)
+        Me.HienThi_TELVILIODiem(ID_dv, dsID_lop, Hoc_ky, Nam_hoc, "", 0, ID_dt)
     End Sub
     ''' <summary>
     ''' Loads class-level data including exam attempts and both graduation ranking tables.
@@ -207,8 +207,8 @@ Partial Public Class Diem_Bussines
     Private Sub HienThi_TELVILIODiem(ByVal ID_dv As String, ByVal dsID_lop As String, Optional ByVal Hoc_ky As Integer = 0 _
                                 , Optional ByVal Nam_hoc As String = "", Optional ByVal dsID_sv As String = "" _
                                 , Optional ByVal ID_mon As Integer = 0, Optional ByVal ID_dt As Integer = 0)
-        ' Any exception is caught and dropped. arrDiem keeps the records added before the failure,
-        ' and the caller sees no error.
+        ' Any exception is passed on to the caller. arrDiem keeps the records added before the
+        ' failure.
         Try
             Dim dtbData As DataTable
 
@@ -276,6 +276,7 @@ Partial Public Class Diem_Bussines
 
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub

@@ -82,8 +82,8 @@ Partial Public Class Diem_Bussines
                     _TELVILIOBoMon_CTDTChiTiet.Ten_mon = _tblTELVILIOMonHoc.Rows(i).Item("Ten_mon").ToString
                     _TELVILIOBoMon_CTDTChiTiet.Ten_tieng_anh = _tblTELVILIOMonHoc.Rows(i).Item("Ten_tieng_anh").ToString
                     ' An empty value becomes 0. Otherwise the column's text is converted
-                    ' implicitly to the property type, and text that does not convert throws into
-                    ' the Catch below.
+                    ' implicitly to the property type, and text that does not convert throws to
+                    ' the caller.
                     _TELVILIOBoMon_CTDTChiTiet.He_so_diem = IIf(_tblTELVILIOMonHoc.Rows(i).Item("He_so_diem").ToString = "", 0, _tblTELVILIOMonHoc.Rows(i).Item("He_so_diem").ToString)
                     _TELVILIOBoMon_CTDTChiTiet.So_hoc_trinh = IIf(_tblTELVILIOMonHoc.Rows(i).Item("So_hoc_trinh").ToString = "", 0, _tblTELVILIOMonHoc.Rows(i).Item("So_hoc_trinh").ToString)
                     _TELVILIOBoMon_CTDTChiTiet.Kien_thuc = IIf(_tblTELVILIOMonHoc.Rows(i).Item("Kien_thuc").ToString = "", 0, _tblTELVILIOMonHoc.Rows(i).Item("Kien_thuc").ToString)
@@ -112,7 +112,7 @@ Partial Public Class Diem_Bussines
                 End If
             Next
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -139,7 +139,7 @@ Partial Public Class Diem_Bussines
                 If IsExist Then
                     _TELVILIOBoMon_CTDTChiTiet.ID_mon = _tblTELVILIOMonHoc.Rows(i).Item("ID_mon")
                     ' Ky_hieu and Ten_mon are assigned without an empty check. A DBNull there
-                    ' throws, and the Catch below ends the load.
+                    ' ends the load and throws to the caller.
                     _TELVILIOBoMon_CTDTChiTiet.Ky_hieu = _tblTELVILIOMonHoc.Rows(i).Item("Ky_hieu")
                     _TELVILIOBoMon_CTDTChiTiet.Ten_mon = _tblTELVILIOMonHoc.Rows(i).Item("Ten_mon")
                     _TELVILIOBoMon_CTDTChiTiet.So_hoc_trinh = IIf(_tblTELVILIOMonHoc.Rows(i).Item("So_hoc_trinh").ToString = "", 0, _tblTELVILIOMonHoc.Rows(i).Item("So_hoc_trinh").ToString)
@@ -159,7 +159,7 @@ Partial Public Class Diem_Bussines
                 End If
             Next
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     ''' <summary>
