@@ -447,8 +447,8 @@ Namespace Bussines
                                 ' this student. It is skipped with Continue For, so it adds no
                                 ' credits, resit credits or reasons a second time.
                                 If Mon_da_thay_the.IndexOf("-" & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon & "-") < 0 Then
-                                    dtDiem_ThayThe = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
-                                    dtMon_ThayThe = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                    dtDiem_ThayThe = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                    dtMon_ThayThe = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                     ' When the replacement lookup returns rows, the replacement's
                                     ' score, letter grade and credits stand in for this course's.
                                     ' All courses of that replacement are recorded so they are
@@ -495,7 +495,7 @@ Namespace Bussines
                         ElseIf dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Nhom_tu_chon > 0 Then
                             ' The elective lookup is made per elective course per student, with
                             ' the course's group number.
-                            Dim dtTuChon As DataTable = xetTN.Check_MonTuChon_TuongDuong_LayDiemTichLuy(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Nhom_tu_chon, ID_dt, 0)
+                            Dim dtTuChon As DataTable = xetTN.Check_MonTuChon_TuongDuong_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Nhom_tu_chon, ID_dt, 0)
                             Dim TBCMH_TuChon As Double = -1
                             Dim Ghi_chu_TuChon As String = ""
                             Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
@@ -631,8 +631,8 @@ Namespace Bussines
                             If Duoc_tinh Then
                                 If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Id_mon_td > 0 Or dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_mon_td > 0 Then
                                     If Mon_da_thay_the.IndexOf("-" & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon & "-") < 0 Then
-                                        Dim dtDiem_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
-                                        Dim dtMon_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                        Dim dtDiem_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                        Dim dtMon_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                         If dtDiem_ThayThe_TC.Rows.Count > 0 Then
                                             TBCMH_TuChon = Math.Round(dtDiem_ThayThe_TC.Rows(0)("TBCMH"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
                                             Diem_chu = dtDiem_ThayThe_TC.Rows(0)("Diem_chu").ToString
@@ -835,8 +835,8 @@ Namespace Bussines
                             Dim So_hoc_trinh_BB As Double = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_hoc_trinh
                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Id_mon_td > 0 Or dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_mon_td > 0 Then
                                 If Mon_da_thay_the.IndexOf("-" & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon & "-") < 0 Then
-                                    Dim dtDiem_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
-                                    Dim dtMon_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                    Dim dtDiem_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                    Dim dtMon_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                     If dtDiem_ThayThe_BB.Rows.Count > 0 Then
                                         TBCMH_BB = Math.Round(dtDiem_ThayThe_BB.Rows(0)("TBCMH"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
                                         Diem_chu = dtDiem_ThayThe_BB.Rows(0)("Diem_chu").ToString

@@ -138,8 +138,8 @@ Public Class GradesReviewTests
     End Sub
 
     ''' <summary>The graduation review of the class with the system parameters read (the full constructor).</summary>
-    Private Shared Function XetTotNghiep(Optional ByVal dvRL As DataView = Nothing) As DataTable
-        Dim bll As New Diem_Bussines("P1", 0, 0, "", "1", 1, DanhSachSinhVien(), "", False)
+    Private Shared Function XetTotNghiep(Optional ByVal dvRL As DataView = Nothing, Optional ByVal ID_dv As String = "P1") As DataTable
+        Dim bll As New Diem_Bussines(ID_dv, 0, 0, "", "1", 1, DanhSachSinhVien(), "", False)
         Dim dt As DataTable = bll.TongHopDiemTinChiTichLuy_XetTotNghiep_New(NAM, dvRL)
         dt.DefaultView.Sort = "Ma_sv"
         Return dt
@@ -239,6 +239,10 @@ Public Class GradesReviewTests
         ' The group asks for 2 elective credits: SV01 has them, SV02 none.
         Assert.Equal("True|", Txt(dt.Rows(0), "Dat_tin_chi_tu_chon_bat_buoc", "Tin_chi_tu_chon_thieu"))
         Assert.Equal("False|2", Txt(dt.Rows(1), "Dat_tin_chi_tu_chon_bat_buoc", "Tin_chi_tu_chon_thieu"))
+        ' The review of another unit looks its electives and replacements up in that unit.
+        Exec("UPDATE MARK_Diem SET ID_dv = 'P2'")
+        dt = XetTotNghiep(Nothing, "P2")
+        Assert.Equal({3.82, 3.0}, {CDbl(dt.Rows(0)("TBCHT")), CDbl(dt.Rows(1)("TBCHT"))})
     End Sub
 
     <Fact>
