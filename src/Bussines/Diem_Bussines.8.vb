@@ -10,7 +10,7 @@ Namespace Bussines
             Dim dt_Sinhvien_DiemHT As DataTable = New DataTable
             Dim Diem_chu As String
             Dim idx, Id_mon_xet As Integer
-            Dim TBCHT_tong, TBCHT10, So_hoc_trinh_tl_ht, Diem_rl, Diem_so, TBCDA_tong, So_hoc_trinh_tl_heso, So_hoc_trinh_tl, So_hoc_trinh_DA, So_hoc_trinh_HP_bb, So_hoc_trinh_tu_chon As Double
+            Dim TBCHT_tong, TBCHT10, So_hoc_trinh_tl_ht, Diem_rl, Diem_so, TBCDA_tong, So_hoc_trinh_tl_heso, So_hoc_trinh_tl, So_hoc_trinh_DA, So_hoc_trinh_HP_bb, So_hoc_trinh_tu_chon, So_hoc_trinh_tl_TBCHT As Double
             Dim Dat_ketqua_thongtin_HocTap As Boolean = False
             Dim So_mon_HP_bb As Integer = 0
 
@@ -95,6 +95,14 @@ Namespace Bussines
             End If
             ctdt = New ChuongTrinhDaoTao_Bussines
             dtCTDT = ctdt.HienThi_TELVILIOChuongTrinhDaoTao(ID_dt)
+            ' The requirement totals are that programme's: its compulsory credits and subjects, and
+            ' the credits its elective groups ask for.
+            If dtCTDT.Rows.Count > 0 Then
+                Tong_SoTC_HP_batbuoc = dtCTDT.Rows(0)("So_tin_chi_bat_buoc")
+                Tong_SoTC = Tong_SoTC_HP_batbuoc
+                So_mon_batbuoc = dtCTDT.Rows(0)("So_mon_bat_buoc")
+                Tong_SoTC_tu_chon = dtCTDT.Rows(0)("So_tin_chi_tu_chon")
+            End If
 
             HP_tuchon_Nhom1 = 0
             HP_tuchon_Nhom2 = 0
@@ -188,6 +196,7 @@ Namespace Bussines
                 So_hoc_trinh_tl_ht = 0
                 So_hoc_trinh_tl_heso = 0
                 So_hoc_trinh_tl = 0
+                So_hoc_trinh_tl_TBCHT = 0
                 ' From here ID_dt is the student's own program for every data-layer call; dtCTDT
                 ' is not reloaded.
                 ID_dt = drSV("ID_dt")
@@ -438,8 +447,8 @@ Namespace Bussines
                                 ' this student. It is skipped with Continue For, so it adds no
                                 ' credits, resit credits or reasons a second time.
                                 If Mon_da_thay_the.IndexOf("-" & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon & "-") < 0 Then
-                                    dtDiem_ThayThe = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
-                                    dtMon_ThayThe = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                    dtDiem_ThayThe = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                    dtMon_ThayThe = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                     ' When the replacement lookup returns rows, the replacement's
                                     ' score, letter grade and credits stand in for this course's.
                                     ' All courses of that replacement are recorded so they are
@@ -486,7 +495,7 @@ Namespace Bussines
                         ElseIf dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Nhom_tu_chon > 0 Then
                             ' The elective lookup is made per elective course per student, with
                             ' the course's group number.
-                            Dim dtTuChon As DataTable = xetTN.Check_MonTuChon_TuongDuong_LayDiemTichLuy(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Nhom_tu_chon, ID_dt, 0)
+                            Dim dtTuChon As DataTable = xetTN.Check_MonTuChon_TuongDuong_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Nhom_tu_chon, ID_dt, 0)
                             Dim TBCMH_TuChon As Double = -1
                             Dim Ghi_chu_TuChon As String = ""
                             Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
@@ -622,8 +631,8 @@ Namespace Bussines
                             If Duoc_tinh Then
                                 If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Id_mon_td > 0 Or dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_mon_td > 0 Then
                                     If Mon_da_thay_the.IndexOf("-" & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon & "-") < 0 Then
-                                        Dim dtDiem_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
-                                        Dim dtMon_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                        Dim dtDiem_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                        Dim dtMon_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                         If dtDiem_ThayThe_TC.Rows.Count > 0 Then
                                             TBCMH_TuChon = Math.Round(dtDiem_ThayThe_TC.Rows(0)("TBCMH"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
                                             Diem_chu = dtDiem_ThayThe_TC.Rows(0)("Diem_chu").ToString
@@ -682,16 +691,17 @@ Namespace Bussines
                                         Else
                                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Mon_tot_nghiep Then
                                                 ' Graduation courses are weighted by He_so_diem in
-                                                ' the grade sums and in So_hoc_trinh_tl_heso, but
-                                                ' not in So_hoc_trinh_tl. For example, 4 credits
-                                                ' with coefficient 2 and Diem_so 3 add 24 to
-                                                ' TBCHT_tong, 8 to So_hoc_trinh_tl_heso and 4 to
-                                                ' So_hoc_trinh_tl.
+                                                ' the grade sums, So_hoc_trinh_tl_heso and
+                                                ' So_hoc_trinh_tl_TBCHT, but not in So_hoc_trinh_tl.
+                                                ' For example, 4 credits with coefficient 2 and
+                                                ' Diem_so 3 add 24 to TBCHT_tong, 8 to both weighted
+                                                ' totals and 4 to So_hoc_trinh_tl.
                                                 TBCHT_tong += Diem_so * So_hoc_trinh_TuChon * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                                 TBCHT10 += TBCMH_TuChon * So_hoc_trinh_TuChon * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                                 TBCDA_tong += Diem_so * So_hoc_trinh_TuChon
                                                 So_hoc_trinh_DA += So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tl_heso += So_hoc_trinh_TuChon * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
+                                                So_hoc_trinh_tl_TBCHT += So_hoc_trinh_TuChon * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                                 So_hoc_trinh_tl += So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tu_chon += So_hoc_trinh_TuChon
                                                 Chi_tiet_tich_luy = Chi_tiet_tich_luy & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "-" & So_hoc_trinh_tl_heso.ToString & vbCrLf
@@ -699,6 +709,7 @@ Namespace Bussines
                                                 TBCHT_tong += Diem_so * So_hoc_trinh_TuChon
                                                 TBCHT10 += TBCMH_TuChon * So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tl_heso += So_hoc_trinh_TuChon
+                                                So_hoc_trinh_tl_TBCHT += So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tl += So_hoc_trinh_TuChon
                                                 So_hoc_trinh_tu_chon += So_hoc_trinh_TuChon
                                                 Chi_tiet_tich_luy = Chi_tiet_tich_luy & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "-" & So_hoc_trinh_tl_heso.ToString & vbCrLf
@@ -824,8 +835,8 @@ Namespace Bussines
                             Dim So_hoc_trinh_BB As Double = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_hoc_trinh
                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Id_mon_td > 0 Or dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_mon_td > 0 Then
                                 If Mon_da_thay_the.IndexOf("-" & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon & "-") < 0 Then
-                                    Dim dtDiem_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
-                                    Dim dtMon_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), "P1", dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                    Dim dtDiem_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
+                                    Dim dtMon_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                     If dtDiem_ThayThe_BB.Rows.Count > 0 Then
                                         TBCMH_BB = Math.Round(dtDiem_ThayThe_BB.Rows(0)("TBCMH"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
                                         Diem_chu = dtDiem_ThayThe_BB.Rows(0)("Diem_chu").ToString
@@ -856,8 +867,9 @@ Namespace Bussines
                                         If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Mon_tot_nghiep Then
                                             TBCHT_tong += Diem_so * So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                             TBCHT10 += TBCMH_BB * So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
-                                            TBCDA_tong += TBCMH_BB * So_hoc_trinh_BB
+                                            TBCDA_tong += Diem_so * So_hoc_trinh_BB
                                             So_hoc_trinh_tl_heso += So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
+                                            So_hoc_trinh_tl_TBCHT += So_hoc_trinh_BB * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).He_so_diem
                                             So_hoc_trinh_tl += So_hoc_trinh_BB
                                             So_hoc_trinh_DA += So_hoc_trinh_BB
                                             So_hoc_trinh_HP_bb += So_hoc_trinh_BB
@@ -866,6 +878,7 @@ Namespace Bussines
                                             TBCHT_tong += Diem_so * So_hoc_trinh_BB
                                             TBCHT10 += TBCMH_BB * So_hoc_trinh_BB
                                             So_hoc_trinh_tl_heso += So_hoc_trinh_BB
+                                            So_hoc_trinh_tl_TBCHT += So_hoc_trinh_BB
                                             So_hoc_trinh_tl += So_hoc_trinh_BB
                                             So_hoc_trinh_HP_bb += So_hoc_trinh_BB
                                             So_mon_HP_bb += 1
@@ -1278,11 +1291,12 @@ Namespace Bussines
                     End If
 
                     If So_hoc_trinh_tl > 0 Then
-                        ' TBCHT divides the coefficient-weighted grade sum by So_hoc_trinh_tl,
-                        ' while TBCHT10 divides by So_hoc_trinh_tl_heso. For ordinary courses
-                        ' only, 3 credits at 3.0 and 2 credits at 2.0 give (9 + 4) / 5 = 2.6. When
-                        ' nothing was passed, TBCHT stays 0.
-                        TBCHT = Math.Round(TBCHT_tong / So_hoc_trinh_tl + 0.000001, LamTron_Diem_TongHop, MidpointRounding.AwayFromZero)
+                        ' TBCHT divides the coefficient-weighted grade sum by the passed credits
+                        ' weighted alike (So_hoc_trinh_tl_TBCHT), while TBCHT10 divides by
+                        ' So_hoc_trinh_tl_heso. For ordinary courses only, 3 credits at 3.0 and 2
+                        ' credits at 2.0 give (9 + 4) / 5 = 2.6. When nothing was passed, TBCHT
+                        ' stays 0.
+                        TBCHT = Math.Round(TBCHT_tong / So_hoc_trinh_tl_TBCHT + 0.000001, LamTron_Diem_TongHop, MidpointRounding.AwayFromZero)
                         TBCHT10 = Math.Round(TBCHT10 / So_hoc_trinh_tl_heso + 0.000001, LamTron_Diem_TongHop, MidpointRounding.AwayFromZero)
                     End If
                     ' The bonus from dvRL is added to TBCHT only, after rounding, and capped at 4.
