@@ -260,9 +260,7 @@ Namespace Bussines
                 TBCTL = Math.Round(TongDiemTL / So_hoc_trinh_tich_luy + 0.000001, LamTron_Diem_TongHop)
                 dr("TBC_tich_luy") = TBCTL
                 dr("ID_xep_hang_hoc_luc") = dsXepHangHocLuc.IDXepHangHocLuc(TBCTL)
-                ' Both classification columns take their value from dsXepLoaiHocTap, while the ID
-                ' comes from dsXepHangHocLuc.
-                dr("Xep_hang_hoc_luc") = dsXepLoaiHocTap.TELVILIOXepLoaiHocTap(TBCTL)
+                dr("Xep_hang_hoc_luc") = dsXepHangHocLuc.TELVILIOXepHangHocLuc(TBCTL)
                 dr("Xep_hang_hoc_tap") = dsXepLoaiHocTap.TELVILIOXepLoaiHocTap(TBCTL)
                 dr("Xep_loai_TN") = dsXepHangTotNghiep.TELVILIOXepHangTotNghiep(TBCTL, False)
                 dr("Xep_loai_TN_En") = dsXepHangTotNghiep.XepHangTotNghiep_En(TBCTL, False)

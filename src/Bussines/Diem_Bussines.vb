@@ -173,7 +173,7 @@ Namespace Bussines
             HienThi_TELVILIOXepHangNamDaoTao()
             HienThi_TELVILIOXepHangTotNghiep()
             HienThi_TELVILIOMonHocTrongDiem(ID_dv, dsID_lop, ID_bm_chinh, Hoc_ky, Nam_hoc, 0, ID_dt)
-            HienThi_TELVILIODiem(ID_dv, dsID_lop, Hoc_ky, Nam_hoc, "", 0, 0)
+            HienThi_TELVILIODiem(ID_dv, dsID_lop, Hoc_ky, Nam_hoc, "", 0,ID_dt)
         End Sub
 
         Public Sub New(ByVal ID_dv As String, ByVal ID_bm_chinh As Integer, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String, ByVal dsID_lop As String, ByVal ID_dt As String, ByVal dtDanhSachSinhVien As DataTable)

@@ -97,8 +97,10 @@ Public Class GradesCoreTests
         Assert.Equal(40, tc.TELVILIOThanhPhanDiem(1).Ty_le)
         Assert.Equal(2, tc.Count)
         Assert.Equal(8.0, tc(0).dsDiemThanhPhan.Diem)
-        ' The KyPhu form keeps to its programme: none of the class's records belong to programme 2.
+        ' The KyPhu form and the programme form keep to their programme: none of the class's records
+        ' belong to programme 2.
         Assert.Equal(0, New Diem_Bussines("P1", 0, 1, NAM, "10", 2, DanhSachSinhVien(), False).Count)
+        Assert.Equal(0, New Diem_Bussines("P1", 0, 1, NAM, "10", 2, DanhSachSinhVien()).Count)
         ' A subject of a programme (second major).
         Dim nganh2 As New Diem_Bussines(1, NAM, 1, 1, DanhSachSinhVien())
         Assert.Equal(1, nganh2.Count)

@@ -192,17 +192,20 @@ Public Class GradesSummaryTests
     Public Sub G9_StandingAndTranscriptsOfOneStudent()
         Seed()
         ' Cường: TOAN counts by its retake (B, 3) and LY (D, 1): (9 + 2) / 5 = 2.2 over 5 credits.
+        ' The ability rank's name comes from the table of its id.
+        Exec("UPDATE MARK_XepLoai SET Xep_loai = N'Hạng' WHERE Loai = 'XepHangHocLuc'")
         Dim Cuong As New Diem_Bussines("P1", "3", 1)
         Dim tk As DataRow = Cuong.BangTongKetDiemSinhVien_TheoKyNamToanKhoaTamThoi("3", 0, "").Rows(0)
         Assert.Equal("2.2 5 6.12", Cac(tk, "TBC_tich_luy", "So_hoc_trinh_tich_luy", "TBCHT10"))
         Assert.Equal("4 1 0", Cac(tk, "ID_xep_hang_hoc_luc", "Nam_thu", "So_mon_hoc_lai"))
+        Assert.Equal("Hạng Trung bình", Cac(tk, "Xep_hang_hoc_luc", "Xep_hang_hoc_tap"))
         Dim bd As DataTable = Cuong.BangDiemSinhVienToanKhoa("3", 0, "")
         Assert.Equal(2, bd.Rows.Count)
         Assert.Equal("7.2 B 7.2", Cac(bd.Rows(0), "TBCMH", "Diem_chu", "TBCMH1"))
         ' An: the standing up to term 1 (Ky_thu of the programme) leaves HOA out: (12 + 6) / 5 = 3.6.
         Dim An As New Diem_Bussines("P1", "1", 1)
         Dim st As DataRow = An.BangTongKetDiemSinhVien("1", 1, 0, "").Rows(0)
-        Assert.Equal("3.6 5 1 Xuất sắc", Cac(st, "TBC_tich_luy", "So_hoc_trinh_tich_luy", "ID_xep_hang_hoc_luc", "Xep_hang_hoc_luc"))
+        Assert.Equal("3.6 5 1 Hạng", Cac(st, "TBC_tich_luy", "So_hoc_trinh_tich_luy", "ID_xep_hang_hoc_luc", "Xep_hang_hoc_luc"))
         Assert.Equal(7, An.BangTongKetDiemSinhVien("1", 2, 0, "").Rows(0)("So_hoc_trinh_tich_luy"))
         Dim tn As DataRow = An.BangTongKetDiemSinhVien_TotNghiep("1").Rows(0)
         Assert.Equal("3.14 7 Khá", Cac(tn, "TBC_tich_luy", "So_hoc_trinh_tich_luy", "Xep_hang_hoc_luc"))
