@@ -357,12 +357,13 @@ tt2:
                     If dv.Count > 0 Then ' neu co diem thi
                         If CType(TELVILIODiem.ID_sv, Double) = 17462 Then TELVILIODiem.ID_sv = 17462
                         ' The stored entry for this attempt is reused when found. Otherwise a new
-                        ' entry is started with Diem_thi = -1, meaning no score yet.
+                        ' entry of the Ky_phu term is started with Diem_thi = -1, meaning no score yet.
                         Dim SS1 As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, Ky_phu)
                         If SS1 >= 0 Then
                             dsDiemThi = TELVILIODiem.dsDiemThi(SS1)
                         Else
                             dsDiemThi.Lan_thi = Lan_thi
+                            dsDiemThi.Ky_phu = Ky_phu
                             dsDiemThi.Diem_thi = -1
                         End If
                         ' The parent row is inserted first so that SS exists as a key before any
@@ -474,6 +475,7 @@ tt2:
                             dsDiemThi = TELVILIODiem.dsDiemThi(SS1)
                         Else
                             dsDiemThi.Lan_thi = Lan_thi
+                            dsDiemThi.Ky_phu = Ky_phu
                             dsDiemThi.Diem_thi = -1
                         End If
                         If TELVILIODiem.ID_diem <= 0 Then ' kiem tra thong tin neu chua co

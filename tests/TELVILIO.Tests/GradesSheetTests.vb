@@ -193,6 +193,9 @@ Public Class GradesSheetTests
         dt.Rows.Remove(Dong(dt, 1))
         bll.LuuDiemThi(1, 1, NAM, dt.DefaultView, False, False)
         Assert.Equal("9", V(Lan(1, 1), "Diem_thi"))
+        ' A save in the supplementary term, where no sitting is stored yet, leaves the main term's sittings alone.
+        Call New Diem_Bussines("P1", 1, NAM, 1, "10", DanhSachSinhVien()).LuuDiemThi(1, 1, NAM, DanhSachSinhVien().DefaultView, True, False)
+        Assert.Equal("9|8.3|B|", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
     End Sub
 
     <Fact>
@@ -252,5 +255,8 @@ Public Class GradesSheetTests
         Assert.Equal("9|8.3|B|", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
         Assert.Equal("R", V(Lan(2, 1), "Diem_chu"))
         Assert.Equal("2", V(Lan(3, 1), "Diem_thi"))
+        ' As in LuuDiemThi, a supplementary-term save leaves the main term's sitting alone.
+        Call New Diem_Bussines("P1", 1, NAM, 1, "10", DanhSachSinhVien()).LuuDiemThi_CaiThien(1, DanhSachSinhVien().DefaultView, True, False)
+        Assert.Equal("9|8.3|B|", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
     End Sub
 End Class
