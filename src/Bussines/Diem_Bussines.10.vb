@@ -242,10 +242,10 @@ Namespace Bussines
                         End If
                     End If
                 Next
-                ' Guards the division. A student whose counted courses are all below 1 gets -1 for
-                ' all three averages, even when num is above zero.
-                If tichluy > 0 Then
-                    dtb_2 = Math.Round(sum_1 / tichluy + 0.000001, LamTron_Diem_TongHop)
+                ' Guards the division: with no counted credits all three averages are -1. A student
+                ' whose counted courses are all below 1 has no accumulated credits and TBCTL 0.
+                If num > 0 Then
+                    dtb_2 = IIf(tichluy > 0, Math.Round(sum_1 / tichluy + 0.000001, LamTron_Diem_TongHop), 0)
                     dtb_1 = Math.Round(sum_2 / num + 0.000001, LamTron_Diem_TongHop)
                     dtb_4 = Math.Round(dtb_10 / num + 0.000001, LamTron_Diem_TongHop)
                 Else
@@ -259,7 +259,7 @@ Namespace Bussines
                 mdt.Rows(i)("ID_xep_loai") = dsXepLoaiHocTap.IDXepLoaiHocTap(dtb_1)
                 mdt.Rows(i)("Xep_loai") = dsXepLoaiHocTap.TELVILIOXepLoaiHocTap(dtb_1)
                 Dim inr As Integer = 0
-                ' Averages are written and saved only for students who have accumulated credits.
+                ' Averages are written and saved only for students who have counted credits.
                 ' The save inserts when no record exists for this student and year, otherwise it
                 ' updates.
                 If dtb_2 >= 0 Then

@@ -307,13 +307,12 @@ Partial Public Class Diem_Bussines
                     End If
                 End If
             Next
-            ' With no accumulated credits, all three averages become -1. Classification then runs
+            ' With no counted credits, all three averages become -1. Classification then runs
             ' on -1, the averages stay blank and nothing is saved.
-            If So_hoc_trinh_TL > 0 Then
-                ' Same half-up nudge for the semester averages. TBCHT divides by
-                ' So_hoc_trinh_diem, which is never below So_hoc_trinh_TL, so this guard also
-                ' rules out a zero divisor.
-                TBCTL = Math.Round(tong_diem_tl / So_hoc_trinh_TL + 0.000001, Me.LamTron_Diem_TongHop)
+            If So_hoc_trinh_diem > 0 Then
+                ' Same half-up nudge for the semester averages. With no accumulated credits (every
+                ' counted subject below 1) TBCTL is 0.
+                TBCTL = IIf(So_hoc_trinh_TL > 0, Math.Round(tong_diem_tl / So_hoc_trinh_TL + 0.000001, Me.LamTron_Diem_TongHop), 0)
                 TBCHT = Math.Round(tong_diem_ht / So_hoc_trinh_diem + 0.000001, Me.LamTron_Diem_TongHop)
                 TBCHT10 = Math.Round(So_hoc_trinh / So_hoc_trinh_diem + 0.000001, Me.LamTron_Diem_TongHop)
 

@@ -112,6 +112,13 @@ Public Class GradesSummaryTests
         Assert.Equal(1.8, CDbl(kq.Mark_TongHopDiemKy_TinhDiem("2", 1, NAM, 2, False).Rows(0)("TBCHT")), 6)
         Assert.Equal(1, kq.ThemMoi_TongHopDiemToanKhoa("1", 3, 3.14))
         Assert.Equal(3.14, Query("SELECT TBCHT_TL FROM MARK_TongHopDiemToanKhoa WHERE ID_sv = 1 AND ID_xep_loai = 3").Rows(0)(0))
+        ' Cường's LY corrected to F, so every counted subject is below 1: the averages are still
+        ' taken over his 5 credits (TBCTL 0, none accumulated), ranked Yếu and saved.
+        Exec("UPDATE MARK_DiemThi SET TBCMH = 3, Diem_chu = 'F', Diem_so = 0 WHERE ID_diem = 6")
+        Assert.Equal("0 0 2.4 5", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_NEW11(False, 1, 2, False, False, 1, NAM), 3), "TBCTL", "TBCHT", "TBCHT10", "ID_xep_loai"))
+        Assert.Equal("0 0 2.4 5", Cac(Hang(Lop(0, NAM).TongHopDiemNamHoc_NEW(0, NAM, 1, 2, False, False), 3), "TBCTL", "TBCHT", "TBCHT10", "ID_xep_loai"))
+        Assert.Equal("5 0", Cac(Query("SELECT ID_xep_loai, TBCHT_KY1 FROM MARK_TongHopDiemKy WHERE ID_sv = 3").Rows(0), "ID_xep_loai", "TBCHT_KY1"))
+        Assert.Equal("5 0", Cac(Query("SELECT ID_xep_loai, TBCHT_KY_Max FROM MARK_TongHopDiemNam WHERE ID_sv = 3").Rows(0), "ID_xep_loai", "TBCHT_KY_Max"))
     End Sub
 
     <Fact>
