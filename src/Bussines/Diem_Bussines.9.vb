@@ -7,8 +7,9 @@ Partial Public Class Diem_Bussines
 
     ''' <summary>
     ''' Builds one row per subject counted in the average, with a count (SL) and a percentage (PT)
-    ''' per rated grade category. dt_kqht needs an "M" + ID_mon column for each such subject, as
-    ''' produced by the summary methods. dsMonHoc and dsDiemQuyDoi must be set before the call.
+    ''' per rated grade category, read from the "M" + ID_mon columns of dt_kqht, as produced by the
+    ''' summary methods (a subject without one has no results). dsMonHoc and dsDiemQuyDoi must be
+    ''' set before the call.
     ''' </summary>
     Public Function PhanLoaiHocTap_Mon(ByVal dt_kqht As DataTable) As DataTable
         Dim dtmp = New Diem_DataAccess
@@ -43,7 +44,7 @@ Partial Public Class Diem_Bussines
                     _in = 0
                     dem = 0
                     For sv = 0 To dt_kqht.Rows.Count - 1
-                        If dt_kqht.Rows(sv).Item("M" & dt.Rows(k).Item("ID_mon")).ToString <> "" Then
+                        If dt_kqht.Columns.Contains("M" & dt.Rows(k).Item("ID_mon")) AndAlso dt_kqht.Rows(sv).Item("M" & dt.Rows(k).Item("ID_mon")).ToString <> "" Then
                             _in = _in + 1
                             If dsDiemQuyDoi.IDXepLoaiDiemQuyDoiDiemSo(dt_kqht.Rows(sv).Item("M" & dt.Rows(k).Item("ID_mon"))) = dt_diem.Rows(l).Item("ID_xep_loai") Then
                                 dem = dem + 1

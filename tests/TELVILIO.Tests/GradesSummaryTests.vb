@@ -161,11 +161,18 @@ Public Class GradesSummaryTests
     <Fact>
     Public Sub G8_DistributionsCountsAndPercentages()
         Seed()
+        ' An's elective SINH (group 101), kept out of accumulation, gets no column in the summary.
+        Exec("INSERT INTO dmMonHoc (Ky_hieu, Ten_mon, ID_bm) VALUES ('SINH', N'Sinh', 0)")
+        Exec("INSERT INTO PLAN_ChuongTrinhDaoTaoChiTiet (ID_dt, ID_mon, So_hoc_trinh, Ky_thu, Nhom_tu_chon) VALUES (1, 4, 2, 1, 101)")
+        Exec("INSERT INTO MARK_Diem (ID_dv, ID_sv, ID_mon, ID_dt, Hoc_ky, Nam_hoc, Tinh_tich_luy) VALUES ('P1', 1, 4, 1, 1, '" & NAM & "', 0)")
+        Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (10, 1, 1, '" & NAM & "', 9, 9, 'A', 4)")
         Dim bll As Diem_Bussines = Lop(1, NAM)
         ' Per subject, over the summary's 10-point M cells: TOAN has one A and two F.
         Dim mon As DataTable = bll.PhanLoaiHocTap_Mon(bll.TongHopDiemHocKy_NEW11(False, 1, 2, False, False, 1, NAM))
         Dim Toan As DataRow = mon.Select("ID_mon = '1'")(0)
         Assert.Equal("3 1 33 2 67 ", Cac(Toan, "Tong_so", "SL1", "PT1", "SL5", "PT5", "SL2"))
+        ' SINH has no column: its counts stay empty.
+        Assert.Equal("  ", Cac(mon.Select("ID_mon = '4'")(0), "SL1", "SL4", "SL5"))
         ' Per class: An Xuất sắc (1), Bình and Cường Yếu (5) out of 3.
         Dim DongLop As DataRow = bll.PhanLoaiHocTap_Lop(bll.TongHopDiemHocKy_New(1, 2, False, False, 1, NAM), "1").Rows(0)
         Assert.Equal("K1 1 33 2 67", Cac(DongLop, "Ten_lop", "SL1", "PT1", "SL5", "PT5"))
