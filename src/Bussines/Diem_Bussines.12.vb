@@ -6,7 +6,9 @@ Partial Public Class Diem_Bussines
 #Region "Function du xac dinh danh sach still thi, nho thi, thi lai"
     ''' <summary>
     ''' Builds the ineligible list for ID_mon. Ly_do holds "Chưa có điểm TP" for missing component
-    ''' scores or "MTC" for a zero attendance score. Ky_phu is passed to every component lookup.
+    ''' scores or "MTC" for an attendance score of 0 or below Diem_chuyen_can_dat, or a test
+    ''' average below Diem_kiem_tra_bo_phan_dat (each threshold while it is Active). Ky_phu is
+    ''' passed to every component lookup.
     ''' </summary>
     Public Function DanhSachKhongDuDieuKienDuThi_TheoHocTap(ByVal ID_mon As Integer, ByVal Ky_phu As Boolean) As DataTable
         Dim dt, dtNew As DataTable
@@ -78,6 +80,7 @@ Partial Public Class Diem_Bussines
                 So_Diem_Kiem_Tra = 0
                 SoDiemThanhPhan = 0
                 TBKT_CC = 0
+                SL_Diem_KT = 0
                 SoDiemTP = 0
                 ChiTietDiemTP = ""
                 Dim K As Integer
@@ -108,10 +111,9 @@ Partial Public Class Diem_Bussines
                                 End If
 
                             Else
-                                ' In this method an attendance component fails only when its score
-                                ' is exactly 0; Diem_chuyen_can_dat and its Active flag are not
-                                ' read here, unlike in the eligible list.
-                                If ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem = 0 Then
+                                ' An attendance component fails at 0, and, as in the eligible list,
+                                ' below Diem_chuyen_can_dat while that threshold is Active.
+                                If ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem = 0 OrElse (Diem_chuyen_can_dat_Active AndAlso ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_chuyen_can_dat) Then
                                     Diem_CC_Dat = True
                                 End If
 
@@ -122,7 +124,14 @@ Partial Public Class Diem_Bussines
                     End If
                 Next
 
+                ' The weighted test average, held to Diem_kiem_tra_bo_phan_dat as in the eligible list.
+                If SL_Diem_KT > 0 Then
+                    TBTP = Math.Round(TBKT_CC / SL_Diem_KT, 1)
+                End If
                 DanhSachDiemTP = ""
+                If Diem_kiem_tra_bo_phan_dat_Active AndAlso TBTP < Diem_kiem_tra_bo_phan_dat Then
+                    DanhSachDiemTP = "Điểm X không đạt: " & TBTP
+                End If
                 If Diem_CC_Dat Then
                     If DanhSachDiemTP = "" Then
                         DanhSachDiemTP = "Điểm CC không đạt"
@@ -131,9 +140,8 @@ Partial Public Class Diem_Bussines
                     End If
                 End If
 
-                ' A student gets "MTC" only when some checked component has a score and an
-                ' attendance score is 0. The test-score threshold above never adds a row by
-                ' itself.
+                ' A student gets "MTC" when some checked component has a score and the
+                ' attendance or the test average fails above.
                 If DuDiemTP And DanhSachDiemTP <> "" Then
                     drNew("Chon") = False
                     drNew("ID_SV") = dt.Rows(I).Item("ID_SV")

@@ -84,8 +84,8 @@ Public Class GradesReviewTests
         ' A student already owing the subject is left out.
         DaNo.Rows.Add(3)
         Assert.Equal("SV02", Ma(bll.DanhSachKhongDuDieuKienDuThi(1, 0, DaNo).DefaultView))
-        ' By study: a zero attendance (MTC) or no component mark at all.
-        Assert.Equal("SV03:MTC,SV04:Chưa có điểm TP", Ma(bll.DanhSachKhongDuDieuKienDuThi_TheoHocTap(1, False).DefaultView, "Ly_do"))
+        ' By study: an attendance below 5 (MTC) or no component mark at all.
+        Assert.Equal("SV02:MTC,SV03:MTC,SV04:Chưa có điểm TP", Ma(bll.DanhSachKhongDuDieuKienDuThi_TheoHocTap(1, False).DefaultView, "Ly_do"))
         Assert.Equal("SV01", Ma(bll.DanhSachDuDieuKienDuThi_TheoHocTap(1).DefaultView))
         ' The exam bar only stops a zero attendance or a weighted test sum below 4.
         Assert.Equal("SV01,SV02", Ma(bll.DanhSachDuDieuKienDuThi(1).DefaultView))
@@ -113,6 +113,11 @@ Public Class GradesReviewTests
         Dim DaNo As New DataTable
         DaNo.Columns.Add("ID_sv", GetType(Integer))
         Assert.Equal("SV03:Điểm X không đạt: 2 chi tiết: 2*20", Ma(bll.DanhSachKhongDuDieuKienDuThi(1, 0, DaNo).DefaultView, "Ly_do"))
+        ' By study, SV01 with its test lowered to 3 falls from the eligible list into the ineligible one; SV02 passes.
+        Exec("UPDATE MARK_DiemThanhPhan SET Diem = 3 WHERE ID_diem = 1 AND ID_thanh_phan = 2")
+        bll = New Diem_Bussines("P1", 1, NAM, 1, "1", DanhSachSinhVien())
+        Assert.Equal("SV02", Ma(bll.DanhSachDuDieuKienDuThi_TheoHocTap(1).DefaultView))
+        Assert.Equal("SV01:MTC,SV03:MTC,SV04:Chưa có điểm TP", Ma(bll.DanhSachKhongDuDieuKienDuThi_TheoHocTap(1, False).DefaultView, "Ly_do"))
     End Sub
 
     <Fact>
