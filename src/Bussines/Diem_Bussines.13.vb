@@ -228,7 +228,7 @@ Namespace Bussines
                                     ' with the displayed score. A negative score keeps the earlier
                                     ' letter.
                                     If .dsDiemThi.TBCMH_max_TongHop(0, "", 0) >= 0 Then
-                                        New_row("TBCMH") = Math.Round(.dsDiemThi.TBCMH_max_TongHop(0, "", 0), Lam_tron_TBCMH)
+                                        New_row("TBCMH") = Math.Round(.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH)
                                         Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(CType(New_row("TBCMH"), Double))
                                     End If
                                     New_row("Diem_chu") = Diem_chu
@@ -256,7 +256,7 @@ Namespace Bussines
                                         New_row("Hoc_ky") = .dsDiemThi(0).Hoc_ky_thi
                                         New_row("Nam_hoc") = .dsDiemThi(0).Nam_hoc_thi
                                         If .dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) >= 0 Then
-                                            New_row("TBCMH") = Math.Round(.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc), Lam_tron_TBCMH)
+                                            New_row("TBCMH") = Math.Round(.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                             Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(CType(New_row("TBCMH"), Double))
                                         End If
                                         New_row("Diem_chu") = Diem_chu

@@ -65,9 +65,8 @@ Namespace Bussines
                             r("So_hoc_trinh") = dsMonHoc(i).So_hoc_trinh
                             ' Adding 0.00001 before Round pushes exact midpoints upward, because
                             ' Math.Round defaults to round-half-to-even. For example, Round(8.25,
-                            ' 1) gives 8.2, but Round(8.25001, 1) gives 8.3. TBCMH below is
-                            ' rounded without the nudge, so the two columns can differ by one step
-                            ' at a midpoint.
+                            ' 1) gives 8.2, but Round(8.25001, 1) gives 8.3. TBCMH below takes the
+                            ' same nudge, so the two columns agree.
                             r("TBCMH_2Lan") = Round(TELVILIODiem.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH)
                             r("TBCMH_2Lan_DiemChu") = TELVILIODiem.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
                             r("TBCMH4_2Lan") = TELVILIODiem.dsDiemThi.Diem_so_max_TongHop(0)
@@ -79,7 +78,7 @@ Namespace Bussines
                             ' A negative max means there is no usable average. TBCMH then stays
                             ' empty, and Diem_chu keeps the letter taken from the attempts above.
                             If TELVILIODiem.dsDiemThi.TBCMH_max_TongHop(0, "", 0) >= 0 Then
-                                r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max_TongHop(0, "", 0), Lam_tron_TBCMH)
+                                r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH)
                                 ' The letter is recomputed from the rounded TBCMH so the shown
                                 ' number and the shown letter agree.
                                 Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
@@ -112,7 +111,7 @@ tt:
                                 r("Hoc_ky") = TELVILIODiem.dsDiemThi(0).Hoc_ky_thi
                                 r("Nam_hoc") = TELVILIODiem.dsDiemThi(0).Nam_hoc_thi
                                 If TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) >= 0 Then
-                                    r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc), Lam_tron_TBCMH)
+                                    r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                     Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                                 End If
                                 r("Diem_chu") = Diem_chu
@@ -141,7 +140,7 @@ tt1:
                                 r("Hoc_ky") = TELVILIODiem.dsDiemThi(0).Hoc_ky_thi
                                 r("Nam_hoc") = TELVILIODiem.dsDiemThi(0).Nam_hoc_thi
                                 If TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) >= 0 Then
-                                    r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc), Lam_tron_TBCMH)
+                                    r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                     Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                                 End If
                                 r("Diem_chu") = Diem_chu

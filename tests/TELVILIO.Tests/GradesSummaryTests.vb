@@ -230,6 +230,13 @@ Public Class GradesSummaryTests
         Assert.Equal("TOAN 8.6 4", Cac(ky.Rows(0), "Ky_hieu", "TBCMH", "TBCMH4_2Lan"))
         Assert.Equal("4", Cac(An.BangDiemSinhVienToanKhoa_HocKy("1", 1, NAM).Rows(0), "TBCMH4_2Lan"))
         Assert.Equal(1, An.BangDiemSinhVien("1", 2, NAM).Rows.Count)
+        ' A best score on a midpoint, 8.45, rounds up to 8.5 (A) like TBCMH_2Lan, in every mode of both transcripts.
+        Exec("UPDATE MARK_DiemThi SET TBCMH = 8.45 WHERE ID_diem = 1")
+        An = New Diem_Bussines("P1", "1", 1)
+        For Each k In {(0, ""), (0, NAM), (1, NAM)}
+            Assert.Equal("TOAN 8.5 A 8.5", Cac(An.BangDiemSinhVienToanKhoa("1", k.Item1, k.Item2).Rows(0), "Ky_hieu", "TBCMH", "Diem_chu", "TBCMH_2Lan"))
+            Assert.Equal("TOAN 8.5 A 8.5", Cac(An.BangDiemSinhVienToanKhoa_HocKy("1", k.Item1, k.Item2).Rows(0), "Ky_hieu", "TBCMH", "Diem_chu", "TBCMH_2Lan"))
+        Next
     End Sub
 
     <Fact>
