@@ -162,12 +162,12 @@ tt2:
 
         End Function
         ''' <summary>
-        ''' Joins one letter per attempt with "-", for example "D-B". An empty attempt list returns
-        ''' "".
+        ''' Joins the letters of attempts 1 to Count with "-", for example "D-B". An empty attempt
+        ''' list returns "".
         ''' </summary>
         Private Function DiemHienThiTinChi(ByVal TELVILIODiem As TELVILIODiem) As String
             Dim ss As String = ""
-            For i As Integer = 0 To TELVILIODiem.dsDiemThi.Count - 1
+            For i As Integer = 1 To TELVILIODiem.dsDiemThi.Count
                 ss = ss & TELVILIODiem.dsDiemThi.Diem_chu_lan(i, TELVILIODiem.dsDiemThi.Hoc_ky_thi, TELVILIODiem.dsDiemThi.Nam_hoc_thi, False).ToString & "-"
             Next
             If ss <> "" Then
