@@ -181,8 +181,8 @@ Namespace Bussines
                                         mdt.Rows(i)("T" & ID_mon.ToString & "Thi") = Math.Round(objDiem.dsDiemThi.Diem_thi_lan(objDiem.Hoc_ky, objDiem.Nam_hoc, Lan_thi) + 0.00001, Lam_tron_TBCMH)
                                     End If
                                 Else
-                                    If objDiem.dsDiemThi.Diem_thi_max(0).ToString <> "" Then
-                                        mdt.Rows(i)("T" & ID_mon.ToString & "Thi") = Math.Round(objDiem.dsDiemThi.Diem_thi_max(0) + 0.00001, Lam_tron_TBCMH)
+                                    If objDiem.dsDiemThi.Diem_thi_max(0, Nam_hoc).ToString <> "" Then
+                                        mdt.Rows(i)("T" & ID_mon.ToString & "Thi") = Math.Round(objDiem.dsDiemThi.Diem_thi_max(0, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                     End If
                                 End If
                             End If

@@ -156,6 +156,9 @@ Public Class GradesSummaryTests
         Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (3, 3, 2, '" & NAM & "', 9.5, 9, 'A', 4)")
         Assert.Equal("1.8 6", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_New(2, 2, False, False, 1, NAM), 2), "TBCHT", "TBCHT10"))
         Assert.Equal("1.8 5", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_NEW11(False, 2, 2, False, True, 1, NAM), 2), "TBCHT", "T1Thi"))
+        ' Nor is a sitting of the next year part of the year: its exam column keeps the year's best, 9.5.
+        Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (3, 4, 1, '2021-2022', 9.8, 9.8, 'A', 4)")
+        Assert.Equal("9.5", Cac(Hang(Lop(0, NAM).TongHopDiemNamHoc_NEW(0, NAM, 2, 2, False, True), 2), "T1Thi"))
     End Sub
 
     <Fact>
