@@ -181,8 +181,8 @@ Namespace Bussines
                                         mdt.Rows(i)("T" & ID_mon.ToString & "Thi") = Math.Round(objDiem.dsDiemThi.Diem_thi_lan(objDiem.Hoc_ky, objDiem.Nam_hoc, Lan_thi) + 0.00001, Lam_tron_TBCMH)
                                     End If
                                 Else
-                                    If objDiem.dsDiemThi.Diem_thi_max(0).ToString <> "" Then
-                                        mdt.Rows(i)("T" & ID_mon.ToString & "Thi") = Math.Round(objDiem.dsDiemThi.Diem_thi_max(0) + 0.00001, Lam_tron_TBCMH)
+                                    If objDiem.dsDiemThi.Diem_thi_max(0, Nam_hoc).ToString <> "" Then
+                                        mdt.Rows(i)("T" & ID_mon.ToString & "Thi") = Math.Round(objDiem.dsDiemThi.Diem_thi_max(0, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                     End If
                                 End If
                             End If
@@ -242,10 +242,10 @@ Namespace Bussines
                         End If
                     End If
                 Next
-                ' Guards the division. A student whose counted courses are all below 1 gets -1 for
-                ' all three averages, even when num is above zero.
-                If tichluy > 0 Then
-                    dtb_2 = Math.Round(sum_1 / tichluy + 0.000001, LamTron_Diem_TongHop)
+                ' Guards the division: with no counted credits all three averages are -1. A student
+                ' whose counted courses are all below 1 has no accumulated credits and TBCTL 0.
+                If num > 0 Then
+                    dtb_2 = IIf(tichluy > 0, Math.Round(sum_1 / tichluy + 0.000001, LamTron_Diem_TongHop), 0)
                     dtb_1 = Math.Round(sum_2 / num + 0.000001, LamTron_Diem_TongHop)
                     dtb_4 = Math.Round(dtb_10 / num + 0.000001, LamTron_Diem_TongHop)
                 Else
@@ -259,7 +259,7 @@ Namespace Bussines
                 mdt.Rows(i)("ID_xep_loai") = dsXepLoaiHocTap.IDXepLoaiHocTap(dtb_1)
                 mdt.Rows(i)("Xep_loai") = dsXepLoaiHocTap.TELVILIOXepLoaiHocTap(dtb_1)
                 Dim inr As Integer = 0
-                ' Averages are written and saved only for students who have accumulated credits.
+                ' Averages are written and saved only for students who have counted credits.
                 ' The save inserts when no record exists for this student and year, otherwise it
                 ' updates.
                 If dtb_2 >= 0 Then

@@ -65,9 +65,8 @@ Namespace Bussines
                             r("So_hoc_trinh") = dsMonHoc(i).So_hoc_trinh
                             ' Adding 0.00001 before Round pushes exact midpoints upward, because
                             ' Math.Round defaults to round-half-to-even. For example, Round(8.25,
-                            ' 1) gives 8.2, but Round(8.25001, 1) gives 8.3. TBCMH below is
-                            ' rounded without the nudge, so the two columns can differ by one step
-                            ' at a midpoint.
+                            ' 1) gives 8.2, but Round(8.25001, 1) gives 8.3. TBCMH below takes the
+                            ' same nudge, so the two columns agree.
                             r("TBCMH_2Lan") = Round(TELVILIODiem.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH)
                             r("TBCMH_2Lan_DiemChu") = TELVILIODiem.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
                             r("TBCMH4_2Lan") = TELVILIODiem.dsDiemThi.Diem_so_max_TongHop(0)
@@ -79,7 +78,7 @@ Namespace Bussines
                             ' A negative max means there is no usable average. TBCMH then stays
                             ' empty, and Diem_chu keeps the letter taken from the attempts above.
                             If TELVILIODiem.dsDiemThi.TBCMH_max_TongHop(0, "", 0) >= 0 Then
-                                r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max_TongHop(0, "", 0), Lam_tron_TBCMH)
+                                r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH)
                                 ' The letter is recomputed from the rounded TBCMH so the shown
                                 ' number and the shown letter agree.
                                 Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
@@ -112,7 +111,7 @@ tt:
                                 r("Hoc_ky") = TELVILIODiem.dsDiemThi(0).Hoc_ky_thi
                                 r("Nam_hoc") = TELVILIODiem.dsDiemThi(0).Nam_hoc_thi
                                 If TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) >= 0 Then
-                                    r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc), Lam_tron_TBCMH)
+                                    r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                     Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                                 End If
                                 r("Diem_chu") = Diem_chu
@@ -141,7 +140,7 @@ tt1:
                                 r("Hoc_ky") = TELVILIODiem.dsDiemThi(0).Hoc_ky_thi
                                 r("Nam_hoc") = TELVILIODiem.dsDiemThi(0).Nam_hoc_thi
                                 If TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) >= 0 Then
-                                    r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc), Lam_tron_TBCMH)
+                                    r("TBCMH") = Round(TELVILIODiem.dsDiemThi.TBCMH_max(Hoc_ky, Nam_hoc) + 0.00001, Lam_tron_TBCMH)
                                     Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                                 End If
                                 r("Diem_chu") = Diem_chu
@@ -163,12 +162,12 @@ tt2:
 
         End Function
         ''' <summary>
-        ''' Joins one letter per attempt with "-", for example "D-B". An empty attempt list returns
-        ''' "".
+        ''' Joins the letters of attempts 1 to Count with "-", for example "D-B". An empty attempt
+        ''' list returns "".
         ''' </summary>
         Private Function DiemHienThiTinChi(ByVal TELVILIODiem As TELVILIODiem) As String
             Dim ss As String = ""
-            For i As Integer = 0 To TELVILIODiem.dsDiemThi.Count - 1
+            For i As Integer = 1 To TELVILIODiem.dsDiemThi.Count
                 ss = ss & TELVILIODiem.dsDiemThi.Diem_chu_lan(i, TELVILIODiem.dsDiemThi.Hoc_ky_thi, TELVILIODiem.dsDiemThi.Nam_hoc_thi, False).ToString & "-"
             Next
             If ss <> "" Then
@@ -357,12 +356,13 @@ tt2:
                     If dv.Count > 0 Then ' neu co diem thi
                         If CType(TELVILIODiem.ID_sv, Double) = 17462 Then TELVILIODiem.ID_sv = 17462
                         ' The stored entry for this attempt is reused when found. Otherwise a new
-                        ' entry is started with Diem_thi = -1, meaning no score yet.
+                        ' entry of the Ky_phu term is started with Diem_thi = -1, meaning no score yet.
                         Dim SS1 As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, Ky_phu)
                         If SS1 >= 0 Then
                             dsDiemThi = TELVILIODiem.dsDiemThi(SS1)
                         Else
                             dsDiemThi.Lan_thi = Lan_thi
+                            dsDiemThi.Ky_phu = Ky_phu
                             dsDiemThi.Diem_thi = -1
                         End If
                         ' The parent row is inserted first so that SS exists as a key before any
@@ -474,6 +474,7 @@ tt2:
                             dsDiemThi = TELVILIODiem.dsDiemThi(SS1)
                         Else
                             dsDiemThi.Lan_thi = Lan_thi
+                            dsDiemThi.Ky_phu = Ky_phu
                             dsDiemThi.Diem_thi = -1
                         End If
                         If TELVILIODiem.ID_diem <= 0 Then ' kiem tra thong tin neu chua co

@@ -7,8 +7,9 @@ Partial Public Class Diem_Bussines
 
     ''' <summary>
     ''' Builds one row per subject counted in the average, with a count (SL) and a percentage (PT)
-    ''' per rated grade category. dt_kqht needs an "M" + ID_mon column for each such subject, as
-    ''' produced by the summary methods. dsMonHoc and dsDiemQuyDoi must be set before the call.
+    ''' per rated grade category, read from the "M" + ID_mon columns of dt_kqht, as produced by the
+    ''' summary methods (a subject without one has no results). dsMonHoc and dsDiemQuyDoi must be
+    ''' set before the call.
     ''' </summary>
     Public Function PhanLoaiHocTap_Mon(ByVal dt_kqht As DataTable) As DataTable
         Dim dtmp = New Diem_DataAccess
@@ -43,7 +44,7 @@ Partial Public Class Diem_Bussines
                     _in = 0
                     dem = 0
                     For sv = 0 To dt_kqht.Rows.Count - 1
-                        If dt_kqht.Rows(sv).Item("M" & dt.Rows(k).Item("ID_mon")).ToString <> "" Then
+                        If dt_kqht.Columns.Contains("M" & dt.Rows(k).Item("ID_mon")) AndAlso dt_kqht.Rows(sv).Item("M" & dt.Rows(k).Item("ID_mon")).ToString <> "" Then
                             _in = _in + 1
                             If dsDiemQuyDoi.IDXepLoaiDiemQuyDoiDiemSo(dt_kqht.Rows(sv).Item("M" & dt.Rows(k).Item("ID_mon"))) = dt_diem.Rows(l).Item("ID_xep_loai") Then
                                 dem = dem + 1
@@ -307,13 +308,12 @@ Partial Public Class Diem_Bussines
                     End If
                 End If
             Next
-            ' With no accumulated credits, all three averages become -1. Classification then runs
+            ' With no counted credits, all three averages become -1. Classification then runs
             ' on -1, the averages stay blank and nothing is saved.
-            If So_hoc_trinh_TL > 0 Then
-                ' Same half-up nudge for the semester averages. TBCHT divides by
-                ' So_hoc_trinh_diem, which is never below So_hoc_trinh_TL, so this guard also
-                ' rules out a zero divisor.
-                TBCTL = Math.Round(tong_diem_tl / So_hoc_trinh_TL + 0.000001, Me.LamTron_Diem_TongHop)
+            If So_hoc_trinh_diem > 0 Then
+                ' Same half-up nudge for the semester averages. With no accumulated credits (every
+                ' counted subject below 1) TBCTL is 0.
+                TBCTL = IIf(So_hoc_trinh_TL > 0, Math.Round(tong_diem_tl / So_hoc_trinh_TL + 0.000001, Me.LamTron_Diem_TongHop), 0)
                 TBCHT = Math.Round(tong_diem_ht / So_hoc_trinh_diem + 0.000001, Me.LamTron_Diem_TongHop)
                 TBCHT10 = Math.Round(So_hoc_trinh / So_hoc_trinh_diem + 0.000001, Me.LamTron_Diem_TongHop)
 

@@ -198,6 +198,9 @@ Public Class GradesSheetTests
         dt.Rows.Remove(Dong(dt, 1))
         bll.LuuDiemThi(1, 1, NAM, dt.DefaultView, False, False)
         Assert.Equal("9", V(Lan(1, 1), "Diem_thi"))
+        ' A save in the supplementary term, where no sitting is stored yet, leaves the main term's sittings alone.
+        Call New Diem_Bussines("P1", 1, NAM, 1, "10", DanhSachSinhVien()).LuuDiemThi(1, 1, NAM, DanhSachSinhVien().DefaultView, True, False)
+        Assert.Equal("9|8.3|B|", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
     End Sub
 
     <Fact>
@@ -260,5 +263,8 @@ Public Class GradesSheetTests
         ' Import into the supplementary term: SV01 gets a sitting there; the regular one stays as it was.
         bll.LuuDiemThi_ImportExcel(1, 1, NAM, True)
         Assert.Equal("False:9|8.3|B,True:||X", String.Join(",", Query("SELECT Ky_phu, Diem_thi, TBCMH, Diem_chu FROM MARK_DiemThi WHERE ID_diem = 1 AND Lan_thi = 1 ORDER BY Ky_phu").AsEnumerable.Select(Function(r) r(0).ToString & ":" & V(r, "Diem_thi", "TBCMH", "Diem_chu"))))
+        ' As in LuuDiemThi, a supplementary-term save leaves the main term's sitting alone.
+        Call New Diem_Bussines("P1", 1, NAM, 1, "10", DanhSachSinhVien()).LuuDiemThi_CaiThien(1, DanhSachSinhVien().DefaultView, True, False)
+        Assert.Equal("9|8.3|B|", V(Lan(1, 1), "Diem_thi", "TBCMH", "Diem_chu", "Ghi_chu"))
     End Sub
 End Class

@@ -112,6 +112,13 @@ Public Class GradesSummaryTests
         Assert.Equal(1.8, CDbl(kq.Mark_TongHopDiemKy_TinhDiem("2", 1, NAM, 2, False).Rows(0)("TBCHT")), 6)
         Assert.Equal(1, kq.ThemMoi_TongHopDiemToanKhoa("1", 3, 3.14))
         Assert.Equal(3.14, Query("SELECT TBCHT_TL FROM MARK_TongHopDiemToanKhoa WHERE ID_sv = 1 AND ID_xep_loai = 3").Rows(0)(0))
+        ' Cường's LY corrected to F, so every counted subject is below 1: the averages are still
+        ' taken over his 5 credits (TBCTL 0, none accumulated), ranked Yếu and saved.
+        Exec("UPDATE MARK_DiemThi SET TBCMH = 3, Diem_chu = 'F', Diem_so = 0 WHERE ID_diem = 6")
+        Assert.Equal("0 0 2.4 5", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_NEW11(False, 1, 2, False, False, 1, NAM), 3), "TBCTL", "TBCHT", "TBCHT10", "ID_xep_loai"))
+        Assert.Equal("0 0 2.4 5", Cac(Hang(Lop(0, NAM).TongHopDiemNamHoc_NEW(0, NAM, 1, 2, False, False), 3), "TBCTL", "TBCHT", "TBCHT10", "ID_xep_loai"))
+        Assert.Equal("5 0", Cac(Query("SELECT ID_xep_loai, TBCHT_KY1 FROM MARK_TongHopDiemKy WHERE ID_sv = 3").Rows(0), "ID_xep_loai", "TBCHT_KY1"))
+        Assert.Equal("5 0", Cac(Query("SELECT ID_xep_loai, TBCHT_KY_Max FROM MARK_TongHopDiemNam WHERE ID_sv = 3").Rows(0), "ID_xep_loai", "TBCHT_KY_Max"))
     End Sub
 
     <Fact>
@@ -151,16 +158,26 @@ Public Class GradesSummaryTests
         Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (3, 3, 2, '" & NAM & "', 9.5, 9, 'A', 4)")
         Assert.Equal("1.8 6", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_New(2, 2, False, False, 1, NAM), 2), "TBCHT", "TBCHT10"))
         Assert.Equal("1.8 5", Cac(Hang(Lop(1, NAM).TongHopDiemHocKy_NEW11(False, 2, 2, False, True, 1, NAM), 2), "TBCHT", "T1Thi"))
+        ' Nor is a sitting of the next year part of the year: its exam column keeps the year's best, 9.5.
+        Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (3, 4, 1, '2021-2022', 9.8, 9.8, 'A', 4)")
+        Assert.Equal("9.5", Cac(Hang(Lop(0, NAM).TongHopDiemNamHoc_NEW(0, NAM, 2, 2, False, True), 2), "T1Thi"))
     End Sub
 
     <Fact>
     Public Sub G8_DistributionsCountsAndPercentages()
         Seed()
+        ' An's elective SINH (group 101), kept out of accumulation, gets no column in the summary.
+        Exec("INSERT INTO dmMonHoc (Ky_hieu, Ten_mon, ID_bm) VALUES ('SINH', N'Sinh', 0)")
+        Exec("INSERT INTO PLAN_ChuongTrinhDaoTaoChiTiet (ID_dt, ID_mon, So_hoc_trinh, Ky_thu, Nhom_tu_chon) VALUES (1, 4, 2, 1, 101)")
+        Exec("INSERT INTO MARK_Diem (ID_dv, ID_sv, ID_mon, ID_dt, Hoc_ky, Nam_hoc, Tinh_tich_luy) VALUES ('P1', 1, 4, 1, 1, '" & NAM & "', 0)")
+        Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (10, 1, 1, '" & NAM & "', 9, 9, 'A', 4)")
         Dim bll As Diem_Bussines = Lop(1, NAM)
         ' Per subject, over the summary's 10-point M cells: TOAN has one A and two F.
         Dim mon As DataTable = bll.PhanLoaiHocTap_Mon(bll.TongHopDiemHocKy_NEW11(False, 1, 2, False, False, 1, NAM))
         Dim Toan As DataRow = mon.Select("ID_mon = '1'")(0)
         Assert.Equal("3 1 33 2 67 ", Cac(Toan, "Tong_so", "SL1", "PT1", "SL5", "PT5", "SL2"))
+        ' SINH has no column: its counts stay empty.
+        Assert.Equal("  ", Cac(mon.Select("ID_mon = '4'")(0), "SL1", "SL4", "SL5"))
         ' Per class: An Xuất sắc (1), Bình and Cường Yếu (5) out of 3.
         Dim DongLop As DataRow = bll.PhanLoaiHocTap_Lop(bll.TongHopDiemHocKy_New(1, 2, False, False, 1, NAM), "1").Rows(0)
         Assert.Equal("K1 1 33 2 67", Cac(DongLop, "Ten_lop", "SL1", "PT1", "SL5", "PT5"))
@@ -221,6 +238,13 @@ Public Class GradesSummaryTests
         Assert.Equal("TOAN 8.6 4", Cac(ky.Rows(0), "Ky_hieu", "TBCMH", "TBCMH4_2Lan"))
         Assert.Equal("4", Cac(An.BangDiemSinhVienToanKhoa_HocKy("1", 1, NAM).Rows(0), "TBCMH4_2Lan"))
         Assert.Equal(1, An.BangDiemSinhVien("1", 2, NAM).Rows.Count)
+        ' A best score on a midpoint, 8.45, rounds up to 8.5 (A) like TBCMH_2Lan, in every mode of both transcripts.
+        Exec("UPDATE MARK_DiemThi SET TBCMH = 8.45 WHERE ID_diem = 1")
+        An = New Diem_Bussines("P1", "1", 1)
+        For Each k In {(0, ""), (0, NAM), (1, NAM)}
+            Assert.Equal("TOAN 8.5 A 8.5", Cac(An.BangDiemSinhVienToanKhoa("1", k.Item1, k.Item2).Rows(0), "Ky_hieu", "TBCMH", "Diem_chu", "TBCMH_2Lan"))
+            Assert.Equal("TOAN 8.5 A 8.5", Cac(An.BangDiemSinhVienToanKhoa_HocKy("1", k.Item1, k.Item2).Rows(0), "Ky_hieu", "TBCMH", "Diem_chu", "TBCMH_2Lan"))
+        Next
     End Sub
 
     <Fact>
