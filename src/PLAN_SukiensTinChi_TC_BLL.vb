@@ -152,7 +152,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                         r("PLAN_NhipHoc_Tu_tuan") = dt_nhip_hoc_lop.Rows(k)("Tu_tuan")
                         r("PLAN_NhipHoc_Den_tuan") = dt_nhip_hoc_lop.Rows(k)("Den_tuan")
                         r("PLAN_NhipHoc_Ten_nhip") = GetTenNhip(dt_nhip_hoc_lop.Rows(k)("Tu_tuan"), dt_nhip_hoc_lop.Rows(k)("Den_tuan"))
-                        r("Nhom_chuyen_nganh") = IIf(dt_nhom.Rows.Count = 1, dt_nhom.Rows(0)("Nhom_chuyen_nganh").ToString, String.Empty)
+                        r("Nhom_chuyen_nganh") = If(dt_nhom.Rows.Count = 1, dt_nhom.Rows(0)("Nhom_chuyen_nganh").ToString, String.Empty)
                         dt.Rows.Add(r)
                     End If
                     For j As Integer = 0 To dt_sukien_lop.Rows.Count - 1
@@ -366,7 +366,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                         r("PLAN_NhipHoc_Tu_tuan") = dt_nhip_hoc_lop.Rows(k)("Tu_tuan")
                         r("PLAN_NhipHoc_Den_tuan") = dt_nhip_hoc_lop.Rows(k)("Den_tuan")
                         r("PLAN_NhipHoc_Ten_nhip") = GetTenNhip(dt_nhip_hoc_lop.Rows(k)("Tu_tuan"), dt_nhip_hoc_lop.Rows(k)("Den_tuan"))
-                        r("Nhom_chuyen_nganh") = IIf(dt_nhom.Rows.Count = 1, dt_nhom.Rows(0)("Nhom_chuyen_nganh").ToString, String.Empty)
+                        r("Nhom_chuyen_nganh") = If(dt_nhom.Rows.Count = 1, dt_nhom.Rows(0)("Nhom_chuyen_nganh").ToString, String.Empty)
                         dt.Rows.Add(r)
                     End If
                     For j As Integer = 0 To dt_sukien_lop.Rows.Count - 1

@@ -175,6 +175,12 @@ Public Class EventTests
         Assert.Equal(bll.GetTenNhip(1, 4), pr.Rows(2)("PLAN_NhipHoc_Ten_nhip").ToString)
         ' No numeric class ID gives empty tables.
         Assert.Equal({0, 0, 0}, {bll.ThoiKhoaBieuLop("", 1).Rows.Count, bll.ThoiKhoaBieuLop_Print("x", 1).Rows.Count, bll.Ten_mon("", 1).Rows.Count})
+        ' A class with a study period and no sessions gets its single row with no group.
+        Exec("INSERT INTO STU_Lop(Ten_lop, Ra_truong) VALUES (N'K1C', 0)")
+        Exec("INSERT INTO PLAN_NhipHoc(ID_lop, Ky_dang_ky, Tu_tuan, Den_tuan) VALUES (3, 1, 1, 4)")
+        For Each t In {bll.ThoiKhoaBieuLop("3", 1), bll.ThoiKhoaBieuLop_Print("3", 1)}
+            Assert.Equal({"K1C/"}, t.AsEnumerable.Select(Function(x) x("Ten_lop") & "/" & x("Nhom_chuyen_nganh")))
+        Next
     End Sub
 
     <Fact>
