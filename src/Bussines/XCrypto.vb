@@ -15,24 +15,19 @@ Public Class XCrypto
         Return System.Convert.ToBase64String(hashVal, 0, hashVal.Length)
     End Function
     Public Shared Function SHA(ByVal txt As String) As String
-        Dim algoSha1 As New SHA1CryptoServiceProvider()
-        Return HashData(algoSha1, txt)
+        Return HashData(New SHA1CryptoServiceProvider(), txt)
     End Function
     Public Shared Function MD5(ByVal txt As String) As String
-        Dim algoMD5 As New MD5CryptoServiceProvider()
-        Return HashData(algoMD5, txt)
+        Return HashData(New MD5CryptoServiceProvider(), txt)
     End Function
     Public Shared Function SHA256(ByVal txt As String) As String
-        Dim algoMD5 As New SHA256Managed()
-        Return HashData(algoMD5, txt)
+        Return HashData(New SHA256Managed(), txt)
     End Function
     Public Shared Function SHA384(ByVal txt As String) As String
-        Dim algoMD5 As New SHA384Managed()
-        Return HashData(algoMD5, txt)
+        Return HashData(New SHA384Managed(), txt)
     End Function
     Public Shared Function SHA512(ByVal txt As String) As String
-        Dim algoMD5 As New SHA512Managed()
-        Return HashData(algoMD5, txt)
+        Return HashData(New SHA512Managed(), txt)
     End Function
 End Class
 End Namespace
