@@ -4,7 +4,6 @@ Imports TELVILIO.Objects
 ''' </summary>
 Public Class PLAN_KeHoachMon_BLL
     Public Function SelectByHocKyNamHoc(Hoc_ky As Integer, Nam_hoc As String) As List(Of PLAN_KeHoachMon_Model)
-        Dim dt As New PLAN_KeHoachMon_DAL
-        Return dt.SelectByHocKyNamHoc(Hoc_ky, Nam_hoc)
+        Return New PLAN_KeHoachMon_DAL().SelectByHocKyNamHoc(Hoc_ky, Nam_hoc)
     End Function
 End Class

@@ -5,15 +5,12 @@ Imports TELVILIO.Objects
 ''' </summary>
 Public Class PLAN_KehoachMonChiTiet_BLL
     Public Function SelectByHocKyNamHoc(Hoc_ky As Integer, Nam_hoc As String) As List(Of PLAN_KehoachMonChiTiet)
-        Dim dt As New PLAN_KehoachMonChiTiet_DAL
-        Return dt.SelectByHocKyNamHoc(Hoc_ky, Nam_hoc)
+        Return New PLAN_KehoachMonChiTiet_DAL().SelectByHocKyNamHoc(Hoc_ky, Nam_hoc)
     End Function
     Public Function Insert(obj As PLAN_KehoachMonChiTiet) As Boolean
-        Dim dt As New PLAN_KehoachMonChiTiet_DAL
-        Return dt.Insert(obj)
+        Return New PLAN_KehoachMonChiTiet_DAL().Insert(obj)
     End Function
     Public Function Update(obj As PLAN_KehoachMonChiTiet) As Boolean
-        Dim dt As New PLAN_KehoachMonChiTiet_DAL
-        Return dt.Update(obj)
+        Return New PLAN_KehoachMonChiTiet_DAL().Update(obj)
     End Function
 End Class
