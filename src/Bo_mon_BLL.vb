@@ -19,8 +19,8 @@ Public Class Bo_mon_BLL
         Return DAL.Update(obj)
     End Function
 
-    Public Function Delete(ByVal ID_mon As Integer) As Boolean
-        Return DAL.Delete(ID_mon)
+    Public Function Delete(ByVal ID_bm As Integer) As Boolean
+        Return DAL.Delete(ID_bm)
     End Function
 
 End Class
