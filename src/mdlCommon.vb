@@ -44,8 +44,7 @@ Module mdlCommon
         ' False.
         Dim pattern As String = "^[A-Fa-f0-9]{8}(-[A-Fa-f0-9]{4}){3}-[A-Fa-f0-9]{12}$"
         Dim reg As New Regex(pattern)
-        Dim i As Boolean = reg.IsMatch(input)
-        Return i
+        Return reg.IsMatch(input)
     End Function
     Public Function SelectToTable(ByVal dt As DataTable, strSelect As String) As DataTable
         Dim Result As New DataTable
