@@ -16,22 +16,22 @@ Module mdlCommon
         Xoa = 2
     End Enum
     Public Sub SaveLog(ByVal ID_chuc_nang As Integer, ByVal Su_kien As LoaiSuKien, ByVal Noi_dung As String)
-        Dim i As New TELVILIO.Objects.SuKienNguoiDung
-        Dim i_bus As New TELVILIO.Bussines.SuKienNguoiDung_Bussines
+        Dim obj As New TELVILIO.Objects.SuKienNguoiDung
+        Dim bus As New TELVILIO.Bussines.SuKienNguoiDung_Bussines
         Dim ipadd As String
         ' The workstation is the first address that the local host name resolves to. An empty
         ' address list throws here.
         Dim strHost As System.Net.IPHostEntry = System.Net.Dns.GetHostByName(System.Net.Dns.GetHostName)
         Dim strIP As System.Net.IPAddress = strHost.AddressList.GetValue(0)
         ipadd = strIP.ToString
-        i.ID_phan_he = gID_ph
-        i.Chuc_nang = ID_chuc_nang
-        i.Su_kien = Su_kien
-        i.UserName = gobjUser.UserName
-        i.Thoi_diem = Now
-        i.May_tram = ipadd
-        i.Noi_dung = Noi_dung
-        i_bus.ThemMoi_SuKienNguoiDung(i)
+        obj.ID_phan_he = gID_ph
+        obj.Chuc_nang = ID_chuc_nang
+        obj.Su_kien = Su_kien
+        obj.UserName = gobjUser.UserName
+        obj.Thoi_diem = Now
+        obj.May_tram = ipadd
+        obj.Noi_dung = Noi_dung
+        bus.ThemMoi_SuKienNguoiDung(obj)
     End Sub
     Public Function ConvertDateToStringSql(mDate As String) As String
         ' The string is converted to Date using the current culture, and unparsable input throws.
