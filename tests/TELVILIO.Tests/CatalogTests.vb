@@ -1,9 +1,9 @@
-''' <summary>Catalog jobs C1-C3: departments, subjects, teachers and the subjects each teaches.</summary>
+''' <summary>Catalog jobs: departments, subjects, teachers and the subjects each teaches.</summary>
 Public Class CatalogTests
     Inherits DatabaseTest
 
     <Fact>
-    Public Sub C1_Departments_InsertUpdateSelect()
+    Public Sub Departments_InsertUpdateSelect()
         Dim bll As New Bo_mon_BLL
         Dim ID_bm As Integer = bll.Insert(New Bo_mon_model With {.Bo_mon = "Toan", .ID_khoa = 1})
         Assert.True(bll.Update(New Bo_mon_model With {.ID_bm = ID_bm, .Bo_mon = "Toan ung dung", .ID_khoa = 2}))
@@ -21,7 +21,7 @@ Public Class CatalogTests
     End Sub
 
     <Fact>
-    Public Sub C2_Subjects_InsertUpdateSelectDelete()
+    Public Sub Subjects_InsertUpdateSelectDelete()
         Dim bll As New Mon_hoc_BLL
         Dim ID_mon As Integer = bll.Insert(New Mon_hoc_model With {.Ky_hieu = "GT1", .Ten_mon = "Giai tich", .ID_bm = 1})
         Dim other As Integer = bll.Insert(New Mon_hoc_model With {.Ky_hieu = "VL1", .Ten_mon = "Vat ly"})
@@ -33,7 +33,7 @@ Public Class CatalogTests
     End Sub
 
     <Fact>
-    Public Sub C3_Teachers_AndTheSubjectsEachTeaches()
+    Public Sub Teachers_AndTheSubjectsEachTeaches()
         Exec("INSERT INTO dmMonHoc(Ky_hieu, Ten_mon) VALUES (N'GT1', N'Giai tich'), (N'VL1', N'Vat ly')")
         Dim bll As New Giao_vien_BLL
         Dim ID_cb As Integer = bll.Insert(New Giao_vien_model With {.Ma_cb = "GV01", .Ho_ten = "Nguyen Van A", .ID_bm = 1})

@@ -1,4 +1,4 @@
-''' <summary>Catalog and plan jobs C4-C11: classes, plan grids, plan look-ups, credit classes, study periods, report notes, hashing, rights lists.</summary>
+''' <summary>Catalog and plan jobs: classes, plan grids, plan look-ups, credit classes, study periods, report notes, hashing, rights lists.</summary>
 Public Class PlanTests
     Inherits DatabaseTest
 

@@ -3,7 +3,7 @@ Public Class SystemTests
 
     ''' <summary>The helpers of mdlCommon are Friend, and nothing in the library calls SaveLog yet: reached by reflection.</summary>
     <Fact>
-    Public Sub C12_SaveLog_StoresTheUserAction_PeriodHelpers_TakeTheTermAndTheirBounds()
+    Public Sub SaveLog_StoresTheUserAction_PeriodHelpers_TakeTheTermAndTheirBounds()
         Dim Common As Type = GetType(TELVILIO.Bussines.SuKienNguoiDung_Bussines).Assembly.GetType("TELVILIO.mdlCommon")
         CType(Common.GetField("gobjUser").GetValue(Nothing), TELVILIO.Objects.TELVILIOUsers).UserName = "admin"
         Common.GetMethod("SaveLog").Invoke(Nothing, New Object() {12, 1, "Sửa lịch"})
