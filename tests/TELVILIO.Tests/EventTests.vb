@@ -1,7 +1,7 @@
 Imports TELVILIO.Bussines
 Imports TELVILIO.Objects
 
-''' <summary>Event sets, other-event lists, merged classes and class timetables (E7-E12).</summary>
+''' <summary>Event sets, other-event lists, merged classes and class timetables.</summary>
 Public Class EventTests
     Inherits DatabaseTest
 
@@ -10,7 +10,7 @@ Public Class EventTests
     End Function
 
     <Fact>
-    Public Sub E7_Sukiens_OrdersSubjectsByPeriodsThenClasses_AndListsAClassBySubject()
+    Public Sub Sukiens_OrdersSubjectsByPeriodsThenClasses_AndListsAClassBySubject()
         Dim sks As New Sukiens
         ' Subject 10: 4 periods, 1 class; 20: 4 periods, 2 classes; 30: 2 periods, 3 classes.
         For Each e In {Sk(10, 1, 4, 0, 1), Sk(30, 1, 2), Sk(30, 2, 2), Sk(30, 3, 2), Sk(20, 1, 4), Sk(20, 2, 4), Sk(10, 1, 4)}
@@ -26,7 +26,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub E7_SuKienGhep_ListsEachUnplacedCombinedEventOfTheClassAndSubject()
+    Public Sub SuKienGhep_ListsEachUnplacedCombinedEventOfTheClassAndSubject()
         Dim sks As New Sukiens
         Dim ghep = EnumNConst_TC.eLOAI_TIET.TIET_GHEP
         sks.Add(New Su_kien With {.ID_mon = 5, .ID_lop = 1, .Thu = 2, .Tiet = 1, .Loai_tiet = ghep})
@@ -39,7 +39,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub E7_DaXepLich_CountsOnlyScheduledEvents()
+    Public Sub DaXepLich_CountsOnlyScheduledEvents()
         Dim sks As New Sukiens
         sks.Add(New Su_kien With {.ID_mon = 5, .ID_lop = 1, .Thu = 2, .Tiet = 1, .Da_xep_lich = True})
         sks.Add(New Su_kien With {.ID_mon = 6, .ID_lop = 2, .Thu = 3, .Tiet = 1, .Thu_dau_tien = 3})
@@ -52,7 +52,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub E8_OtherEventLists_GiveEachItemBackAsItsOwnType()
+    Public Sub OtherEventLists_GiveEachItemBackAsItsOwnType()
         Dim gv As New Sukien_gv, phong As New Sukien_phong, lop As New Sukien_lop
         Dim khac As New SukienKhacs
         khac.Add(gv) : khac.Add(phong) : khac.Add(lop)
@@ -76,7 +76,7 @@ Public Class EventTests
     End Function
 
     <Fact>
-    Public Sub E9_SukiensTC_MapsTheGrid_AndFiltersPlacedAndUnplaced()
+    Public Sub SukiensTC_MapsTheGrid_AndFiltersPlacedAndUnplaced()
         Dim sks As New Sukiens_TC
         sks.Add(SkTC(1, 5, "A", -1, -1))
         sks.Add(SkTC(2, 5, "A", 2, 1))
@@ -97,7 +97,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub E9_CheckNhomThuTiet_BlocksTheEventsRangeInclusive()
+    Public Sub CheckNhomThuTiet_BlocksTheEventsRangeInclusive()
         Dim sks As New Sukiens_TC
         sks.Add(SkTC(1, 5, "A", 2, 2))
         sks.Add(SkTC(2, 5, "A", -1, -1))
@@ -120,7 +120,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub E10_LopGhep_LoadsListsSavesAndDeletesMergedClasses()
+    Public Sub LopGhep_LoadsListsSavesAndDeletesMergedClasses()
         Catalog()
         Exec("INSERT INTO PLAN_KeHoachMon(ID_lop, ID_mon, Hoc_ky, Nam_hoc, Ly_thuyet, Thuc_hanh) VALUES (1, 1, 1, N'2024-2025', 30, 0), (2, 1, 1, N'2024-2025', 30, 0)")
         Exec("INSERT INTO PLAN_LopGhep(Hoc_ky, Nam_hoc, ID_mon, Ten_lop_ghep, So_tiet, ID_phong, ID_cb, Ca_hoc, So_sv, So_tiet_tuan, Tu_tuan, Den_tuan, So_lop_HocPhan) " &
@@ -161,7 +161,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub E11_ThoiKhoaBieuLop_ShowsTheClassWeekForScreenAndPrint()
+    Public Sub ThoiKhoaBieuLop_ShowsTheClassWeekForScreenAndPrint()
         Timetable()
         Dim bll As New PLAN_SukiensTinChi_TC_BLL("2024-2025", 1)
         Assert.Equal("Tuần 01-04, Ngày 02/09/2024-29/09/2024----Nghỉ lễ( Ngày 02/09/2024 )", bll.GetTenNhip(1, 4))
@@ -184,7 +184,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub E11_ThoiKhoaBieuLop_PutsPeriodsUpTo3InTheMorningCell_AndGroupSessionsInTheirGroupRow()
+    Public Sub ThoiKhoaBieuLop_PutsPeriodsUpTo3InTheMorningCell_AndGroupSessionsInTheirGroupRow()
         Timetable()
         ' Exams on a Tuesday (Thu 1) for Giai tich and on a Wednesday for Vat ly-2.
         Exec("INSERT INTO PLAN_LopTinChi_KeHoachThi(ID_kh, ID_lop_tc, Ngay_thi) VALUES (1, 1, '2024-09-10'), (1, 3, '2024-09-11')")
@@ -206,7 +206,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub E12_SuKienLopAndNhomLop_MergeTheRowsOfEachClass()
+    Public Sub SuKienLopAndNhomLop_MergeTheRowsOfEachClass()
         Timetable()
         Dim bll As New PLAN_SukiensTinChi_TC_BLL("2024-2025", 1)
         Dim sk = bll.SuKienLop("1,2", 1)

@@ -1,6 +1,6 @@
 Imports TELVILIO.Bussines
 
-''' <summary>Teaching sessions and credit classes, jobs E1-E6.</summary>
+''' <summary>Teaching sessions and credit classes.</summary>
 Public Class SessionTests
     Inherits DatabaseTest
 
@@ -28,7 +28,7 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub E1_TermSessions_LoadAndQuery()
+    Public Sub TermSessions_LoadAndQuery()
         Seed()
         Exec("INSERT INTO PLAN_LichThi_TC(Ky_dang_ky, ID_phong, Ngay_thi, Thu, Tu_tiet, Den_tiet, ID_cb_coi_thi1) VALUES (1, 1, '2024-09-10', 1, 0, 2, 1)")
         Exec("INSERT INTO PLAN_MuonPhong(Ky_dang_ky, ID_phong, Thu, Ngay_muon, Ngay_tra, Tiet_bat_dau, Tiet_ket_thuc) VALUES (1, 1, 3, '2024-09-01', '2024-09-30', 0, 4), (2, 1, 3, '2025-09-01', '2025-09-30', 0, 4)")
@@ -86,7 +86,7 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub E2_CalendarWeeks_AndWeeksOfThePeriod_MapBothWays()
+    Public Sub CalendarWeeks_AndWeeksOfThePeriod_MapBothWays()
         Seed()
         Dim bll As New SuKien_TinChi_SYVEREL(1)
         Assert.Equal({36, 37, 1, 0}, {bll.ConvertToTuanInDB(1), bll.ConvertToTuanInDB(2), bll.ConvertToTuanInDB(4), bll.ConvertToTuanInDB(5)})
@@ -130,7 +130,7 @@ Public Class SessionTests
     End Function
 
     <Fact>
-    Public Sub E3_Session_InsertUpdateDelete()
+    Public Sub Session_InsertUpdateDelete()
         Dim bll As New SuKien_TinChi_SYVEREL()
         Dim sk As New Su_kienModel With {.ID_lop_tc = 1, .Thu = 1, .Tiet = 0, .So_tiet = 3, .ID_phong = 1, .isXep = True, .ID_cb = "1",
             .Tu_tuan = 36, .Den_tuan = 38, .Loai_tiet = eLOAI_TIET.Thuc_hanh}
@@ -158,7 +158,7 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub E3_Session_OtherInsertsAndUpdates_DeleteADayOfAClass()
+    Public Sub Session_OtherInsertsAndUpdates_DeleteADayOfAClass()
         Dim bll As New SuKien_TinChi_SYVEREL()
         Dim sk As New Su_kienModel With {.ID_lop_tc = 1, .Thu = 2, .Tiet = 5, .So_tiet = 2, .ID_cb = "", .Tu_tuan = 36, .Den_tuan = 38,
             .Tu_nam = 2024, .Den_nam = 2024, .Loai_tiet = eLOAI_TIET.Ly_thuyet, .ID_loai_doi_tuong = 4}
@@ -190,7 +190,7 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub E4_TermClasses_Load()
+    Public Sub TermClasses_Load()
         Seed()
         Exec("INSERT INTO PLAN_PhamViDangKy_TC(ID_mon_tc, ID_he, ID_khoa, Khoa_hoc, ID_chuyen_nganh) VALUES (1, 1, 2, 3, 4)")
         Dim bll As New LopTinChi_SYVEREL(1, 36, 38)
@@ -209,7 +209,7 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub E5_ClassLecturer_Changes_OnlyForANumber()
+    Public Sub ClassLecturer_Changes_OnlyForANumber()
         Seed()
         Dim bll As New LopTinChi_SYVEREL(1, 36, 38)
         Dim lop As LopTinChiModel = bll.GetListLopTinChi()(0)
@@ -219,7 +219,7 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub E6_ClassSessions_CopyToAnotherClass()
+    Public Sub ClassSessions_CopyToAnotherClass()
         Seed()
         Dim bll As New LopTinChi_SYVEREL(1, 36, 38)
         bll.CopySuKien(1, 5)
