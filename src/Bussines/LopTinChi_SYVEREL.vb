@@ -299,24 +299,24 @@ Public Class LopTinChi_SYVEREL
     ''' gives [3, 7], and an empty string gives an empty list.
     ''' </summary>
     Public Function GetListID_dtFromString(ByVal ID_dts As String) As List(Of Integer)
-        Dim a As String() = ID_dts.Split(CChar(","))
+        Dim list_ID_dts As String() = ID_dts.Split(CChar(","))
         Dim _list As New List(Of Integer)
-        For index = 0 To a.Length - 1
-            If IsNumeric(a(index)) Then
-                If Int32.Parse(a(index)) > 0 Then
-                    _list.Add(a(index))
+        For index = 0 To list_ID_dts.Length - 1
+            If IsNumeric(list_ID_dts(index)) Then
+                If Int32.Parse(list_ID_dts(index)) > 0 Then
+                    _list.Add(list_ID_dts(index))
                 End If
             End If
         Next
         Return _list
     End Function
     Public Function GetListID_lopFromString(ByVal ID_lops As String) As List(Of Integer)
-        Dim a As String() = ID_lops.Split(CChar(","))
+        Dim list_ID_lops As String() = ID_lops.Split(CChar(","))
         Dim _list As New List(Of Integer)
-        For index = 0 To a.Length - 1
-            If IsNumeric(a(index)) Then
-                If Int32.Parse(a(index)) > 0 Then
-                    _list.Add(a(index))
+        For index = 0 To list_ID_lops.Length - 1
+            If IsNumeric(list_ID_lops(index)) Then
+                If Int32.Parse(list_ID_lops(index)) > 0 Then
+                    _list.Add(list_ID_lops(index))
                 End If
             End If
         Next
