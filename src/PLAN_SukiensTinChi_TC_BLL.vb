@@ -98,8 +98,8 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         For i As Integer = 0 To arr.Length - 1
             Dim lop As String = arr(i)
             If IsNumeric(lop) Then
-                Dim c As New PLAN_NhipHoc_BLL
-                c.CheckNhipHoc(lop, Ky_dang_ky)
+                Dim bll As New PLAN_NhipHoc_BLL
+                bll.CheckNhipHoc(lop, Ky_dang_ky)
             End If
         Next
         Dim dt_nhiphoc As DataTable = Connect.SelectTable("Select * FROM PLAN_NhipHoc WHERE KY_dang_ky=" & Ky_dang_ky)
@@ -321,8 +321,8 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         For i As Integer = 0 To arr.Length - 1
             Dim lop As String = arr(i)
             If IsNumeric(lop) Then
-                Dim c As New PLAN_NhipHoc_BLL
-                c.CheckNhipHoc(lop, Ky_dang_ky)
+                Dim bll As New PLAN_NhipHoc_BLL
+                bll.CheckNhipHoc(lop, Ky_dang_ky)
             End If
         Next
         Dim dt_nhiphoc As DataTable = Connect.SelectTable("Select * FROM PLAN_NhipHoc WHERE KY_dang_ky=" & Ky_dang_ky)
