@@ -556,14 +556,14 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         For i As Integer = 0 To arr.Length - 1
             Dim ID_lop As String = arr(i)
             If IsNumeric(ID_lop) Then
-                Dim list As DataTable = New PLAN_SukiensTinChi_TC_DAL().SelectByLopHanhChinh(ID_lop, Ky_dang_ky)
+                Dim dt_lop As DataTable = New PLAN_SukiensTinChi_TC_DAL().SelectByLopHanhChinh(ID_lop, Ky_dang_ky)
                 If IsNothing(dt) Then
-                    dt = list
+                    dt = dt_lop
                 Else
-                    For number As Integer = 0 To list.Rows.Count - 1
+                    For number As Integer = 0 To dt_lop.Rows.Count - 1
                         ' ImportRow copies values by column name into the first table's schema.
                         ' Columns that only exist in later tables are dropped.
-                        dt.ImportRow(list.Rows(number))
+                        dt.ImportRow(dt_lop.Rows(number))
                     Next
                 End If
             End If
@@ -585,12 +585,12 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         For i As Integer = 0 To arr.Length - 1
             Dim ID_lop As String = arr(i)
             If IsNumeric(ID_lop) Then
-                Dim list As DataTable = New PLAN_SukiensTinChi_TC_DAL().SelectSoNhom(ID_lop, Ky_dang_ky)
+                Dim dt_lop As DataTable = New PLAN_SukiensTinChi_TC_DAL().SelectSoNhom(ID_lop, Ky_dang_ky)
                 If IsNothing(dt) Then
-                    dt = list
+                    dt = dt_lop
                 Else
-                    For number As Integer = 0 To list.Rows.Count - 1
-                        dt.ImportRow(list.Rows(number))
+                    For number As Integer = 0 To dt_lop.Rows.Count - 1
+                        dt.ImportRow(dt_lop.Rows(number))
                     Next
                 End If
             End If
