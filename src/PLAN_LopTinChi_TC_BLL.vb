@@ -18,8 +18,7 @@ Public Class PLAN_LopTinChi_TC_BLL
     End Function
     Public Function SelectKeHoachThiByLopHanhChinh(ID_lop As Integer, Ky_dang_ky As Integer) As DataTable
         Dim dal As New PLAN_LopTinChi_TC_DAL
-        Dim tb As DataTable = dal.SelectKeHoachThiByLopHanhChinh(ID_lop, Ky_dang_ky)
-        Return tb
+        Return dal.SelectKeHoachThiByLopHanhChinh(ID_lop, Ky_dang_ky)
     End Function
     Public Function SelectAllByKyDangKy(Ky_dang_ky As Integer) As List(Of PLAN_LopTinChi_TC)
         Dim dal As New PLAN_LopTinChi_TC_DAL

@@ -438,8 +438,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                 Next
             End If
         Next
-        Dim dt_result As DataTable = SplitRow(dt)
-        Return dt_result
+        Return SplitRow(dt)
     End Function
     ''' <summary>
     ''' Spreads tab-joined cells over extra rows with Idx 1, 2, and so on. For example, if T1_1
@@ -529,8 +528,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
     End Function
     Private Function GetColorBySTT(STT As Integer) As String
         If _ColorName.Length > 0 Then
-            Dim m As String = _ColorName(STT Mod _ColorName.Length)
-            Return "<color=" & m & ">"
+            Return "<color=" & _ColorName(STT Mod _ColorName.Length) & ">"
         Else
             ' Only reached if the palette is empty.
             Return "<color=red>"
@@ -538,8 +536,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
     End Function
     Private Function GetColorNameBySTT(STT As Integer) As String
         If _ColorName.Length > 0 Then
-            Dim m As String = _ColorName_BackGround(STT Mod _ColorName_BackGround.Length)
-            Return m
+            Return _ColorName_BackGround(STT Mod _ColorName_BackGround.Length)
         Else
             Return "red"
         End If

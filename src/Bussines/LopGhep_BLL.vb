@@ -232,12 +232,10 @@ Namespace Bussines
 
         Public Shared Function Insert_LopGhep(ByVal objLopGhep As LopGhep) As Integer
             Try
-                Dim ID_lop_ghep As Integer
                 Dim objLopGhep_DAL As New LopGhep_DAL
                 ' The returned value is used by Luu_LopGhep as the new group's ID_lop_ghep for its
                 ' members.
-                ID_lop_ghep = objLopGhep_DAL.Insert_LopGhep(objLopGhep)
-                Return ID_lop_ghep
+                Return objLopGhep_DAL.Insert_LopGhep(objLopGhep)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -245,20 +243,16 @@ Namespace Bussines
 
         Public Function Update_LopGhep(ByVal objLopGhep As LopGhep, ByVal ID_lop_ghep As Integer) As Integer
             Try
-                Dim nRet As Integer
                 Dim objLopGhep_DAL As New LopGhep_DAL
-                nRet = objLopGhep_DAL.Update_LopGhep(objLopGhep, ID_lop_ghep)
-                Return nRet
+                Return objLopGhep_DAL.Update_LopGhep(objLopGhep, ID_lop_ghep)
             Catch ex As Exception
                 Throw ex
             End Try
         End Function
         Public Function Delete_LopGhep(ByVal ID_lop_ghep As Integer) As Integer
             Try
-                Dim nRet As Integer
                 Dim objLopGhep_DAL As New LopGhep_DAL
-                nRet = objLopGhep_DAL.Delete_LopGhep(ID_lop_ghep)
-                Return nRet
+                Return objLopGhep_DAL.Delete_LopGhep(ID_lop_ghep)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -268,30 +262,24 @@ Namespace Bussines
         ''' </summary>
         Public Shared Function Update_LopGhep_KeHoachMon(ByVal ID_kh_mon As Integer, ByVal ID_lop_ghep As Integer) As Integer
             Try
-                Dim nRet As Integer
                 Dim objLopGhep_DAL As New LopGhep_DAL
-                nRet = objLopGhep_DAL.Update_LopGhep_KeHoachMon(ID_kh_mon, ID_lop_ghep)
-                Return nRet
+                Return objLopGhep_DAL.Update_LopGhep_KeHoachMon(ID_kh_mon, ID_lop_ghep)
             Catch ex As Exception
                 Throw ex
             End Try
         End Function
         Public Shared Function Insert_LopGhepChiTiet(ByVal objLopGhepChiTiet As LopGhepChiTiet) As Integer
             Try
-                Dim nRet As Integer
                 Dim objLopGhep_DAL As New LopGhep_DAL
-                nRet = objLopGhep_DAL.Insert_LopGhepChiTiet(objLopGhepChiTiet)
-                Return nRet
+                Return objLopGhep_DAL.Insert_LopGhepChiTiet(objLopGhepChiTiet)
             Catch ex As Exception
                 Throw ex
             End Try
         End Function
         Public Function Delete_LopGhepChiTiet(ByVal ID_lop_ghep As Integer, ByVal ID_lop As Integer) As Integer
             Try
-                Dim nRet As Integer
                 Dim objLopGhep_DAL As New LopGhep_DAL
-                nRet = objLopGhep_DAL.Delete_LopGhepChiTiet(ID_lop_ghep, ID_lop)
-                Return nRet
+                Return objLopGhep_DAL.Delete_LopGhepChiTiet(ID_lop_ghep, ID_lop)
             Catch ex As Exception
                 Throw ex
             End Try

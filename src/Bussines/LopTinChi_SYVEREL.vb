@@ -347,8 +347,7 @@ Public Class LopTinChi_SYVEREL
         If Not Long.TryParse(ID_cb, idCanBo) Then
             Return 0
         End If
-        Dim str As String = "Update PLAN_Loptinchi_tc set Id_cb=" & idCanBo.ToString & " where ID_lop_tc=" & lopTinchi.ID_lop_tc
-        Return Connect.Execute(str)
+        Return Connect.Execute("Update PLAN_Loptinchi_tc set Id_cb=" & idCanBo.ToString & " where ID_lop_tc=" & lopTinchi.ID_lop_tc)
     End Function
     ''' <summary>
     ''' The first argument is the section copied from, and the second is the section copied into.
