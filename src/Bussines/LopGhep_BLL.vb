@@ -160,11 +160,11 @@ Namespace Bussines
                     dtRow("So_lop_HocPhan") = objLopGhep.So_lop_HocPhan
                     ' Ca_hoc 0, 1 and 2 map to the morning, afternoon and evening labels. Any
                     ' other value shows blank.
-                    If objLopGhep.Ca_hoc = 0 Then
+                    If objLopGhep.Ca_hoc = eCA_HOC.SANG Then
                         dtRow("Ca_hoc") = "Ca Sáng"
-                    ElseIf objLopGhep.Ca_hoc = 1 Then
+                    ElseIf objLopGhep.Ca_hoc = eCA_HOC.CHIEU Then
                         dtRow("Ca_hoc") = "Ca Chiều"
-                    ElseIf objLopGhep.Ca_hoc = 2 Then
+                    ElseIf objLopGhep.Ca_hoc = eCA_HOC.TOI Then
                         dtRow("Ca_hoc") = "Ca Tối"
                     Else
                         dtRow("Ca_hoc") = ""
