@@ -84,7 +84,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         dt.Columns.Add("PLAN_NhipHoc_Ten_nhip", GetType(String))
         dt.Columns.Add("Nhom_chuyen_nganh", GetType(String))
         ' T{day}_{half} cells: day 0 to 4 matches Thu, and half 1 is morning and 2 is afternoon.
-        For i As Integer = 0 To 4
+        For i As Integer = eTHU.THU_HAI To eTHU.THU_SAU
             For j As Integer = 1 To 2
                 dt.Columns.Add("T" & i & "_" & j, GetType(String))
             Next
@@ -308,7 +308,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         dt.Columns.Add("PLAN_NhipHoc_Den_tuan", GetType(Integer))
         dt.Columns.Add("PLAN_NhipHoc_Ten_nhip", GetType(String))
         dt.Columns.Add("Nhom_chuyen_nganh", GetType(String))
-        For i As Integer = 0 To 4
+        For i As Integer = eTHU.THU_HAI To eTHU.THU_SAU
             For j As Integer = 1 To 2
                 dt.Columns.Add("T" & i & "_" & j, GetType(String))
             Next
