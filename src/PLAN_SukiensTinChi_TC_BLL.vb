@@ -84,7 +84,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         dt.Columns.Add("PLAN_NhipHoc_Ten_nhip", GetType(String))
         dt.Columns.Add("Nhom_chuyen_nganh", GetType(String))
         ' T{day}_{half} cells: day 0 to 4 matches Thu, and half 1 is morning and 2 is afternoon.
-        For i As Integer = 0 To 4
+        For i As Integer = eTHU.THU_HAI To eTHU.THU_SAU
             For j As Integer = 1 To 2
                 dt.Columns.Add("T" & i & "_" & j, GetType(String))
             Next
@@ -98,8 +98,8 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         For i As Integer = 0 To arr.Length - 1
             Dim lop As String = arr(i)
             If IsNumeric(lop) Then
-                Dim c As New PLAN_NhipHoc_BLL
-                c.CheckNhipHoc(lop, Ky_dang_ky)
+                Dim bll As New PLAN_NhipHoc_BLL
+                bll.CheckNhipHoc(lop, Ky_dang_ky)
             End If
         Next
         Dim dt_nhiphoc As DataTable = Connect.SelectTable("Select * FROM PLAN_NhipHoc WHERE KY_dang_ky=" & Ky_dang_ky)
@@ -308,7 +308,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         dt.Columns.Add("PLAN_NhipHoc_Den_tuan", GetType(Integer))
         dt.Columns.Add("PLAN_NhipHoc_Ten_nhip", GetType(String))
         dt.Columns.Add("Nhom_chuyen_nganh", GetType(String))
-        For i As Integer = 0 To 4
+        For i As Integer = eTHU.THU_HAI To eTHU.THU_SAU
             For j As Integer = 1 To 2
                 dt.Columns.Add("T" & i & "_" & j, GetType(String))
             Next
@@ -321,8 +321,8 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         For i As Integer = 0 To arr.Length - 1
             Dim lop As String = arr(i)
             If IsNumeric(lop) Then
-                Dim c As New PLAN_NhipHoc_BLL
-                c.CheckNhipHoc(lop, Ky_dang_ky)
+                Dim bll As New PLAN_NhipHoc_BLL
+                bll.CheckNhipHoc(lop, Ky_dang_ky)
             End If
         Next
         Dim dt_nhiphoc As DataTable = Connect.SelectTable("Select * FROM PLAN_NhipHoc WHERE KY_dang_ky=" & Ky_dang_ky)
@@ -438,8 +438,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
                 Next
             End If
         Next
-        Dim dt_result As DataTable = SplitRow(dt)
-        Return dt_result
+        Return SplitRow(dt)
     End Function
     ''' <summary>
     ''' Spreads tab-joined cells over extra rows with Idx 1, 2, and so on. For example, if T1_1
@@ -529,8 +528,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
     End Function
     Private Function GetColorBySTT(STT As Integer) As String
         If _ColorName.Length > 0 Then
-            Dim m As String = _ColorName(STT Mod _ColorName.Length)
-            Return "<color=" & m & ">"
+            Return "<color=" & _ColorName(STT Mod _ColorName.Length) & ">"
         Else
             ' Only reached if the palette is empty.
             Return "<color=red>"
@@ -538,8 +536,7 @@ Public Class PLAN_SukiensTinChi_TC_BLL
     End Function
     Private Function GetColorNameBySTT(STT As Integer) As String
         If _ColorName.Length > 0 Then
-            Dim m As String = _ColorName_BackGround(STT Mod _ColorName_BackGround.Length)
-            Return m
+            Return _ColorName_BackGround(STT Mod _ColorName_BackGround.Length)
         Else
             Return "red"
         End If
@@ -556,14 +553,14 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         For i As Integer = 0 To arr.Length - 1
             Dim ID_lop As String = arr(i)
             If IsNumeric(ID_lop) Then
-                Dim list As DataTable = New PLAN_SukiensTinChi_TC_DAL().SelectByLopHanhChinh(ID_lop, Ky_dang_ky)
+                Dim dt_lop As DataTable = New PLAN_SukiensTinChi_TC_DAL().SelectByLopHanhChinh(ID_lop, Ky_dang_ky)
                 If IsNothing(dt) Then
-                    dt = list
+                    dt = dt_lop
                 Else
-                    For number As Integer = 0 To list.Rows.Count - 1
+                    For number As Integer = 0 To dt_lop.Rows.Count - 1
                         ' ImportRow copies values by column name into the first table's schema.
                         ' Columns that only exist in later tables are dropped.
-                        dt.ImportRow(list.Rows(number))
+                        dt.ImportRow(dt_lop.Rows(number))
                     Next
                 End If
             End If
@@ -585,12 +582,12 @@ Public Class PLAN_SukiensTinChi_TC_BLL
         For i As Integer = 0 To arr.Length - 1
             Dim ID_lop As String = arr(i)
             If IsNumeric(ID_lop) Then
-                Dim list As DataTable = New PLAN_SukiensTinChi_TC_DAL().SelectSoNhom(ID_lop, Ky_dang_ky)
+                Dim dt_lop As DataTable = New PLAN_SukiensTinChi_TC_DAL().SelectSoNhom(ID_lop, Ky_dang_ky)
                 If IsNothing(dt) Then
-                    dt = list
+                    dt = dt_lop
                 Else
-                    For number As Integer = 0 To list.Rows.Count - 1
-                        dt.ImportRow(list.Rows(number))
+                    For number As Integer = 0 To dt_lop.Rows.Count - 1
+                        dt.ImportRow(dt_lop.Rows(number))
                     Next
                 End If
             End If
