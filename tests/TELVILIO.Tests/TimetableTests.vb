@@ -1,6 +1,6 @@
 Imports TELVILIO.Bussines
 
-''' <summary>Timetable building and checks, jobs T1-T13.</summary>
+''' <summary>Timetable building and checks.</summary>
 Public Class TimetableTests
     Inherits DatabaseTest
 
@@ -47,7 +47,7 @@ Public Class TimetableTests
     End Function
 
     <Fact>
-    Public Sub T1_EachConstructor_LoadsWhatItNames()
+    Public Sub EachConstructor_LoadsWhatItNames()
         Seed()
         Exec("INSERT INTO dmGioHocRangBuoc(Tiet, ID_he, Hoc_ky, Nam_hoc, Gio_bat_dau) VALUES (0, 2, 1, N'2024-2025', '06:45')")
         Exec("INSERT INTO PLAN_PhamViDangKy_TC(ID_mon_tc, ID_he, ID_khoa, Khoa_hoc) VALUES (3, 1, 1, 2024)")
@@ -81,7 +81,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T8_SlotChecks_RefuseClashes_AcceptAFreeSlot()
+    Public Sub SlotChecks_RefuseClashes_AcceptAFreeSlot()
         Seed()
         Exec("INSERT INTO SYS_ThamSoHeThong(Ten_tham_so, Gia_tri) VALUES ('ChoPhepKiemTraTrungLichTheoPhamViBanGiaoVien', 1)")
         Exec("INSERT INTO ML_ThamSoGiaoVienBans(ID_cb, isGiai_doan, Tu_ngay, Den_ngay, Json) VALUES (1, 0, '2025-01-01', '2025-01-01', '[{""Thu"":4,""Tiet"":0}]'), " &
@@ -120,7 +120,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T8_RoomChecks_ReadTheCandidateRoom_AndExamsAndLoans()
+    Public Sub RoomChecks_ReadTheCandidateRoom_AndExamsAndLoans()
         Seed()
         Exec("INSERT INTO PLAN_LichThi_TC(Ky_dang_ky, ID_phong, Ngay_thi, Thu, Tu_tiet, Den_tiet) VALUES (1, 2, '2025-01-08', 2, 0, 2)")
         Exec("INSERT INTO PLAN_MuonPhong(Ky_dang_ky, ID_phong, Thu, Ngay_muon, Ngay_tra, Tiet_bat_dau, Tiet_ket_thuc) VALUES (1, 1, 4, '2025-01-10', '2025-01-10', 0, 4)")
@@ -140,7 +140,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T9_TimPhongTrong_ChoosesAFreeRoom()
+    Public Sub TimPhongTrong_ChoosesAFreeRoom()
         Seed()
         Dim tkb As ThoiKhoaBieu_SYVEREL = Workspace()
         Assert.Equal(2, tkb.TimPhongTrong(0, 0, 5, 1, 4))
@@ -153,7 +153,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T10_Grids_OneRowPerClass_WithWeekdayCells()
+    Public Sub Grids_OneRowPerClass_WithWeekdayCells()
         Seed()
         Dim tkb As ThoiKhoaBieu_SYVEREL = Workspace()
         Dim dt As DataTable = tkb.LoadThoiKhoaBieu_SortByMon()
@@ -174,7 +174,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T11_Reports_FoldTheRowsOfAClass()
+    Public Sub Reports_FoldTheRowsOfAClass()
         Seed()
         ' Class 4: practice group 2 of class 1, Friday afternoon in B202.
         Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, ID_lop_lt, STT_lop, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam, So_tiet_tuan, isThuc_hanh) VALUES (1, 1, 2, 2, 1, 4, 2025, 2025, 5, 1)")
@@ -200,7 +200,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T12_BusyGrids_OfALecturerAndARoom()
+    Public Sub BusyGrids_OfALecturerAndARoom()
         Seed()
         Dim tkb As ThoiKhoaBieu_SYVEREL = Workspace()
         Dim dt As DataTable = tkb.LichBanGiaoVien(1, "2")
@@ -233,7 +233,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T13_MakeUpTeaching_ListAndApprove()
+    Public Sub MakeUpTeaching_ListAndApprove()
         Exec("INSERT INTO E_DangKyDayBu(ID_lop_tc, ID_cb, Ngay_day_bu, Tiet, So_tiet, Hoc_ky, Nam_hoc) VALUES (1, 1, '2025-01-11', 0, 5, 1, N'2024-2025'), (2, 2, '2025-01-12', 0, 5, 1, N'2024-2025')")
         Dim tkb As New ThoiKhoaBieu_SYVEREL()
         Assert.Equal(2, tkb.HienThi_DanhSach_DangKy_DayBu(0, 1, "2024-2025").Rows.Count)
@@ -246,7 +246,7 @@ Public Class TimetableTests
         Assert.Equal(New Object() {"Không duyệt", "Trùng lịch"}, New Object() {dt.Rows(0)("Trang_thai"), dt.Rows(0)("Ly_do_khong_duyet")})
     End Sub
     <Fact>
-    Public Sub T2_Auto_PlacesWhatItCan_WithoutClashes()
+    Public Sub Auto_PlacesWhatItCan_WithoutClashes()
         Seed()
         ' Class 1 now meets Monday and Wednesday; class 4 (Vat ly group 2, lecturer 2, programme 2)
         ' has two sessions a week, none placed. Class 2's six-period session fits no band; class
@@ -280,7 +280,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T2_AutoOfOneClass_PlacesItsFirstSession()
+    Public Sub AutoOfOneClass_PlacesItsFirstSession()
         Seed()
         Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, STT_lop, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam, So_tiet_tuan) VALUES (2, 2, 2, 1, 4, 2025, 2025, 5)")
         Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, So_tiet, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam) VALUES (4, 5, 2, 1, 4, 2025, 2025), (4, 5, 2, 1, 4, 2025, 2025)")
@@ -294,7 +294,7 @@ Public Class TimetableTests
     End Function
 
     <Fact>
-    Public Sub T2_Spacing_TheNextSessionKeepsTheGapFromItsNeighbours()
+    Public Sub Spacing_TheNextSessionKeepsTheGapFromItsNeighbours()
         Dim tkb As New ThoiKhoaBieu_SYVEREL()
         ' Gap = 7 days / sessions a week, rounded: 2 sessions -> 4, 3 -> 2.
         Assert.Equal(5, tkb.GetThuDanCach(2, DaXep(1)))
@@ -307,7 +307,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T3_TaoSuKien_CreatesTheMissingSessions()
+    Public Sub TaoSuKien_CreatesTheMissingSessions()
         Seed()
         Exec("INSERT INTO PLAN_LopTinChi_TC(ID_mon_tc, STT_lop, ID_cb, Tu_tuan, Den_tuan, Tu_nam, Den_nam, So_tiet_tuan, ID_dts, ID_lops) VALUES (3, 2, 2, 1, 4, 2025, 2025, 10, '2', '2')")
         Dim tkb As New ThoiKhoaBieu_SYVEREL(1, 2)
@@ -324,7 +324,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T4_SaveChanges_StoresThePlacements()
+    Public Sub SaveChanges_StoresThePlacements()
         Seed()
         Dim tkb As ThoiKhoaBieu_SYVEREL = Workspace()
         tkb.Book(SuKien(tkb, 4), New Buoi_hoc(4, 5, 2))
@@ -340,7 +340,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T5_ChuanHoaSuKien_JoinsFollowingWeekRanges()
+    Public Sub ChuanHoaSuKien_JoinsFollowingWeekRanges()
         Seed()
         Exec("INSERT INTO PLAN_SuKienTinChi_TC(ID_lop_tc, Thu, Tiet, So_tiet, ID_phong, ID_cb, Da_xep_lich, Tu_tuan, Den_tuan) VALUES " &
              "(2, 1, 0, 5, 2, 2, 1, 5, 6), (2, 1, 0, 5, 2, 2, 1, 7, 8), (2, 1, 0, 5, 1, 2, 1, 9, 10)")
@@ -352,7 +352,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T6_ChuanHoaMonTinChi_MovesAClassToTheRightCourseRecord()
+    Public Sub ChuanHoaMonTinChi_MovesAClassToTheRightCourseRecord()
         Seed()
         ' Programme 1 gives Giai tich 4 credits (the record says 3), programme 2 Vat ly 3 (record: 2).
         Exec("INSERT INTO PLAN_ChuongTrinhDaoTaoChiTiet(ID_dt, ID_mon, So_hoc_trinh) VALUES (1, 1, 4), (2, 3, 3)")
@@ -377,7 +377,7 @@ Public Class TimetableTests
     End Sub
 
     <Fact>
-    Public Sub T7_CapNhatPhamViDangKy_InsertsThenUpdatesTheScope()
+    Public Sub CapNhatPhamViDangKy_InsertsThenUpdatesTheScope()
         Seed()
         Dim tkb As New ThoiKhoaBieu_SYVEREL(1)
         tkb.CapNhatPhamViDangKy(1, Nothing)
