@@ -61,17 +61,17 @@ Namespace Bussines
 
 
                 ' Distinct ID_dt values across all classes, so each is handled once.
-                Dim listDotThucTap As New List(Of Integer)
+                Dim listID_dt As New List(Of Integer)
                 For Each lop In listLop
                     For Each ID In lop.ID_dts
-                        If (Not listDotThucTap.Contains(ID)) Then
-                            listDotThucTap.Add(ID)
+                        If (Not listID_dt.Contains(ID)) Then
+                            listID_dt.Add(ID)
                         End If
                     Next
                 Next
 
-                For Each DotThucTap In listDotThucTap
-                    Dim listLopTinChi = bllLopTinChi.GetListLopTinChi(DotThucTap)
+                For Each ID_dt In listID_dt
+                    Dim listLopTinChi = bllLopTinChi.GetListLopTinChi(ID_dt)
 
                     For Each lop In listLopTinChi
                         '1.Lấy danh sách sự kiện của lớp
@@ -398,15 +398,15 @@ Namespace Bussines
 
         Public Function Auto_DieuKienCung(sk As Su_kienModel, thu As Integer, tiet As Integer) As Buoi_hoc
             ' The leading -1 keeps the IN list valid when ID_dts is empty.
-            Dim listDotThucTap As String = "-1"
+            Dim dsID_dt As String = "-1"
             For Each ID In sk.ID_dts
-                listDotThucTap = listDotThucTap & "," & ID
+                dsID_dt = dsID_dt & "," & ID
             Next
             Dim mTable_Phong = mdtCheckPhongHoc_DaoTao.DefaultView
             ' DefaultView is the one view the table shares, so this filter stays on
             ' mdtCheckPhongHoc_DaoTao until the next call replaces it. ToTable below takes a copy
             ' of the filtered rows.
-            mTable_Phong.RowFilter = "ID_dt IN (" & listDotThucTap & ")"
+            mTable_Phong.RowFilter = "ID_dt IN (" & dsID_dt & ")"
             Dim mTmp_Table_Phong As DataTable = mTable_Phong.ToTable()
 
 
