@@ -305,15 +305,15 @@ Namespace Bussines
         End Function
 
         Public Function GetThuDanCach(tongSuKien As Integer, listSuKienDaXep As List(Of Su_kienModel)) As Integer
-            Dim listTam = (From x In listSuKienDaXep Order By x.Thu).Select(Function(x) x.Thu).ToList()
+            Dim listThuDaXep = (From x In listSuKienDaXep Order By x.Thu).Select(Function(x) x.Thu).ToList()
             ' Integer gap between sessions: the weekday span divided by the class's session count,
             ' rounded to the nearest integer with ties to even. Weekdays 2 to 7 give 6 days, so 3
             ' sessions give 2, 4 sessions give 1.5 rounded to 2, and 5 sessions give 1. A count of
             ' 0 makes the conversion overflow and throw.
             Dim soTuanDanhCach As Integer = (Thu_ket_thuc - Thu_bat_dau + 1) / tongSuKien
             ' With one placed session the next goes the gap away from it, through AddThu.
-            If (listTam.Count = 1) Then
-                Return AddThu(listTam(0), soTuanDanhCach)
+            If (listThuDaXep.Count = 1) Then
+                Return AddThu(listThuDaXep(0), soTuanDanhCach)
             Else
                 For thu = Thu_bat_dau To Thu_ket_thuc
                     Dim min = Thu_bat_dau
@@ -322,17 +322,17 @@ Namespace Bussines
                     ' min and max are the placed days around thu: before the first placed day
                     ' they are the first weekday and that day, after the last one that day and
                     ' the last weekday.
-                    For i = 0 To listTam.Count - 1
-                        If (i = 0 AndAlso thu < listTam(i)) Then
-                            max = listTam(i)
+                    For i = 0 To listThuDaXep.Count - 1
+                        If (i = 0 AndAlso thu < listThuDaXep(i)) Then
+                            max = listThuDaXep(i)
                             Exit For
-                        ElseIf (i = listTam.Count - 1 AndAlso thu >= listTam(i)) Then
-                            min = listTam(i)
+                        ElseIf (i = listThuDaXep.Count - 1 AndAlso thu >= listThuDaXep(i)) Then
+                            min = listThuDaXep(i)
                             Exit For
                         Else
-                            If (listTam(i) <= thu AndAlso i < listTam.Count - 1 AndAlso listTam(i + 1) > thu) Then
-                                min = listTam(i)
-                                max = listTam(i + 1)
+                            If (listThuDaXep(i) <= thu AndAlso i < listThuDaXep.Count - 1 AndAlso listThuDaXep(i + 1) > thu) Then
+                                min = listThuDaXep(i)
+                                max = listThuDaXep(i + 1)
                             End If
                         End If
                     Next
@@ -354,17 +354,17 @@ Namespace Bussines
                         Dim min = Thu_bat_dau
                         Dim max = Thu_ket_thuc
 
-                        For i = 0 To listTam.Count - 1
-                            If (i = 0 AndAlso thu < listTam(i)) Then
-                                max = listTam(i)
+                        For i = 0 To listThuDaXep.Count - 1
+                            If (i = 0 AndAlso thu < listThuDaXep(i)) Then
+                                max = listThuDaXep(i)
                                 Exit For
-                            ElseIf (i = listTam.Count - 1 AndAlso thu >= listTam(i)) Then
-                                min = listTam(i)
+                            ElseIf (i = listThuDaXep.Count - 1 AndAlso thu >= listThuDaXep(i)) Then
+                                min = listThuDaXep(i)
                                 Exit For
                             Else
-                                If (listTam(i) <= thu AndAlso i < listTam.Count - 1 AndAlso listTam(i + 1) > thu) Then
-                                    min = listTam(i)
-                                    max = listTam(i + 1)
+                                If (listThuDaXep(i) <= thu AndAlso i < listThuDaXep.Count - 1 AndAlso listThuDaXep(i + 1) > thu) Then
+                                    min = listThuDaXep(i)
+                                    max = listThuDaXep(i + 1)
                                 End If
                             End If
                         Next
