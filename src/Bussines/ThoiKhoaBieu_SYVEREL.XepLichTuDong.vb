@@ -310,10 +310,10 @@ Namespace Bussines
             ' rounded to the nearest integer with ties to even. Weekdays 2 to 7 give 6 days, so 3
             ' sessions give 2, 4 sessions give 1.5 rounded to 2, and 5 sessions give 1. A count of
             ' 0 makes the conversion overflow and throw.
-            Dim soTuanDanhCach As Integer = (Thu_ket_thuc - Thu_bat_dau + 1) / tongSuKien
+            Dim soNgayDanCach As Integer = (Thu_ket_thuc - Thu_bat_dau + 1) / tongSuKien
             ' With one placed session the next goes the gap away from it, through AddThu.
             If (listThuDaXep.Count = 1) Then
-                Return AddThu(listThuDaXep(0), soTuanDanhCach)
+                Return AddThu(listThuDaXep(0), soNgayDanCach)
             Else
                 For thu = Thu_bat_dau To Thu_ket_thuc
                     Dim min = Thu_bat_dau
@@ -339,16 +339,16 @@ Namespace Bussines
                     Dim soTuanCuaKhoangCach As Integer = 0
                     soTuanCuaKhoangCach = thu - min
                     ' A weekday qualifies only when it lies exactly the gap from both min and max.
-                    If (Not soTuanCuaKhoangCach = soTuanDanhCach) Then
+                    If (Not soTuanCuaKhoangCach = soNgayDanCach) Then
                         Continue For
                     End If
                     soTuanCuaKhoangCach = max - thu
-                    If (Not soTuanCuaKhoangCach = soTuanDanhCach) Then
+                    If (Not soTuanCuaKhoangCach = soNgayDanCach) Then
                         Continue For
                     End If
                     Return thu
                 Next
-                For soBuoiChenhLech = 1 To soTuanDanhCach - 1
+                For soBuoiChenhLech = 1 To soNgayDanCach - 1
 
                     For thu = Thu_bat_dau To Thu_ket_thuc
                         Dim min = Thu_bat_dau
@@ -372,19 +372,19 @@ Namespace Bussines
                         ' Failing that, a weekday qualifies when it lies within soBuoiChenhLech of the
                         ' gap from both min and max, the nearest first.
                         soTuanCuaKhoangCach = thu - min
-                        If (soTuanCuaKhoangCach < soTuanDanhCach - soBuoiChenhLech) Then
+                        If (soTuanCuaKhoangCach < soNgayDanCach - soBuoiChenhLech) Then
                             Continue For
                         End If
                         soTuanCuaKhoangCach = max - thu
-                        If (soTuanCuaKhoangCach < soTuanDanhCach - soBuoiChenhLech) Then
+                        If (soTuanCuaKhoangCach < soNgayDanCach - soBuoiChenhLech) Then
                             Continue For
                         End If
                         soTuanCuaKhoangCach = thu - min
-                        If (soTuanCuaKhoangCach > soTuanDanhCach + soBuoiChenhLech) Then
+                        If (soTuanCuaKhoangCach > soNgayDanCach + soBuoiChenhLech) Then
                             Continue For
                         End If
                         soTuanCuaKhoangCach = max - thu
-                        If (soTuanCuaKhoangCach > soTuanDanhCach + soBuoiChenhLech) Then
+                        If (soTuanCuaKhoangCach > soNgayDanCach + soBuoiChenhLech) Then
                             Continue For
                         End If
                         Return thu
