@@ -336,14 +336,14 @@ Namespace Bussines
                             End If
                         End If
                     Next
-                    Dim soTuanCuaKhoangCach As Integer = 0
-                    soTuanCuaKhoangCach = thu - min
+                    Dim soNgayCuaKhoangCach As Integer = 0
+                    soNgayCuaKhoangCach = thu - min
                     ' A weekday qualifies only when it lies exactly the gap from both min and max.
-                    If (Not soTuanCuaKhoangCach = soNgayDanCach) Then
+                    If (Not soNgayCuaKhoangCach = soNgayDanCach) Then
                         Continue For
                     End If
-                    soTuanCuaKhoangCach = max - thu
-                    If (Not soTuanCuaKhoangCach = soNgayDanCach) Then
+                    soNgayCuaKhoangCach = max - thu
+                    If (Not soNgayCuaKhoangCach = soNgayDanCach) Then
                         Continue For
                     End If
                     Return thu
@@ -368,23 +368,23 @@ Namespace Bussines
                                 End If
                             End If
                         Next
-                        Dim soTuanCuaKhoangCach As Integer = 0
+                        Dim soNgayCuaKhoangCach As Integer = 0
                         ' Failing that, a weekday qualifies when it lies within soBuoiChenhLech of the
                         ' gap from both min and max, the nearest first.
-                        soTuanCuaKhoangCach = thu - min
-                        If (soTuanCuaKhoangCach < soNgayDanCach - soBuoiChenhLech) Then
+                        soNgayCuaKhoangCach = thu - min
+                        If (soNgayCuaKhoangCach < soNgayDanCach - soBuoiChenhLech) Then
                             Continue For
                         End If
-                        soTuanCuaKhoangCach = max - thu
-                        If (soTuanCuaKhoangCach < soNgayDanCach - soBuoiChenhLech) Then
+                        soNgayCuaKhoangCach = max - thu
+                        If (soNgayCuaKhoangCach < soNgayDanCach - soBuoiChenhLech) Then
                             Continue For
                         End If
-                        soTuanCuaKhoangCach = thu - min
-                        If (soTuanCuaKhoangCach > soNgayDanCach + soBuoiChenhLech) Then
+                        soNgayCuaKhoangCach = thu - min
+                        If (soNgayCuaKhoangCach > soNgayDanCach + soBuoiChenhLech) Then
                             Continue For
                         End If
-                        soTuanCuaKhoangCach = max - thu
-                        If (soTuanCuaKhoangCach > soNgayDanCach + soBuoiChenhLech) Then
+                        soNgayCuaKhoangCach = max - thu
+                        If (soNgayCuaKhoangCach > soNgayDanCach + soBuoiChenhLech) Then
                             Continue For
                         End If
                         Return thu
