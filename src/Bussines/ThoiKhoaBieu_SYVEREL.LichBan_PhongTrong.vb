@@ -23,26 +23,26 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             dt.Columns.Add("So_phong_1", GetType(String))
 
             '==========Add Data
-            For Each dr In mlistSuKien
-                If dr.Thu >= 0 And dr.Tiet >= 0 And dr.ID_phong > 0 Then
+            For Each sk In mlistSuKien
+                If sk.Thu >= 0 And sk.Tiet >= 0 And sk.ID_phong > 0 Then
                     ' An event covering So_tiet periods writes its class into each of those cells.
                     ' Periods outside the built range have no column and are dropped.
-                    For tiet = dr.Tiet To dr.Tiet + dr.So_tiet - 1
-                        If dt.Columns.Contains("T." & dr.Thu & "." & tiet) Then
-                            Dim drs = dt.Select("ID_phong='" & dr.ID_phong & "'")
+                    For tiet = sk.Tiet To sk.Tiet + sk.So_tiet - 1
+                        If dt.Columns.Contains("T." & sk.Thu & "." & tiet) Then
+                            Dim drs = dt.Select("ID_phong='" & sk.ID_phong & "'")
                             Dim drm As DataRow
                             If drs.Length = 0 Then
                                 drm = dt.NewRow
-                                drm("ID_phong") = dr.ID_phong
-                                drm("So_phong") = dr.So_phong.Trim
-                                drm("So_phong_1") = dr.So_phong.Trim
+                                drm("ID_phong") = sk.ID_phong
+                                drm("So_phong") = sk.So_phong.Trim
+                                drm("So_phong_1") = sk.So_phong.Trim
                                 dt.Rows.Add(drm)
                             Else
                                 drm = drs(0)
                             End If
                             ' Classes sharing a cell are joined by new lines, so every filled cell
                             ' starts with a line break.
-                            drm("T." & dr.Thu & "." & tiet) = drm("T." & dr.Thu & "." & tiet).ToString & vbNewLine & dr.Ten_lop_tc
+                            drm("T." & sk.Thu & "." & tiet) = drm("T." & sk.Thu & "." & tiet).ToString & vbNewLine & sk.Ten_lop_tc
                         End If
                     Next
                 End If
