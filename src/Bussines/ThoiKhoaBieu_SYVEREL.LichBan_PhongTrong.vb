@@ -217,15 +217,15 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                 Next
                 If Not isCheck Then Continue For
                 '#2: Loop through list to find Min List Conflit:
-                Dim dt As List(Of Su_kienModel) = (From k In mlistSuKien Where k.ID_phong = ID_phong).ToList
+                Dim listSuKienPhong As List(Of Su_kienModel) = (From k In mlistSuKien Where k.ID_phong = ID_phong).ToList
                 Dim SoLanLap As Integer = 0
                 Dim SoLanLap_1 As Integer = 0
-                For j = 0 To dt.Count - 1
+                For j = 0 To listSuKienPhong.Count - 1
                     ' SoLanLap counts only events in the same ca hoc as the request, while
                     ' SoLanLap_1 counts all of them. Each event adds its week count, so weeks 3 to
                     ' 7 add 5.
-                    If GetCaHoc(dt.Item(j).Thu, dt.Item(j).Tiet) = Cahoc Then SoLanLap += dt.Item(j).Den_tuan - dt.Item(j).Tu_tuan + 1
-                    SoLanLap_1 += dt.Item(j).Den_tuan - dt.Item(j).Tu_tuan + 1
+                    If GetCaHoc(listSuKienPhong.Item(j).Thu, listSuKienPhong.Item(j).Tiet) = Cahoc Then SoLanLap += listSuKienPhong.Item(j).Den_tuan - listSuKienPhong.Item(j).Tu_tuan + 1
+                    SoLanLap_1 += listSuKienPhong.Item(j).Den_tuan - listSuKienPhong.Item(j).Tu_tuan + 1
                 Next
                 ' Both trackers start above any count and use <=, so the first qualifying room
                 ' always sets them, and on a tie the later room in bllPhongHoc wins. The room kept
