@@ -90,11 +90,11 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
         ' This query has no class filter, so any hit in the loop above is also a hit here. The
         ' loop only serves to name the credit class sharing a student class. Sessions of sk's own
         ' credit class are never counted.
-        Dim lstSukien1 As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.Thu = thu _
+        Dim lstSukienConLai As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.Thu = thu _
                                        AndAlso x.ID_lop_tc <> my_ID_lop_tc _
                                        AndAlso Not ((tiet < x.Tiet) OrElse tiet >= x.Tiet + x.So_tiet) _
                                       AndAlso Not ((x.Den_tuan < mTu_tuan) OrElse x.Tu_tuan > mDen_tuan)).ToList
-        If lstSukien1.Count > 0 Then
+        If lstSukienConLai.Count > 0 Then
             Return "Trùng lịch học với buổi còn lại."
         End If
 
@@ -130,11 +130,11 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
 
         ''kiểm tra trùng lịch buổi còn lại
         Dim my_ID_lop_tc As Integer = sk.ID_lop_tc
-        Dim lstSukien1 As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.Thu = thu _
+        Dim lstSukienConLai As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.Thu = thu _
                                        AndAlso x.ID_lop_tc <> my_ID_lop_tc _
                                        AndAlso Not ((tiet < x.Tiet) OrElse tiet >= x.Tiet + x.So_tiet) _
                                       AndAlso Not ((x.Den_ngay < mTu_ngay) OrElse x.Tu_ngay > mDen_ngay)).ToList
-        If lstSukien1.Count > 0 Then
+        If lstSukienConLai.Count > 0 Then
             Return "Trùng lịch học với buổi còn lại."
         End If
 
