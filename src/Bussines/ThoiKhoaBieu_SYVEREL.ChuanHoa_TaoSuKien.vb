@@ -423,7 +423,7 @@ ELSE
   ''' Only teacher, room and curriculum are hard requirements here. Adjacency and retake checks
   ''' affect only the ranking in getBetter.
   ''' </summary>
-  Private Function isOKALl(ByVal sk As Su_kienModel) As Boolean
+  Private Function isOKAll(ByVal sk As Su_kienModel) As Boolean
     If Not isGiaoVienOK(sk, sk.ID_cb, sk.Thu, sk.Tiet) Then
       Return False
     ElseIf Not isPhongHocOK(sk, CInt(sk.ID_cb), sk.Thu, sk.Tiet, False) Then
