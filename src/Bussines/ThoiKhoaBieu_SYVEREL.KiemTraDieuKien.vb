@@ -233,9 +233,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             ' ID_bm and ID_khoa at 0 with empty names.
             Dim dtMonHoc As DataTable = Connect.SelectTable("Select m.ID_mon,ISNULL(m.ID_bm,0) AS ID_bm,bm.Bo_mon,k.Ten_khoa,ISNULL(k.ID_khoa,0) AS ID_khoa " & vbCrLf & _
                                     "FROM dmMonHoc m JOIN dmBomon bm ON m.ID_bm= bm.ID_bm " & vbCrLf & _
-                                    "LEFT JOIN dmKhoa k ON k.ID_khoa = bm.ID_khoa", False, 300)
+                                    "LEFT JOIN dmKhoa k ON k.ID_khoa = bm.ID_khoa", False, CacheConnect.CacheExpiryTime.FiveMinutes)
 
-            Dim dtLopSV As DataTable = Connect.SelectTable("Select ID_lop,ID_dt,Ten_lop FROM STU_Lop ORDER BY Ten_lop", False, 300)
+            Dim dtLopSV As DataTable = Connect.SelectTable("Select ID_lop,ID_dt,Ten_lop FROM STU_Lop ORDER BY Ten_lop", False, CacheConnect.CacheExpiryTime.FiveMinutes)
             Dim dtLopTc As New DataTable
             Dim iSoSuKienDaXep As Integer = (From x As Su_kienModel In mlistSuKien Where x.isXep And x.Tu_tuan <= mTuan_thu And x.Den_tuan >= mTuan_thu).Count
             dtLopTc.Columns.Add("ID_mon", GetType(Integer))
