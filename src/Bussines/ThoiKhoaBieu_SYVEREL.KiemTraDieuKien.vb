@@ -207,9 +207,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             dv.RowFilter = "ID_dt=" & ID_dt
             If dv.Count > 0 Then
                 Dim cahoc As Integer = dv(0)("Ca_hoc")
-                If cahoc = 0 And tiet > 4 Then Return False
-                If cahoc = 1 And (tiet <= 4 Or tiet > 9) Then Return False
-                If cahoc = 2 And (tiet <= 9 Or tiet > 14) Then Return False
+                If cahoc = eCA_HOC.SANG And tiet > 4 Then Return False
+                If cahoc = eCA_HOC.CHIEU And (tiet <= 4 Or tiet > 9) Then Return False
+                If cahoc = eCA_HOC.TOI And (tiet <= 9 Or tiet > 14) Then Return False
 
             End If
         Next
