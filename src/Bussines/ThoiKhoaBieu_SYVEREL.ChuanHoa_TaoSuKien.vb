@@ -274,7 +274,7 @@ ELSE
         For Each sk As Su_kienModel In listSK
           sk.ID_dts = lop.ID_dts
           sk.ID_lops = lop.ID_lops
-          sk.STT_Lop = CInt(lop.STT_lop)
+          sk.STT_Lop = lop.STT_lop
           sk.So_phong = bllPhongHoc.Tim_Ten_phong(sk.ID_phong)
           sk.Ten_lop_tc = lop.Ten_lop_tc
           sk.Ten_mon = lop.Ten_mon

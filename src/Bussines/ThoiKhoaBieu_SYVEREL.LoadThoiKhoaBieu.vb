@@ -321,7 +321,7 @@ LEFT JOIN dmKhoa k ON k.ID_khoa = bm.ID_khoa", False, CacheConnect.CacheExpiryTi
                 ' The target's whole text is wrapped in commas and searched for this row's room.
                 ' With no match the room is appended on a new line; with a match the target's text
                 ' is replaced by this row's room.
-                If Not ("," & userow(0)("So_phong").ToString & ",").ToString.Contains("," & row("So_phong").ToString & ",") Then
+                If Not ("," & userow(0)("So_phong").ToString & ",").Contains("," & row("So_phong").ToString & ",") Then
                     userow(0)("So_phong") = userow(0)("So_phong").ToString & vbCrLf & row("So_phong")
                 Else
                     userow(0)("So_phong") = row("So_phong").ToString
