@@ -180,8 +180,7 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
         Next
         Dim dv As DataView = dt.DefaultView
         dv.Sort = "isID_phong_selected DESC,So_phong"
-        Dim tb As DataTable = dv.ToTable
-        Return tb
+        Return dv.ToTable
     End Function
 
     ''' <summary>
