@@ -90,11 +90,11 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
         ' This query has no class filter, so any hit in the loop above is also a hit here. The
         ' loop only serves to name the credit class sharing a student class. Sessions of sk's own
         ' credit class are never counted.
-        Dim lstSukien1 As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.Thu = thu _
+        Dim lstSukienConLai As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.Thu = thu _
                                        AndAlso x.ID_lop_tc <> my_ID_lop_tc _
                                        AndAlso Not ((tiet < x.Tiet) OrElse tiet >= x.Tiet + x.So_tiet) _
                                       AndAlso Not ((x.Den_tuan < mTu_tuan) OrElse x.Tu_tuan > mDen_tuan)).ToList
-        If lstSukien1.Count > 0 Then
+        If lstSukienConLai.Count > 0 Then
             Return "Trùng lịch học với buổi còn lại."
         End If
 
@@ -130,11 +130,11 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
 
         ''kiểm tra trùng lịch buổi còn lại
         Dim my_ID_lop_tc As Integer = sk.ID_lop_tc
-        Dim lstSukien1 As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.Thu = thu _
+        Dim lstSukienConLai As List(Of Su_kienModel) = (From x As Su_kienModel In listSuKien Where x.Thu = thu _
                                        AndAlso x.ID_lop_tc <> my_ID_lop_tc _
                                        AndAlso Not ((tiet < x.Tiet) OrElse tiet >= x.Tiet + x.So_tiet) _
                                       AndAlso Not ((x.Den_ngay < mTu_ngay) OrElse x.Tu_ngay > mDen_ngay)).ToList
-        If lstSukien1.Count > 0 Then
+        If lstSukienConLai.Count > 0 Then
             Return "Trùng lịch học với buổi còn lại."
         End If
 
@@ -207,9 +207,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             dv.RowFilter = "ID_dt=" & ID_dt
             If dv.Count > 0 Then
                 Dim cahoc As Integer = dv(0)("Ca_hoc")
-                If cahoc = 0 And tiet > 4 Then Return False
-                If cahoc = 1 And (tiet <= 4 Or tiet > 9) Then Return False
-                If cahoc = 2 And (tiet <= 9 Or tiet > 14) Then Return False
+                If cahoc = eCA_HOC.SANG And tiet > 4 Then Return False
+                If cahoc = eCA_HOC.CHIEU And (tiet <= 4 Or tiet > 9) Then Return False
+                If cahoc = eCA_HOC.TOI And (tiet <= 9 Or tiet > 14) Then Return False
 
             End If
         Next
@@ -233,9 +233,9 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             ' ID_bm and ID_khoa at 0 with empty names.
             Dim dtMonHoc As DataTable = Connect.SelectTable("Select m.ID_mon,ISNULL(m.ID_bm,0) AS ID_bm,bm.Bo_mon,k.Ten_khoa,ISNULL(k.ID_khoa,0) AS ID_khoa " & vbCrLf & _
                                     "FROM dmMonHoc m JOIN dmBomon bm ON m.ID_bm= bm.ID_bm " & vbCrLf & _
-                                    "LEFT JOIN dmKhoa k ON k.ID_khoa = bm.ID_khoa", False, 300)
+                                    "LEFT JOIN dmKhoa k ON k.ID_khoa = bm.ID_khoa", False, CacheConnect.CacheExpiryTime.FiveMinutes)
 
-            Dim dtLopSV As DataTable = Connect.SelectTable("Select ID_lop,ID_dt,Ten_lop FROM STU_Lop ORDER BY Ten_lop", False, 300)
+            Dim dtLopSV As DataTable = Connect.SelectTable("Select ID_lop,ID_dt,Ten_lop FROM STU_Lop ORDER BY Ten_lop", False, CacheConnect.CacheExpiryTime.FiveMinutes)
             Dim dtLopTc As New DataTable
             Dim iSoSuKienDaXep As Integer = (From x As Su_kienModel In mlistSuKien Where x.isXep And x.Tu_tuan <= mTuan_thu And x.Den_tuan >= mTuan_thu).Count
             dtLopTc.Columns.Add("ID_mon", GetType(Integer))

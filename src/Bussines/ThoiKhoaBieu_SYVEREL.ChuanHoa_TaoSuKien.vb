@@ -274,7 +274,7 @@ ELSE
         For Each sk As Su_kienModel In listSK
           sk.ID_dts = lop.ID_dts
           sk.ID_lops = lop.ID_lops
-          sk.STT_Lop = CInt(lop.STT_lop)
+          sk.STT_Lop = lop.STT_lop
           sk.So_phong = bllPhongHoc.Tim_Ten_phong(sk.ID_phong)
           sk.Ten_lop_tc = lop.Ten_lop_tc
           sk.Ten_mon = lop.Ten_mon
@@ -423,7 +423,7 @@ ELSE
   ''' Only teacher, room and curriculum are hard requirements here. Adjacency and retake checks
   ''' affect only the ranking in getBetter.
   ''' </summary>
-  Private Function isOKALl(ByVal sk As Su_kienModel) As Boolean
+  Private Function isOKAll(ByVal sk As Su_kienModel) As Boolean
     If Not isGiaoVienOK(sk, sk.ID_cb, sk.Thu, sk.Tiet) Then
       Return False
     ElseIf Not isPhongHocOK(sk, CInt(sk.ID_cb), sk.Thu, sk.Tiet, False) Then

@@ -61,17 +61,17 @@ Namespace Bussines
 
 
                 ' Distinct ID_dt values across all classes, so each is handled once.
-                Dim listDotThucTap As New List(Of Integer)
+                Dim listID_dt As New List(Of Integer)
                 For Each lop In listLop
                     For Each ID In lop.ID_dts
-                        If (Not listDotThucTap.Contains(ID)) Then
-                            listDotThucTap.Add(ID)
+                        If (Not listID_dt.Contains(ID)) Then
+                            listID_dt.Add(ID)
                         End If
                     Next
                 Next
 
-                For Each DotThucTap In listDotThucTap
-                    Dim listLopTinChi = bllLopTinChi.GetListLopTinChi(DotThucTap)
+                For Each ID_dt In listID_dt
+                    Dim listLopTinChi = bllLopTinChi.GetListLopTinChi(ID_dt)
 
                     For Each lop In listLopTinChi
                         '1.Lấy danh sách sự kiện của lớp
@@ -305,15 +305,15 @@ Namespace Bussines
         End Function
 
         Public Function GetThuDanCach(tongSuKien As Integer, listSuKienDaXep As List(Of Su_kienModel)) As Integer
-            Dim listTam = (From x In listSuKienDaXep Order By x.Thu).Select(Function(x) x.Thu).ToList()
+            Dim listThuDaXep = (From x In listSuKienDaXep Order By x.Thu).Select(Function(x) x.Thu).ToList()
             ' Integer gap between sessions: the weekday span divided by the class's session count,
             ' rounded to the nearest integer with ties to even. Weekdays 2 to 7 give 6 days, so 3
             ' sessions give 2, 4 sessions give 1.5 rounded to 2, and 5 sessions give 1. A count of
             ' 0 makes the conversion overflow and throw.
-            Dim soTuanDanhCach As Integer = (Thu_ket_thuc - Thu_bat_dau + 1) / tongSuKien
+            Dim soNgayDanCach As Integer = (Thu_ket_thuc - Thu_bat_dau + 1) / tongSuKien
             ' With one placed session the next goes the gap away from it, through AddThu.
-            If (listTam.Count = 1) Then
-                Return AddThu(listTam(0), soTuanDanhCach)
+            If (listThuDaXep.Count = 1) Then
+                Return AddThu(listThuDaXep(0), soNgayDanCach)
             Else
                 For thu = Thu_bat_dau To Thu_ket_thuc
                     Dim min = Thu_bat_dau
@@ -322,69 +322,69 @@ Namespace Bussines
                     ' min and max are the placed days around thu: before the first placed day
                     ' they are the first weekday and that day, after the last one that day and
                     ' the last weekday.
-                    For i = 0 To listTam.Count - 1
-                        If (i = 0 AndAlso thu < listTam(i)) Then
-                            max = listTam(i)
+                    For i = 0 To listThuDaXep.Count - 1
+                        If (i = 0 AndAlso thu < listThuDaXep(i)) Then
+                            max = listThuDaXep(i)
                             Exit For
-                        ElseIf (i = listTam.Count - 1 AndAlso thu >= listTam(i)) Then
-                            min = listTam(i)
+                        ElseIf (i = listThuDaXep.Count - 1 AndAlso thu >= listThuDaXep(i)) Then
+                            min = listThuDaXep(i)
                             Exit For
                         Else
-                            If (listTam(i) <= thu AndAlso i < listTam.Count - 1 AndAlso listTam(i + 1) > thu) Then
-                                min = listTam(i)
-                                max = listTam(i + 1)
+                            If (listThuDaXep(i) <= thu AndAlso i < listThuDaXep.Count - 1 AndAlso listThuDaXep(i + 1) > thu) Then
+                                min = listThuDaXep(i)
+                                max = listThuDaXep(i + 1)
                             End If
                         End If
                     Next
-                    Dim soTuanCuaKhoangCach As Integer = 0
-                    soTuanCuaKhoangCach = thu - min
+                    Dim soNgayCuaKhoangCach As Integer = 0
+                    soNgayCuaKhoangCach = thu - min
                     ' A weekday qualifies only when it lies exactly the gap from both min and max.
-                    If (Not soTuanCuaKhoangCach = soTuanDanhCach) Then
+                    If (Not soNgayCuaKhoangCach = soNgayDanCach) Then
                         Continue For
                     End If
-                    soTuanCuaKhoangCach = max - thu
-                    If (Not soTuanCuaKhoangCach = soTuanDanhCach) Then
+                    soNgayCuaKhoangCach = max - thu
+                    If (Not soNgayCuaKhoangCach = soNgayDanCach) Then
                         Continue For
                     End If
                     Return thu
                 Next
-                For soBuoiChenhLech = 1 To soTuanDanhCach - 1
+                For soBuoiChenhLech = 1 To soNgayDanCach - 1
 
                     For thu = Thu_bat_dau To Thu_ket_thuc
                         Dim min = Thu_bat_dau
                         Dim max = Thu_ket_thuc
 
-                        For i = 0 To listTam.Count - 1
-                            If (i = 0 AndAlso thu < listTam(i)) Then
-                                max = listTam(i)
+                        For i = 0 To listThuDaXep.Count - 1
+                            If (i = 0 AndAlso thu < listThuDaXep(i)) Then
+                                max = listThuDaXep(i)
                                 Exit For
-                            ElseIf (i = listTam.Count - 1 AndAlso thu >= listTam(i)) Then
-                                min = listTam(i)
+                            ElseIf (i = listThuDaXep.Count - 1 AndAlso thu >= listThuDaXep(i)) Then
+                                min = listThuDaXep(i)
                                 Exit For
                             Else
-                                If (listTam(i) <= thu AndAlso i < listTam.Count - 1 AndAlso listTam(i + 1) > thu) Then
-                                    min = listTam(i)
-                                    max = listTam(i + 1)
+                                If (listThuDaXep(i) <= thu AndAlso i < listThuDaXep.Count - 1 AndAlso listThuDaXep(i + 1) > thu) Then
+                                    min = listThuDaXep(i)
+                                    max = listThuDaXep(i + 1)
                                 End If
                             End If
                         Next
-                        Dim soTuanCuaKhoangCach As Integer = 0
+                        Dim soNgayCuaKhoangCach As Integer = 0
                         ' Failing that, a weekday qualifies when it lies within soBuoiChenhLech of the
                         ' gap from both min and max, the nearest first.
-                        soTuanCuaKhoangCach = thu - min
-                        If (soTuanCuaKhoangCach < soTuanDanhCach - soBuoiChenhLech) Then
+                        soNgayCuaKhoangCach = thu - min
+                        If (soNgayCuaKhoangCach < soNgayDanCach - soBuoiChenhLech) Then
                             Continue For
                         End If
-                        soTuanCuaKhoangCach = max - thu
-                        If (soTuanCuaKhoangCach < soTuanDanhCach - soBuoiChenhLech) Then
+                        soNgayCuaKhoangCach = max - thu
+                        If (soNgayCuaKhoangCach < soNgayDanCach - soBuoiChenhLech) Then
                             Continue For
                         End If
-                        soTuanCuaKhoangCach = thu - min
-                        If (soTuanCuaKhoangCach > soTuanDanhCach + soBuoiChenhLech) Then
+                        soNgayCuaKhoangCach = thu - min
+                        If (soNgayCuaKhoangCach > soNgayDanCach + soBuoiChenhLech) Then
                             Continue For
                         End If
-                        soTuanCuaKhoangCach = max - thu
-                        If (soTuanCuaKhoangCach > soTuanDanhCach + soBuoiChenhLech) Then
+                        soNgayCuaKhoangCach = max - thu
+                        If (soNgayCuaKhoangCach > soNgayDanCach + soBuoiChenhLech) Then
                             Continue For
                         End If
                         Return thu
@@ -398,15 +398,15 @@ Namespace Bussines
 
         Public Function Auto_DieuKienCung(sk As Su_kienModel, thu As Integer, tiet As Integer) As Buoi_hoc
             ' The leading -1 keeps the IN list valid when ID_dts is empty.
-            Dim listDotThucTap As String = "-1"
+            Dim dsID_dt As String = "-1"
             For Each ID In sk.ID_dts
-                listDotThucTap = listDotThucTap & "," & ID
+                dsID_dt = dsID_dt & "," & ID
             Next
             Dim mTable_Phong = mdtCheckPhongHoc_DaoTao.DefaultView
             ' DefaultView is the one view the table shares, so this filter stays on
             ' mdtCheckPhongHoc_DaoTao until the next call replaces it. ToTable below takes a copy
             ' of the filtered rows.
-            mTable_Phong.RowFilter = "ID_dt IN (" & listDotThucTap & ")"
+            mTable_Phong.RowFilter = "ID_dt IN (" & dsID_dt & ")"
             Dim mTmp_Table_Phong As DataTable = mTable_Phong.ToTable()
 
 

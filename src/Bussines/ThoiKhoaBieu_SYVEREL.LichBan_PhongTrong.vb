@@ -23,26 +23,26 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
             dt.Columns.Add("So_phong_1", GetType(String))
 
             '==========Add Data
-            For Each dr In mlistSuKien
-                If dr.Thu >= 0 And dr.Tiet >= 0 And dr.ID_phong > 0 Then
+            For Each sk In mlistSuKien
+                If sk.Thu >= 0 And sk.Tiet >= 0 And sk.ID_phong > 0 Then
                     ' An event covering So_tiet periods writes its class into each of those cells.
                     ' Periods outside the built range have no column and are dropped.
-                    For tiet = dr.Tiet To dr.Tiet + dr.So_tiet - 1
-                        If dt.Columns.Contains("T." & dr.Thu & "." & tiet) Then
-                            Dim drs = dt.Select("ID_phong='" & dr.ID_phong & "'")
+                    For tiet = sk.Tiet To sk.Tiet + sk.So_tiet - 1
+                        If dt.Columns.Contains("T." & sk.Thu & "." & tiet) Then
+                            Dim drs = dt.Select("ID_phong='" & sk.ID_phong & "'")
                             Dim drm As DataRow
                             If drs.Length = 0 Then
                                 drm = dt.NewRow
-                                drm("ID_phong") = dr.ID_phong
-                                drm("So_phong") = dr.So_phong.Trim
-                                drm("So_phong_1") = dr.So_phong.Trim
+                                drm("ID_phong") = sk.ID_phong
+                                drm("So_phong") = sk.So_phong.Trim
+                                drm("So_phong_1") = sk.So_phong.Trim
                                 dt.Rows.Add(drm)
                             Else
                                 drm = drs(0)
                             End If
                             ' Classes sharing a cell are joined by new lines, so every filled cell
                             ' starts with a line break.
-                            drm("T." & dr.Thu & "." & tiet) = drm("T." & dr.Thu & "." & tiet).ToString & vbNewLine & dr.Ten_lop_tc
+                            drm("T." & sk.Thu & "." & tiet) = drm("T." & sk.Thu & "." & tiet).ToString & vbNewLine & sk.Ten_lop_tc
                         End If
                     Next
                 End If
@@ -180,8 +180,7 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
         Next
         Dim dv As DataView = dt.DefaultView
         dv.Sort = "isID_phong_selected DESC,So_phong"
-        Dim tb As DataTable = dv.ToTable
-        Return tb
+        Return dv.ToTable
     End Function
 
     ''' <summary>
@@ -217,15 +216,15 @@ Partial Public Class ThoiKhoaBieu_SYVEREL
                 Next
                 If Not isCheck Then Continue For
                 '#2: Loop through list to find Min List Conflit:
-                Dim dt As List(Of Su_kienModel) = (From k In mlistSuKien Where k.ID_phong = ID_phong).ToList
+                Dim listSuKienPhong As List(Of Su_kienModel) = (From k In mlistSuKien Where k.ID_phong = ID_phong).ToList
                 Dim SoLanLap As Integer = 0
                 Dim SoLanLap_1 As Integer = 0
-                For j = 0 To dt.Count - 1
+                For j = 0 To listSuKienPhong.Count - 1
                     ' SoLanLap counts only events in the same ca hoc as the request, while
                     ' SoLanLap_1 counts all of them. Each event adds its week count, so weeks 3 to
                     ' 7 add 5.
-                    If GetCaHoc(dt.Item(j).Thu, dt.Item(j).Tiet) = Cahoc Then SoLanLap += dt.Item(j).Den_tuan - dt.Item(j).Tu_tuan + 1
-                    SoLanLap_1 += dt.Item(j).Den_tuan - dt.Item(j).Tu_tuan + 1
+                    If GetCaHoc(listSuKienPhong.Item(j).Thu, listSuKienPhong.Item(j).Tiet) = Cahoc Then SoLanLap += listSuKienPhong.Item(j).Den_tuan - listSuKienPhong.Item(j).Tu_tuan + 1
+                    SoLanLap_1 += listSuKienPhong.Item(j).Den_tuan - listSuKienPhong.Item(j).Tu_tuan + 1
                 Next
                 ' Both trackers start above any count and use <=, so the first qualifying room
                 ' always sets them, and on a tie the later room in bllPhongHoc wins. The room kept
