@@ -1,6 +1,6 @@
 Imports TELVILIOConnect
 Namespace DataAccess
-    ''' <summary>Look-ups of the graduation review (job G12).</summary>
+    ''' <summary>Look-ups of the graduation review.</summary>
     Public Class DanhSachXetTotNghiep_DataAccess
         ' Whether the student has passed programme subject c: a sitting whose letter accumulates or that is noted
         ' exempt (M), or an exemption without a grade record.

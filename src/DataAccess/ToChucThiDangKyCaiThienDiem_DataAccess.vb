@@ -1,6 +1,6 @@
 Imports TELVILIOConnect
 Namespace DataAccess
-    ''' <summary>Registrations for grade-improvement exams, postponed exams and a student's exam timetable (job G17).</summary>
+    ''' <summary>Registrations for grade-improvement exams, postponed exams and a student's exam timetable.</summary>
     Public Class ToChucThiDangKyCaiThienDiem_DataAccess
         ' The improvement registrations of an exam round's term for a subject (0 = all subjects).
         Private Const SQL_DANG_KY As String = "SELECT r.ID_sv, s.Ma_sv, s.Ho_ten, s.Ngay_sinh, COALESCE(l.Ten_lop, '') AS Ten_lop, r.ID_mon, m.Ky_hieu, m.Ten_mon, r.Hoc_ky, r.Nam_hoc, r.Duyet " &

@@ -1,7 +1,7 @@
 Imports TELVILIO.Bussines
 Imports TELVILIO.Objects
 
-''' <summary>Grades core: loading a grade context (G1), averages and letters (G4), records and locks (G6), small rules (G16).</summary>
+''' <summary>Grades core: loading a grade context, averages and letters, records and locks, small rules.</summary>
 Public Class GradesCoreTests
     Inherits DatabaseTest
 
@@ -41,7 +41,7 @@ Public Class GradesCoreTests
     End Function
 
     <Fact>
-    Public Sub G1_ClassContext_LoadsSubjectsComponentsAndRecords()
+    Public Sub ClassContext_LoadsSubjectsComponentsAndRecords()
         Dim bll As Diem_Bussines = Lop()
         Assert.Equal(1, bll.Count)
         Assert.Equal("1", bll(0).ID_sv)
@@ -61,7 +61,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G1_StudentContext_LoadsOnlyThatStudent()
+    Public Sub StudentContext_LoadsOnlyThatStudent()
         Seed()
         Exec("INSERT INTO MARK_Diem (ID_dv, ID_sv, ID_mon, ID_dt, Hoc_ky, Nam_hoc) VALUES ('P1', 2, 1, 1, 1, '" & NAM & "')")
         Dim bll As New Diem_Bussines("P1", "2", 1)
@@ -72,7 +72,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G1_EveryOtherConstructorLoadsItsContext()
+    Public Sub EveryOtherConstructorLoadsItsContext()
         Seed()
         Exec("INSERT INTO MARK_XepLoai (Loai, ID_xep_loai, Xep_loai, Tu_diem, Den_diem) VALUES ('XepHangTotNghiep_He10', 1, N'Giỏi', 8, 10)")
         Exec("INSERT INTO MARK_XepHangNamDaoTao (ID_xep_hang, Tu_tin_chi, Den_tin_chi, Nam_thu) VALUES (1, 0, 30, 1)")
@@ -108,7 +108,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G4_CourseAverageAndLetter()
+    Public Sub CourseAverageAndLetter()
         Dim bll As Diem_Bussines = Lop()
         ' Group 1 holds 8 x 10 + 6 x 20 at weight 30: (200 + 7 x 70) / 100 = 6.9.
         Dim tbc As Double = bll.Tinh_TBCHP(bll(0), 1, 1, NAM, bll.TELVILIOThanhPhanDiem, False)
@@ -125,7 +125,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G4_ComponentGroupsAreWeightedByTyLeNhom()
+    Public Sub ComponentGroupsAreWeightedByTyLeNhom()
         ' The same marks in a group weighing 40 %: 200 x 40 / 30 = 266.67, plus 7 x 60, over 100.
         Dim bll As Diem_Bussines = Lop(40)
         Assert.Equal(6.87, Math.Round(bll.Tinh_TBCHP(bll(0), 1, 1, NAM, bll.TELVILIOThanhPhanDiem, False), 2))
@@ -142,7 +142,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G4_LetterAtEachBoundaryOfTheConversionTable()
+    Public Sub LetterAtEachBoundaryOfTheConversionTable()
         Seed()
         Dim bll As New Diem_Bussines()
         Dim diem() As Double = {10, 8.5, 8.4, 7.0, 6.9, 5.5, 5.4, 4.0, 3.9, 0}
@@ -153,7 +153,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G4_BestOfTwoSittingsChosenPerTerm()
+    Public Sub BestOfTwoSittingsChosenPerTerm()
         Seed()
         Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (1, 2, 1, '" & NAM & "', 9, 8.6, 'A', 4)")
         Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (1, 1, 2, '" & NAM & "', 3, 3.5, 'F', 0)")
@@ -173,7 +173,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G6_RecordsSittingsAndLocks()
+    Public Sub RecordsSittingsAndLocks()
         Seed()
         Dim bll As New Diem_Bussines()
         Dim d As New TELVILIODiem With {.ID_dv = "P1", .ID_sv = "2", .ID_mon = 1, .ID_dt = 1, .Hoc_ky = 1, .Nam_hoc = NAM, .Tinh_tich_luy = True}
@@ -197,7 +197,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G6_LockedMarkIsNotOverwritten()
+    Public Sub LockedMarkIsNotOverwritten()
         Seed()
         Dim bll As New Diem_Bussines()
         Assert.Equal(1, bll.Lock_UnLock_Diem("1", 1, 1, 1))
@@ -216,7 +216,7 @@ Public Class GradesCoreTests
     End Sub
 
     <Fact>
-    Public Sub G16_RegistrationTermConversionAndLetterCut()
+    Public Sub RegistrationTermConversionAndLetterCut()
         Seed()
         Exec("INSERT INTO PLAN_SinhVienDangKy_TC (ID_sv, ID_lop_tc, ID_mon, Hoc_ky, Nam_hoc) VALUES (1, 5, 1, 1, '" & NAM & "')")
         Dim bll As New Diem_Bussines()

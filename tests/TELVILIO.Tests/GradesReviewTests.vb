@@ -1,8 +1,8 @@
 Imports TELVILIO.Bussines
 
 ''' <summary>
-''' Grades: exam eligibility (G10), re-exams (G11), graduation review (G12), certificates (G13),
-''' second majors (G14), spreadsheet checks (G15), improvement and postponed exams (G17).
+''' Grades: exam eligibility, re-exams, graduation review, certificates,
+''' second majors, spreadsheet checks, improvement and postponed exams.
 ''' </summary>
 Public Class GradesReviewTests
     Inherits DatabaseTest
@@ -73,7 +73,7 @@ Public Class GradesReviewTests
     End Function
 
     <Fact>
-    Public Sub G10_EligibilityLists_WhoIsAndIsNotEligibleAndWhy()
+    Public Sub EligibilityLists_WhoIsAndIsNotEligibleAndWhy()
         Seed()
         Dim bll As New Diem_Bussines("P1", 1, NAM, 1, "1", DanhSachSinhVien())
         Dim DaNo As New DataTable
@@ -102,7 +102,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G10_AttendanceBelowItsThresholdBarsOnlyWhileActive()
+    Public Sub AttendanceBelowItsThresholdBarsOnlyWhileActive()
         Seed()
         ' SV02's attendance 3 is below 5; at exactly 5 it passes; with the threshold off, 3 passes.
         Assert.Equal("SV01", Ma(New Diem_Bussines("P1", 1, NAM, 1, "1", DanhSachSinhVien()).DanhSachDuDieuKienDuThi_TheoHocTap(1).DefaultView))
@@ -124,7 +124,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G11_ReExamSubjectsWithTheirStudentCounts()
+    Public Sub ReExamSubjectsWithTheirStudentCounts()
         Seed()
         Dim bll As Diem_Bussines = Lop()
         Dim SoSv = Function(t As DataTable) String.Join(",", t.Rows.Cast(Of DataRow).Select(Function(r) r("Ky_hieu").ToString & "=" & r("So_sv").ToString))
@@ -160,7 +160,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G12_GraduationReview_GraduatingAndNotWithTheReason()
+    Public Sub GraduationReview_GraduatingAndNotWithTheReason()
         SeedTotNghiep()
         Dim dt As DataTable = XetTotNghiep()
         ' SV01 passed all 9 credits: (4 x 3 + 3 x 2 + 4 x 4) / 9; LY1's resit is 2 of 9 credits (22 %, under 30).
@@ -202,7 +202,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G12_ResitShareOrDisciplineLowersTheRank_BonusCappedAt4()
+    Public Sub ResitShareOrDisciplineLowersTheRank_BonusCappedAt4()
         SeedTotNghiep()
         ' A resit share (22 %) above the allowed 20 % lowers SV01 one rank.
         Exec("UPDATE SYS_ThamSoHeThong SET Gia_tri = 20 WHERE Ten_tham_so = 'PtramTCithilai_hatotnghiep'")
@@ -230,7 +230,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G12_ElectiveGroupQuotaAndReplacementSubject()
+    Public Sub ElectiveGroupQuotaAndReplacementSubject()
         SeedTotNghiep()
         ' Elective group 1 (TC1, TC2) asks for one subject; LY1 may be replaced by LY1B.
         Exec("INSERT INTO dmMonHoc (Ky_hieu, Ten_mon, ID_bm) VALUES ('TC1', N'Tự chọn 1', 0), ('TC2', N'Tự chọn 2', 0), ('LY1B', N'Vật lý 1B', 0)")
@@ -254,7 +254,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G13_CertificateAverageAndOwedSubjects()
+    Public Sub CertificateAverageAndOwedSubjects()
         Seed()
         Exec("INSERT INTO MARK_LoaiChungChi_MonHoc (ID_chung_chi, ID_dt, ID_mon) VALUES (1, 1, 1), (1, 1, 2)")
         Exec("INSERT INTO MARK_XepLoai (Loai, ID_xep_loai, Xep_loai, Tu_diem, Den_diem) VALUES ('XepLoaiChungChi', 1, N'Đạt', 5, 10), ('XepLoaiChungChi', 2, N'Không đạt', 0, 5)")
@@ -276,7 +276,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G14_SecondMajor_MarksInheritedAndRemoved()
+    Public Sub SecondMajor_MarksInheritedAndRemoved()
         Seed()
         Exec("INSERT INTO MARK_XepLoai (Loai, ID_xep_loai, Xep_loai, Tu_diem, Den_diem) VALUES ('XepHangHocLuc', 1, N'Giỏi', 3.2, 4), ('XepHangHocLuc', 2, N'Yếu', 0, 2)")
         Dim bll As Diem_Bussines = Lop()
@@ -309,7 +309,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G15_SpreadsheetSortedIntoExistingNewWrongAndValid()
+    Public Sub SpreadsheetSortedIntoExistingNewWrongAndValid()
         Seed()
         Exec("INSERT INTO STU_HoSoSinhVien (Ma_sv, Ho_ten, ID_lop, ID_dt) VALUES ('SV05', N'Em', 1, 2)")
         Exec("INSERT INTO MARK_DiemKyHieu (Ky_hieu, Ten_ky_hieu) VALUES ('I', N'Hoãn thi'), ('X', N'Cấm thi')")
@@ -359,7 +359,7 @@ Public Class GradesReviewTests
     End Sub
 
     <Fact>
-    Public Sub G17_ImprovementRegistrationAddedApprovedRemoved()
+    Public Sub ImprovementRegistrationAddedApprovedRemoved()
         Seed()
         Exec("INSERT INTO MARK_DotThi (Hoc_ky, Nam_hoc) VALUES (2, '" & NAM & "')")
         Dim bll As New ToChucThiDangKyCaiThienDiem_Bussines

@@ -1,7 +1,7 @@
 Imports TELVILIO.Bussines
 Imports TELVILIO.Objects
 
-''' <summary>Grades: exam mark sheets (G2), the component-entry sheet and its lists (G3), saving exam results (G5).</summary>
+''' <summary>Grades: exam mark sheets, the component-entry sheet and its lists, saving exam results.</summary>
 Public Class GradesSheetTests
     Inherits DatabaseTest
 
@@ -68,7 +68,7 @@ Public Class GradesSheetTests
     End Function
 
     <Fact>
-    Public Sub G2_FirstSittingSheet_AveragesLettersNotesAndTotals()
+    Public Sub FirstSittingSheet_AveragesLettersNotesAndTotals()
         Dim bll As Diem_Bussines = Mon()
         Dim dt As DataTable = bll.DanhSachDiemThiLan1(1, 1, NAM, False)
         Assert.Equal(1, bll.dtNhom.Rows.Count)
@@ -89,7 +89,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G2_RetakeSheet_KeepsCandidatesOfSittingN()
+    Public Sub RetakeSheet_KeepsCandidatesOfSittingN()
         Dim dt As DataTable = Mon().DanhSachDiemThiLan(2, 1, -1, 1, NAM)
         Assert.Equal("2,3", Cac_sv(dt))
         Dim r As DataRow = Dong(dt, 3)
@@ -100,7 +100,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G2_RetakeCandidatesFollowFillKyHieuDiem()
+    Public Sub RetakeCandidatesFollowFillKyHieuDiem()
         ' SV01 passed sitting 1 with C (6.9); SV02 and SV03 failed it.
         Dim bll As Diem_Bussines = Mon()
         Dim Fill() As Integer = {-1, 0, 1, 2, 3}
@@ -117,7 +117,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G2_RetakeSheetOfTheSupplementaryTermPointsAtItsSitting()
+    Public Sub RetakeSheetOfTheSupplementaryTermPointsAtItsSitting()
         Dim bll As Diem_Bussines = Mon("UPDATE MARK_DiemThi SET Ky_phu = 1 WHERE ID_diem = 3")
         Dim dt As DataTable = bll.DanhSachDiemThiLan(2, 1, -1, 1, NAM, False, True)
         Dim r As DataRow = Dong(dt, 3)
@@ -129,7 +129,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G2_ImprovementExamOrganisationAndOldSheets()
+    Public Sub ImprovementExamOrganisationAndOldSheets()
         Dim bll As Diem_Bussines = Mon()
         Dim ct As DataTable = bll.DanhSachDiemThiCaiThien(1, False)
         Assert.Equal("6|6.5|C", V(Dong(ct, 3), "Diem_thi", "TBCMH", "Diem_chu"))
@@ -146,7 +146,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G3_ComponentEntrySheet_GroupAveragesAndOwedFees()
+    Public Sub ComponentEntrySheet_GroupAveragesAndOwedFees()
         Dim dt As DataTable = Mon("UPDATE MARK_DiemThanhPhan SET Locked = 1 WHERE ID_diem = 3").DanhSachDiemThanhPhan(1, 1, NAM, False, False)
         Dim r As DataRow = Dong(dt, 1)
         Assert.Equal("8|6|6.7|7||1|0", V(r, "CC", "KT", "Nhom1", "TBCBP", "Ly_do", "ID_diem", "Locked"))
@@ -159,14 +159,14 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G3_AttendanceZeroAloneIsNotedCC0()
+    Public Sub AttendanceZeroAloneIsNotedCC0()
         Dim dt As DataTable = Mon("UPDATE MARK_DiemThanhPhan SET Diem = 0 WHERE ID_diem = 1 AND ID_thanh_phan = 1").DanhSachDiemThanhPhan(1, 1, NAM, False, False)
         Assert.Equal("CC=0", V(Dong(dt, 1), "Ly_do"))
         Assert.Equal("4", V(Dong(dt, 1), "Nhom1"))
     End Sub
 
     <Fact>
-    Public Sub G3_ComponentSubjectAndLetterLists()
+    Public Sub ComponentSubjectAndLetterLists()
         Dim bll As Diem_Bussines = Mon()
         Dim tp As DataTable = bll.DanhSachThanhPhan(False)
         Assert.Equal("CC,KT,BT", String.Join(",", tp.AsEnumerable.Select(Function(x) x("Ky_hieu"))))
@@ -183,7 +183,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G5_SaveSitting_WritesMarkLetterAverage_LockedUntouched()
+    Public Sub SaveSitting_WritesMarkLetterAverage_LockedUntouched()
         Dim bll As Diem_Bussines = Mon()
         Dim dt As DataTable = bll.DanhSachDiemThiLan1(1, 1, NAM, False)
         ' The screen writes the entered exam marks onto the records the sheet points at.
@@ -204,7 +204,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G5_SaveSitting_Stores4PointScoreOfTheNewLetter()
+    Public Sub SaveSitting_Stores4PointScoreOfTheNewLetter()
         Dim bll As Diem_Bussines = Mon()
         ' SV01's exam raised from 7 to 8: (8 x 10 + 6 x 20 + 8 x 70) / 100 = 7.6, a B, worth 3 (not the C's 2).
         bll(0).dsDiemThi(0).Diem_thi = 8
@@ -217,7 +217,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G5_SaveSitting_NewRecordAndTheAbsenceNote()
+    Public Sub SaveSitting_NewRecordAndTheAbsenceNote()
         Dim bll As Diem_Bussines = Mon()
         ' SV02 misses the exam: the sitting keeps its X, with exam 0 and an F.
         bll(bll.Tim_idx("2", 1)).dsDiemThi(0).Diem_thi = -1
@@ -233,7 +233,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G5_SaveSitting_VCGradedFromTheExam_ForACertificateSubjectToo()
+    Public Sub SaveSitting_VCGradedFromTheExam_ForACertificateSubjectToo()
         ' No component chosen for the class: a VC sitting of a certificate subject is graded from its exam alone.
         Dim bll As Diem_Bussines = Mon("DELETE FROM MARK_ThanhPhanMon_Lop")
         bll(0).dsDiemThi(0).Ghi_chu = "VC"
@@ -242,7 +242,7 @@ Public Class GradesSheetTests
     End Sub
 
     <Fact>
-    Public Sub G5_SaveImprovementSittingAndImport()
+    Public Sub SaveImprovementSittingAndImport()
         Dim bll As Diem_Bussines = Mon()
         ' Improvement (NC) on SV01: sitting 2 scored 3 is below sitting 1 (7), so the two are averaged:
         ' (200 + 5 x 70) / 100 = 5.5, a C.

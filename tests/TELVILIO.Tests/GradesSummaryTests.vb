@@ -1,6 +1,6 @@
 Imports TELVILIO.Bussines
 
-''' <summary>Grades: class summaries (G7), distributions of results (G8), a student's standing and transcripts (G9).</summary>
+''' <summary>Grades: class summaries, distributions of results, a student's standing and transcripts.</summary>
 Public Class GradesSummaryTests
     Inherits DatabaseTest
 
@@ -55,7 +55,7 @@ Public Class GradesSummaryTests
     End Function
 
     <Fact>
-    Public Sub G7_TermSummary_CreditWeightedAveragesCategoryOwedSubjectsAndSavedRow()
+    Public Sub TermSummary_CreditWeightedAveragesCategoryOwedSubjectsAndSavedRow()
         Seed()
         Dim dt As DataTable = Lop(1, NAM).TongHopDiemHocKy_NEW11(False, 1, 2, False, False, 1, NAM)
         Assert.Equal(3, dt.Rows.Count)
@@ -88,7 +88,7 @@ Public Class GradesSummaryTests
     End Sub
 
     <Fact>
-    Public Sub G7_YearAndOtherTermSummaries()
+    Public Sub YearAndOtherTermSummaries()
         Seed()
         ' The year: An (4 x 3 + 3 x 2 + 2 x 2) / 7 = 3.14, Khá; the saved year row.
         Dim TongNam As DataTable = Lop(0, NAM).TongHopDiemNamHoc_NEW(0, NAM, 1, 2, False, False)
@@ -122,7 +122,7 @@ Public Class GradesSummaryTests
     End Sub
 
     <Fact>
-    Public Sub G7_CreditSummary_RetakenSubjectCountsOnceByItsBestSitting()
+    Public Sub CreditSummary_RetakenSubjectCountsOnceByItsBestSitting()
         Seed()
         Dim dt As DataTable = Lop(0, "").TongHopDiemTinChiTichLuy(2, False)
         ' Cường's TOAN counts once, by the retake (B, 3): (3 x 3 + 1 x 2) / 5 = 2.2 over 5 credits.
@@ -139,7 +139,7 @@ Public Class GradesSummaryTests
     End Sub
 
     <Fact>
-    Public Sub G7_ScoreRangeFilterIsHalfOpen()
+    Public Sub ScoreRangeFilterIsHalfOpen()
         Seed()
         ' TBCHT: An 3.14, Bình 2.43, Cường 2.2. [2.2, 3.0) keeps Bình and Cường; [2.2, 2.43) only Cường.
         Dim bll As Diem_Bussines = Lop(0, "")
@@ -152,7 +152,7 @@ Public Class GradesSummaryTests
     End Sub
 
     <Fact>
-    Public Sub G7_TermVariantReadsTheTermNotOtherTerms()
+    Public Sub TermVariantReadsTheTermNotOtherTerms()
         Seed()
         ' A later improvement sitting of Bình's TOAN in term 2 (exam 9.5, A, 4) is not part of term 1.
         Exec("INSERT INTO MARK_DiemThi (ID_diem, Lan_thi, Hoc_ky, Nam_hoc, Diem_thi, TBCMH, Diem_chu, Diem_so) VALUES (3, 3, 2, '" & NAM & "', 9.5, 9, 'A', 4)")
@@ -164,7 +164,7 @@ Public Class GradesSummaryTests
     End Sub
 
     <Fact>
-    Public Sub G8_DistributionsCountsAndPercentages()
+    Public Sub DistributionsCountsAndPercentages()
         Seed()
         ' An's elective SINH (group 101), kept out of accumulation, gets no column in the summary.
         Exec("INSERT INTO dmMonHoc (Ky_hieu, Ten_mon, ID_bm) VALUES ('SINH', N'Sinh', 0)")
@@ -206,7 +206,7 @@ Public Class GradesSummaryTests
     End Sub
 
     <Fact>
-    Public Sub G9_StandingAndTranscriptsOfOneStudent()
+    Public Sub StandingAndTranscriptsOfOneStudent()
         Seed()
         ' Cường: TOAN counts by its retake (B, 3) and LY (D, 1): (9 + 2) / 5 = 2.2 over 5 credits.
         ' The ability rank's name comes from the table of its id.
@@ -248,7 +248,7 @@ Public Class GradesSummaryTests
     End Sub
 
     <Fact>
-    Public Sub G9_DetailedTranscriptsAndTermTotals()
+    Public Sub DetailedTranscriptsAndTermTotals()
         Seed()
         Dim bll As New Diem_Bussines()
         ' Bình: every sitting, term by term.
