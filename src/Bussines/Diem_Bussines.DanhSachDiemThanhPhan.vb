@@ -108,7 +108,7 @@ Partial Public Class Diem_Bussines
 								If dsThanhPhanDiem(j).Chuyen_can AndAlso DiemThuc = 0 Then
 									Diemcc = True
 								End If
-								mdtDanhSachDiemThanhPhan.Rows(i)(dsThanhPhanDiem(j).Ky_hieu) = Math.Round(DiemThuc, CInt(Lam_tron_TBCMH))
+								mdtDanhSachDiemThanhPhan.Rows(i)(dsThanhPhanDiem(j).Ky_hieu) = Math.Round(DiemThuc, Lam_tron_TBCMH)
 								' Locked ends up as the value from the last checked component that
 								' has a score.
 								Locked = mdsDiem.dsDiemThanhPhan(DiemTP_Idx).Locked

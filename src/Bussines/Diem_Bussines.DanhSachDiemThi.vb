@@ -152,7 +152,7 @@ Namespace Bussines
                                 If idx_diem_thanh_phan >= 0 Then
                                     Diem_thanh_phan = dltempDT.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
                                     ' Lam_tron_TBCMH is used as the number of decimal digits.
-                                    drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, CInt(Lam_tron_TBCMH))
+                                    drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, Lam_tron_TBCMH)
                                     ' An attendance component scored exactly 0 makes this row's
                                     ' Ghi_chu "K", replacing the stored remark.
                                     If dsThanhPhanDiem(Cot).Chuyen_can AndAlso Diem_thanh_phan = 0 Then cc = True
@@ -196,7 +196,7 @@ Namespace Bussines
                     ' stored as DBNull. Otherwise the score is nudged up before rounding to
                     ' Lam_tron_TBCMH digits.
                     If Diem_thi >= 0 Then
-                        drData.Item("Diem_thi") = Math.Round(Diem_thi + 0.0000001, CInt(Lam_tron_TBCMH))
+                        drData.Item("Diem_thi") = Math.Round(Diem_thi + 0.0000001, Lam_tron_TBCMH)
                     Else
                         drData.Item("Diem_thi") = DBNull.Value
                     End If
@@ -206,8 +206,8 @@ Namespace Bussines
                     ' A negative TBCMH means no average for this attempt. In that case Diem_so
                     ' keeps its unrounded value from the line above.
                     If dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
-                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), CInt(Lam_tron_TBCMH))
-                        drData.Item("Diem_so") = Math.Round(dltempDT.dsDiemThi.Diem_so_lan(1, Hoc_ky, Nam_hoc, Ky_phu), CInt(Lam_tron_TBCMH))
+                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
+                        drData.Item("Diem_so") = Math.Round(dltempDT.dsDiemThi.Diem_so_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
                     End If
 
                     Dim dTBCBP As Double = Tinh_TBCBP(Hoc_ky, Nam_hoc, dsThanhPhanDiem, dltempDT.dsDiemThanhPhan, dvNhom, Ky_phu)
@@ -348,7 +348,7 @@ Namespace Bussines
                                 idx_diem_thanh_phan = dltempDT.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
                                 If idx_diem_thanh_phan >= 0 Then
                                     Diem_thanh_phan = dltempDT.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
-                                    drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, CInt(Lam_tron_TBCMH))
+                                    drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, Lam_tron_TBCMH)
                                 End If
                             End If
                         Next
@@ -369,7 +369,7 @@ Namespace Bussines
                     drData.Item("ID_diem") = dltempDT.ID_diem
                     drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
                     If dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu) >= 0 Then
-                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu), CInt(Lam_tron_TBCMH))
+                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu), Lam_tron_TBCMH)
                     End If
                     drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
                     drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
@@ -447,7 +447,7 @@ Namespace Bussines
                                 idx_diem_thanh_phan = dltempDT.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, Hoc_ky, Nam_hoc, Ky_phu)
                                 If idx_diem_thanh_phan >= 0 Then
                                     Diem_thanh_phan = dltempDT.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
-                                    drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, CInt(Lam_tron_TBCMH))
+                                    drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, Lam_tron_TBCMH)
                                 End If
                             End If
                         Next
@@ -465,7 +465,7 @@ Namespace Bussines
                     drData.Item("ID_diem") = dltempDT.ID_diem
                     drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
                     If dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
-                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), CInt(Lam_tron_TBCMH))
+                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
                     End If
                     drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
                     drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, Ky_phu)

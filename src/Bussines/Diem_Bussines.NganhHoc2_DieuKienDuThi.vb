@@ -74,7 +74,7 @@ Partial Public Class Diem_Bussines
                     If objdiem.dsDiemThi.TBCMH_max(0, "") >= 0 Then
                         ' TBCM is left empty when the best average is negative; Math.Round rounds
                         ' half to even, so 7.25 with 1 digit gives 7.2.
-                        dr("TBCM") = Math.Round(objdiem.dsDiemThi.TBCMH_max(0, ""), CInt(Lam_tron_TBCMH))
+                        dr("TBCM") = Math.Round(objdiem.dsDiemThi.TBCMH_max(0, ""), Lam_tron_TBCMH)
                     End If
                     dr("Diem_chu") = Diem_chu
                     dr("Chon") = False

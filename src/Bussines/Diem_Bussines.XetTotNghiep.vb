@@ -430,9 +430,9 @@ Namespace Bussines
                             ' AwayFromZero rounds halves up in magnitude, so 2.5 to 0 digits
                             ' becomes 3, not the banker's 2. Every Math.Round in this method uses
                             ' the same mode.
-                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             Diem_chu = sf.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
-                            TBCMH_KhongTinh = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                            TBCMH_KhongTinh = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             ' The note comes from the first exam record's term, year and
                             ' registration period. A note of "M" is handled as an exemption
                             ' throughout this method.
@@ -455,9 +455,9 @@ Namespace Bussines
                                     ' skipped later. When it returns nothing, the course's own
                                     ' values are kept and nothing is recorded.
                                     If dtDiem_ThayThe.Rows.Count > 0 Then
-                                        TBCMH_KhongTinh = Math.Round(dtDiem_ThayThe.Rows(0)("TBCMH"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                        TBCMH_KhongTinh = Math.Round(dtDiem_ThayThe.Rows(0)("TBCMH"), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                         Diem_chu = dtDiem_ThayThe.Rows(0)("Diem_chu").ToString
-                                        Diem_so = Math.Round(dtDiem_ThayThe.Rows(0)("Diem_so"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                        Diem_so = Math.Round(dtDiem_ThayThe.Rows(0)("Diem_so"), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                         So_hoc_trinh_KhongTinh = dtDiem_ThayThe.Rows(0)("So_hoc_trinh")
                                         For k As Integer = 0 To dtMon_ThayThe.Rows.Count - 1
                                             Mon_da_thay_the = Mon_da_thay_the & dtMon_ThayThe.Rows(k)("ID_mon").ToString & "-"
@@ -498,16 +498,16 @@ Namespace Bussines
                             Dim dtTuChon As DataTable = xetTN.Check_MonTuChon_TuongDuong_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Nhom_tu_chon, ID_dt, 0)
                             Dim TBCMH_TuChon As Double = -1
                             Dim Ghi_chu_TuChon As String = ""
-                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             Diem_chu = sf.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Mon_tot_nghiep Then
                                 If drSV("Khoa_hoc") >= 2018 Then
-                                    TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                    TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                 Else
-                                    TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, ""), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                    TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                 End If
                             Else
-                                TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             End If
                             Ghi_chu_TuChon = sf.dsDiemThi.Ghi_chu_lan(1, sf.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, sf.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, sf.dsDiemThi.TELVILIODiemThi(0).Ky_dang_ky)
                             Dim So_hoc_trinh_TuChon As Double = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_hoc_trinh
@@ -634,10 +634,10 @@ Namespace Bussines
                                         Dim dtDiem_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                         Dim dtMon_ThayThe_TC As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                         If dtDiem_ThayThe_TC.Rows.Count > 0 Then
-                                            TBCMH_TuChon = Math.Round(dtDiem_ThayThe_TC.Rows(0)("TBCMH"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                            TBCMH_TuChon = Math.Round(dtDiem_ThayThe_TC.Rows(0)("TBCMH"), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                             Diem_chu = dtDiem_ThayThe_TC.Rows(0)("Diem_chu").ToString
                                             So_hoc_trinh_TuChon = dtDiem_ThayThe_TC.Rows(0)("So_hoc_trinh")
-                                            Diem_so = Math.Round(dtDiem_ThayThe_TC.Rows(0)("Diem_so"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                            Diem_so = Math.Round(dtDiem_ThayThe_TC.Rows(0)("Diem_so"), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                             For k As Integer = 0 To dtMon_ThayThe_TC.Rows.Count - 1
                                                 Mon_da_thay_the = Mon_da_thay_the & dtMon_ThayThe_TC.Rows(k)("ID_mon").ToString & "-"
                                             Next
@@ -820,16 +820,16 @@ Namespace Bussines
                             ' 2.8500009 and rounds to 2.9 instead of 2.8. Only the compulsory
                             ' branch adds it to Diem_so; the elective and non-counted branches
                             ' round the raw value.
-                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0) + 0.000001, CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0) + 0.000001, Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             Diem_chu = sf.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Mon_tot_nghiep Then
                                 If drSV("Khoa_hoc") >= 2018 Then
-                                    TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                    TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                 Else
-                                    TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, ""), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                    TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                 End If
                             Else
-                                TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             End If
                             Ghi_chu_BB = sf.dsDiemThi.Ghi_chu_lan(1, sf.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, sf.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, sf.dsDiemThi.TELVILIODiemThi(0).Ky_dang_ky)
                             Dim So_hoc_trinh_BB As Double = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_hoc_trinh
@@ -838,9 +838,9 @@ Namespace Bussines
                                     Dim dtDiem_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                     Dim dtMon_ThayThe_BB As DataTable = xetTN.Check_MonThayThe_LayDanhSachMon(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon, ID_dt)
                                     If dtDiem_ThayThe_BB.Rows.Count > 0 Then
-                                        TBCMH_BB = Math.Round(dtDiem_ThayThe_BB.Rows(0)("TBCMH"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                        TBCMH_BB = Math.Round(dtDiem_ThayThe_BB.Rows(0)("TBCMH"), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                         Diem_chu = dtDiem_ThayThe_BB.Rows(0)("Diem_chu").ToString
-                                        Diem_so = Math.Round(dtDiem_ThayThe_BB.Rows(0)("Diem_so"), CInt(Lam_tron_TBCMH), MidpointRounding.AwayFromZero)
+                                        Diem_so = Math.Round(dtDiem_ThayThe_BB.Rows(0)("Diem_so"), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                         So_hoc_trinh_BB = dtDiem_ThayThe_BB.Rows(0)("So_hoc_trinh")
                                         For k As Integer = 0 To dtMon_ThayThe_BB.Rows.Count - 1
                                             Mon_da_thay_the = Mon_da_thay_the & dtMon_ThayThe_BB.Rows(k)("ID_mon").ToString & "-"
