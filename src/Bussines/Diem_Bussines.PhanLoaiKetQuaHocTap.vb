@@ -94,27 +94,20 @@ Partial Public Class Diem_Bussines
             Dim obj As New DataAccess.Diem_DataAccess()
             Return obj.Mark_TongHopDiemKy_TinhDiem(ID_sv, Hoc_ky, Nam_hoc, Lan_thi, Ky_phu)
         Catch ex As Exception
-            Dim ex1 As System.Exception = ex
-            Throw ex1
+            Throw ex
         End Try
     End Function
     Public Function HienThi_ChiTietBangDiemSinhVien_TheoKy(ByVal ID_sv As String) As DataTable
-        Dim dt As DataTable
         Dim obj As New DataAccess.Diem_DataAccess()
-        dt = obj.HienThi_ChiTietBangDiemSinhVien_TheoKy(ID_sv)
-        Return dt
+        Return obj.HienThi_ChiTietBangDiemSinhVien_TheoKy(ID_sv)
     End Function
     Public Function HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy(ByVal ID_sv As String) As DataTable
-        Dim dt As DataTable
         Dim obj As New DataAccess.Diem_DataAccess()
-        dt = obj.HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy(ID_sv)
-        Return dt
+        Return obj.HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy(ID_sv)
     End Function
     Public Function HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy_He4(ByVal ID_sv As String) As DataTable
-        Dim dt As DataTable
         Dim obj As New DataAccess.Diem_DataAccess()
-        dt = obj.HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy_He4(ID_sv)
-        Return dt
+        Return obj.HienThi_TongHopDiem_DayDu_Ky_SinhVien_TheoKy_He4(ID_sv)
     End Function
 
     ''' <summary>
@@ -210,8 +203,7 @@ Partial Public Class Diem_Bussines
             End If
 
         Catch ex As Exception
-            Dim ex1 As System.Exception = ex
-            Throw ex1
+            Throw ex
         End Try
     End Sub
 End Class

@@ -157,9 +157,7 @@ Partial Public Class Diem_Bussines
     End Function
     Public Function TongHop_ThiLai(ByVal ID_dv As String, ByVal dsID_lop As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String) As DataTable
         Dim objDiem As New Diem_DataAccess
-        Dim dt As DataTable
-        dt = objDiem.HienThi_TELVILIOTongHopThiLai_DanhSach(ID_dv, dsID_lop, Hoc_ky, Nam_hoc)
-        Return dt
+        Return objDiem.HienThi_TELVILIOTongHopThiLai_DanhSach(ID_dv, dsID_lop, Hoc_ky, Nam_hoc)
     End Function
     ''' <summary>
     ''' This appends the full component list to dsThanhPhanDiem and does not clear it first. Calling

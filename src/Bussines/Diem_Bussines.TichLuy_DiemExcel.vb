@@ -328,18 +328,14 @@ Partial Public Class Diem_Bussines
     ''' </summary>
     Private Function getDiem_Sinhvien(ByVal ID_dv As String, ByVal ID_sv As Long, ByVal ID_mon As Long) As DataTable
         Dim mdl_Diem As New TELVILIO.DataAccess.Diem_DataAccess
-        Dim mdt_Return As DataTable
-        mdt_Return = mdl_Diem.getDiemSinhVien_DiemExcel(ID_sv, CInt(ID_mon), ID_dv)
-        Return mdt_Return
+        Return mdl_Diem.getDiemSinhVien_DiemExcel(ID_sv, CInt(ID_mon), ID_dv)
     End Function
     ''' <summary>
     ''' truy suat so theo ID_dv,ID_sv,ID_mon
     ''' </summary>
     Public Function getDiemTP_Sinhvien(ByVal ID_dv As String, ByVal ID_sv As Long, ByVal ID_mon As Long, ByVal ID_thanh_phan As Integer) As DataTable
         Dim mdl_Diem As New TELVILIO.DataAccess.Diem_DataAccess
-        Dim mdt_Return As DataTable
-        mdt_Return = mdl_Diem.getDiemThanhPhanSinhVien_DiemExcel(ID_sv, CInt(ID_mon), ID_thanh_phan, ID_dv)
-        Return mdt_Return
+        Return mdl_Diem.getDiemThanhPhanSinhVien_DiemExcel(ID_sv, CInt(ID_mon), ID_thanh_phan, ID_dv)
 
     End Function
     ''' <summary>
