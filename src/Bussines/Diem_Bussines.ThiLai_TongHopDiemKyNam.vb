@@ -80,7 +80,7 @@ Partial Public Class Diem_Bussines
                 If Idx_SV >= 0 Then
                     Dim objdiem As TELVILIODiem = CType(arrDiem(Idx_SV), TELVILIODiem)
                     Dim Diem_chu As String = objdiem.dsDiemThi.Diem_chu_max(0, "")
-                    If Trang_thai = 0 Then
+                    If Trang_thai = ConstTrang_thai_thilai.Tong_hop_diem_thi Then
                         ' Subjects excluded from the grade average (Khong_tinh_TBCHT) also qualify
                         ' through the certificate-subject resit rule.
                         If objdiem.Thi_lai_SauLan1(objdiem.Hoc_ky, objdiem.Nam_hoc, 2, False) = True Or (dsMonHoc(j).Khong_tinh_TBCHT AndAlso objdiem.Thi_lai_monchungchi_SauLan1(objdiem.Hoc_ky, objdiem.Nam_hoc, 2, False)) Then
@@ -97,7 +97,7 @@ Partial Public Class Diem_Bussines
                                 dt_mon.Rows.Add(Rows_dtmon)
                             End If
                         End If
-                    ElseIf Trang_thai = 1 Then
+                    ElseIf Trang_thai = ConstTrang_thai_thilai.Du_thi_lan_ke_tiep Then
                         If objdiem.Hoc_lai(So_lan_thi_lai) = True Or (dsMonHoc(j).Khong_tinh_TBCHT = True And objdiem.Hoc_lai_monchungchi(So_lan_thi_lai) = True) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
                             If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
@@ -110,7 +110,7 @@ Partial Public Class Diem_Bussines
                                 dt_mon.Rows.Add(Rows_dtmon)
                             End If
                         End If
-                    ElseIf Trang_thai = 2 Then
+                    ElseIf Trang_thai = ConstTrang_thai_thilai.Cam_Thi Then
                         If objdiem.GhiChu_X(objdiem.Hoc_ky, objdiem.Nam_hoc) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
                             If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
@@ -123,7 +123,7 @@ Partial Public Class Diem_Bussines
                                 dt_mon.Rows.Add(Rows_dtmon)
                             End If
                         End If
-                    ElseIf Trang_thai = 3 Then
+                    ElseIf Trang_thai = ConstTrang_thai_thilai.Hoan_thi Then
                         If objdiem.GhiChu_I(objdiem.Hoc_ky, objdiem.Nam_hoc) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
                             If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
@@ -136,7 +136,7 @@ Partial Public Class Diem_Bussines
                                 dt_mon.Rows.Add(Rows_dtmon)
                             End If
                         End If
-                    ElseIf Trang_thai = 4 Then
+                    ElseIf Trang_thai = ConstTrang_thai_thilai.Threshold Then
                         If objdiem.GhiChu_R Then
                             dt_mon.DefaultView.Sort = "ID_mon"
                             If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
