@@ -72,8 +72,8 @@ Partial Public Class Diem_Bussines
                 drNew("Ly_do") = "Chưa có điểm TP"
                 dtNew.Rows.Add(drNew)
             Else
-                Dim ThoiKhoaBieu As TELVILIODiem
-                ThoiKhoaBieu = arrDiem(Row_Tim)
+                Dim DiemSV As TELVILIODiem
+                DiemSV = arrDiem(Row_Tim)
                 If SL_Diem_KT = 0 Then SL_Diem_KT = 1
                 TBTP = Math.Round(TBTP / SL_Diem_KT, 2)
                 Diem_CC_Dat = False : Kiem_Tra_So_Diem_kiem_tra = False : Mon_chua_du_Diem_CC = False
@@ -91,20 +91,20 @@ Partial Public Class Diem_Bussines
                 For K = 0 To dsThanhPhanDiem.Count - 1
                     If dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).Checked Then
                         IDmon = dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).ID_thanh_phan
-                        TP = ThoiKhoaBieu.dsDiemThanhPhan.Tim_idx(IDmon, Hoc_ky, Nam_hoc, Ky_phu)
+                        TP = DiemSV.dsDiemThanhPhan.Tim_idx(IDmon, Hoc_ky, Nam_hoc, Ky_phu)
                         If TP >= 0 Then
                             DuDiemTP = True
                             ' Chuyen_can separates attendance components from test components;
                             ' only test components feed the weighted average.
                             If dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).Chuyen_can = False Then
-                                TBKT_CC += ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem * ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
-                                SL_Diem_KT += ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
-                                If Diem_kiem_tra_bo_phan_dat_Active AndAlso ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_kiem_tra_bo_phan_dat Then
+                                TBKT_CC += DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem * DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
+                                SL_Diem_KT += DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
+                                If Diem_kiem_tra_bo_phan_dat_Active AndAlso DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_kiem_tra_bo_phan_dat Then
                                     Kiem_Tra_So_Diem_kiem_tra = True
                                     If ChiTietDiemTP = "" Then
-                                        ChiTietDiemTP = ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem & "*" & ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
+                                        ChiTietDiemTP = DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem & "*" & DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
                                     Else
-                                        ChiTietDiemTP &= "+" & ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem & "*" & ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
+                                        ChiTietDiemTP &= "+" & DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem & "*" & DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
                                     End If
                                 Else
                                     So_Diem_Kiem_Tra += 1
@@ -113,7 +113,7 @@ Partial Public Class Diem_Bussines
                             Else
                                 ' An attendance component fails at 0, and, as in the eligible list,
                                 ' below Diem_chuyen_can_dat while that threshold is Active.
-                                If ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem = 0 OrElse (Diem_chuyen_can_dat_Active AndAlso ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_chuyen_can_dat) Then
+                                If DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem = 0 OrElse (Diem_chuyen_can_dat_Active AndAlso DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_chuyen_can_dat) Then
                                     Diem_CC_Dat = True
                                 End If
 
@@ -226,8 +226,8 @@ Partial Public Class Diem_Bussines
             Row_Tim = Tim_idx(dt.Rows(I).Item("ID_sv"), ID_mon)
             If Row_Tim < 0 Then
             Else
-                Dim ThoiKhoaBieu As TELVILIODiem
-                ThoiKhoaBieu = arrDiem(Row_Tim)
+                Dim DiemSV As TELVILIODiem
+                DiemSV = arrDiem(Row_Tim)
                 If SL_Diem_KT = 0 Then SL_Diem_KT = 1
                 TBTP = Math.Round(TBTP / SL_Diem_KT, 2)
                 Diem_CC_Dat = False : Kiem_Tra_So_Diem_kiem_tra = False : Mon_chua_du_Diem_CC = False
@@ -242,26 +242,26 @@ Partial Public Class Diem_Bussines
                         IDmon = dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).ID_thanh_phan
                         ' Ky_phu is always False here, whereas the ineligible list takes it as a
                         ' parameter.
-                        TP = ThoiKhoaBieu.dsDiemThanhPhan.Tim_idx(IDmon, Hoc_ky, Nam_hoc, False)
+                        TP = DiemSV.dsDiemThanhPhan.Tim_idx(IDmon, Hoc_ky, Nam_hoc, False)
                         If TP >= 0 Then
                             ' This flag is set once any checked component of either kind has a
                             ' score. Without it the student gets no row.
                             Mon_chua_du_Diem_CC = True
                             If dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).Chuyen_can = False Then
-                                TBKT_CC += ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem * ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
-                                SL_Diem_KT += ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
-                                If Diem_kiem_tra_bo_phan_dat_Active AndAlso ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_kiem_tra_bo_phan_dat Then
+                                TBKT_CC += DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem * DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
+                                SL_Diem_KT += DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
+                                If Diem_kiem_tra_bo_phan_dat_Active AndAlso DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_kiem_tra_bo_phan_dat Then
                                     Kiem_Tra_So_Diem_kiem_tra = True
                                 End If
                                 If ChiTietDiemTP = "" Then
-                                    ChiTietDiemTP = ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem & "*" & ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
+                                    ChiTietDiemTP = DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem & "*" & DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
                                 Else
-                                    ChiTietDiemTP &= "+" & ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem & "*" & ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
+                                    ChiTietDiemTP &= "+" & DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem & "*" & DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Ty_le
                                 End If
 
 
                             Else
-                                If Diem_chuyen_can_dat_Active AndAlso ThoiKhoaBieu.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_chuyen_can_dat Then
+                                If Diem_chuyen_can_dat_Active AndAlso DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(TP).Diem < Diem_chuyen_can_dat Then
                                     Diem_CC_Dat = True
                                 End If
                             End If
@@ -360,20 +360,20 @@ Partial Public Class Diem_Bussines
                 ID_mon = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).ID_mon
                 Idx_sv = Tim_idx(ID_sv, ID_mon)
                 If Idx_sv >= 0 Then
-                    Dim ThoiKhoaBieu As TELVILIODiem = arrDiem(Idx_sv)
+                    Dim DiemSV As TELVILIODiem = arrDiem(Idx_sv)
 
-                    Diem_chu = ThoiKhoaBieu.dsDiemThi.Diem_chu_max(0, "")
+                    Diem_chu = DiemSV.dsDiemThi.Diem_chu_max(0, "")
                     ' Only subjects whose best letter is accumulated add to the sum and credit
                     ' total; the counters below include every matched subject.
                     If dsDiemQuyDoi.TichLuy(Diem_chu) Then
-                        TPBC_Tich_luy += ThoiKhoaBieu.dsDiemThi.Diem_so_max(0, "") * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I).So_hoc_trinh
+                        TPBC_Tich_luy += DiemSV.dsDiemThi.Diem_so_max(0, "") * dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I).So_hoc_trinh
                         So_hoc_trinh_tich_luy += dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I).So_hoc_trinh
                     End If
-                    If ThoiKhoaBieu.Hoc_lai(So_lan_thi_lai) Then So_mon_hoc_Lai += 1
-                    If ThoiKhoaBieu.Thi_lai_SauLan1(Hoc_ky, Nam_hoc, 2, False) Then So_mon_thi_lai += 1
+                    If DiemSV.Hoc_lai(So_lan_thi_lai) Then So_mon_hoc_Lai += 1
+                    If DiemSV.Thi_lai_SauLan1(Hoc_ky, Nam_hoc, 2, False) Then So_mon_thi_lai += 1
                     ' Each subject adds at most 1: when its best average is -1 or its best letter
                     ' for the term is "X" or "I".
-                    If ThoiKhoaBieu.dsDiemThi.TBCMH_max(0, "") = -1 Or ThoiKhoaBieu.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc) = "X" Or ThoiKhoaBieu.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc) = "I" Then So_mon_cho_diem += 1
+                    If DiemSV.dsDiemThi.TBCMH_max(0, "") = -1 Or DiemSV.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc) = "X" Or DiemSV.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc) = "I" Then So_mon_cho_diem += 1
                 End If
             End If
         Next
@@ -448,8 +448,8 @@ Partial Public Class Diem_Bussines
                         If ID_mon = 28 Then
                             ID_mon = 28
                         End If
-                        Dim ThoiKhoaBieu As TELVILIODiem = arrDiem(Idx)
-                        Diem_chu = ThoiKhoaBieu.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
+                        Dim DiemSV As TELVILIODiem = arrDiem(Idx)
+                        Diem_chu = DiemSV.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
                         dr = dtBangDiem.NewRow
                         dr("ID_mon") = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).ID_mon
                         dr("Ky_hieu") = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).Ky_hieu
@@ -458,22 +458,22 @@ Partial Public Class Diem_Bussines
                         ' IIf is an ordinary function, so both branches run on every row whether
                         ' or not min and max differ. With min 4.5, max 6.25 and one digit the
                         ' result is "4.5-6.3"; equal values give one number.
-                        dr("TBCMH_2Lan") = IIf(ThoiKhoaBieu.dsDiemThi.TBCMH_max_TongHop(0, "", 0) <> ThoiKhoaBieu.dsDiemThi.TBCMH_min_TongHop(), Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_min_TongHop() + 0.00001, Lam_tron_TBCMH) & "-" & Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH), Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_min_TongHop() + 0.00001, Lam_tron_TBCMH))
-                        dr("TBCMH_2Lan_DiemChu") = IIf(ThoiKhoaBieu.dsDiemThi.TBCMH_max_TongHop(0, "", 0) <> ThoiKhoaBieu.dsDiemThi.TBCMH_min_TongHop(), ThoiKhoaBieu.dsDiemThi.Diem_chu_min_TongHop() & "-" & ThoiKhoaBieu.dsDiemThi.Diem_chu_max_TongHop(0, "", 0), ThoiKhoaBieu.dsDiemThi.Diem_chu_min_TongHop())
-                        dr("TBCMH1") = Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_min_TongHop() + 0.00001, Lam_tron_TBCMH)
-                        dr("TBCMH") = Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH)
+                        dr("TBCMH_2Lan") = IIf(DiemSV.dsDiemThi.TBCMH_max_TongHop(0, "", 0) <> DiemSV.dsDiemThi.TBCMH_min_TongHop(), Math.Round(DiemSV.dsDiemThi.TBCMH_min_TongHop() + 0.00001, Lam_tron_TBCMH) & "-" & Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH), Math.Round(DiemSV.dsDiemThi.TBCMH_min_TongHop() + 0.00001, Lam_tron_TBCMH))
+                        dr("TBCMH_2Lan_DiemChu") = IIf(DiemSV.dsDiemThi.TBCMH_max_TongHop(0, "", 0) <> DiemSV.dsDiemThi.TBCMH_min_TongHop(), DiemSV.dsDiemThi.Diem_chu_min_TongHop() & "-" & DiemSV.dsDiemThi.Diem_chu_max_TongHop(0, "", 0), DiemSV.dsDiemThi.Diem_chu_min_TongHop())
+                        dr("TBCMH1") = Math.Round(DiemSV.dsDiemThi.TBCMH_min_TongHop() + 0.00001, Lam_tron_TBCMH)
+                        dr("TBCMH") = Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop(0, "", 0) + 0.00001, Lam_tron_TBCMH)
                         ' The letter is recomputed from the rounded TBCMH, so Diem_chu and
                         ' Tich_luy follow the number shown, not the letter read above.
                         Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(dr("TBCMH"))
                         dr("Diem_chu") = Diem_chu
-                        dr("Hoc_lai") = ThoiKhoaBieu.Hoc_lai(So_lan_thi_lai)
+                        dr("Hoc_lai") = DiemSV.Hoc_lai(So_lan_thi_lai)
                         dr("Tich_luy") = dsDiemQuyDoi.TichLuy(Diem_chu)
                         dtBangDiem.Rows.Add(dr)
                     End If
                     If Hoc_ky = 0 And Nam_hoc <> "" Then
-                        Dim ThoiKhoaBieu As TELVILIODiem = arrDiem(Idx)
-                        If ThoiKhoaBieu.Nam_hoc = Nam_hoc Then
-                            Diem_chu = ThoiKhoaBieu.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
+                        Dim DiemSV As TELVILIODiem = arrDiem(Idx)
+                        If DiemSV.Nam_hoc = Nam_hoc Then
+                            Diem_chu = DiemSV.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
                             dr = dtBangDiem.NewRow
                             dr("ID_mon") = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).ID_mon
                             dr("Ky_hieu") = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).Ky_hieu
@@ -481,36 +481,36 @@ Partial Public Class Diem_Bussines
                             dr("So_hoc_trinh") = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I).So_hoc_trinh
                             ' The first-attempt value uses the term and year of exam entry 0, not
                             ' the arguments.
-                            dr("TBCMH1") = Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(1, ThoiKhoaBieu.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, ThoiKhoaBieu.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, False), Lam_tron_TBCMH)
-                            dr("TBCMH_2Lan") = IIf(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) > 0, Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH) & "-" & Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH), Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(1, ThoiKhoaBieu.Hoc_ky, ThoiKhoaBieu.Nam_hoc, False) + 0.00001, Lam_tron_TBCMH))
-                            dr("TBCMH_2Lan_DiemChu") = IIf(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) > 0, ThoiKhoaBieu.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False) & "-" & ThoiKhoaBieu.dsDiemThi.Diem_chu_lan(2, Hoc_ky, Nam_hoc, False), ThoiKhoaBieu.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False))
+                            dr("TBCMH1") = Math.Round(DiemSV.dsDiemThi.TBCMH_lan(1, DiemSV.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, DiemSV.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, False), Lam_tron_TBCMH)
+                            dr("TBCMH_2Lan") = IIf(DiemSV.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) > 0, Math.Round(DiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH) & "-" & Math.Round(DiemSV.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH), Math.Round(DiemSV.dsDiemThi.TBCMH_lan(1, DiemSV.Hoc_ky, DiemSV.Nam_hoc, False) + 0.00001, Lam_tron_TBCMH))
+                            dr("TBCMH_2Lan_DiemChu") = IIf(DiemSV.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) > 0, DiemSV.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False) & "-" & DiemSV.dsDiemThi.Diem_chu_lan(2, Hoc_ky, Nam_hoc, False), DiemSV.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False))
                             ' TBCMH, here and in the next block, always comes from TBCMH_max(0,
                             ' "") whatever term or year was asked for; only TBCMH1 and the
                             ' two-attempt columns follow the arguments.
-                            dr("TBCMH") = Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_max(0, "") + 0.00001, Lam_tron_TBCMH)
+                            dr("TBCMH") = Math.Round(DiemSV.dsDiemThi.TBCMH_max(0, "") + 0.00001, Lam_tron_TBCMH)
                             Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(dr("TBCMH"))
                             dr("Diem_chu") = Diem_chu
-                            dr("Hoc_lai") = ThoiKhoaBieu.Hoc_lai(So_lan_thi_lai)
+                            dr("Hoc_lai") = DiemSV.Hoc_lai(So_lan_thi_lai)
                             dr("Tich_luy") = dsDiemQuyDoi.TichLuy(Diem_chu)
                             dtBangDiem.Rows.Add(dr)
                         End If
                     End If
                     If Hoc_ky <> 0 And Nam_hoc <> "" Then
-                        Dim ThoiKhoaBieu As TELVILIODiem = arrDiem(Idx)
-                        If ThoiKhoaBieu.dsDiemThi.Nam_hoc_xet(Hoc_ky, Nam_hoc) = Nam_hoc AndAlso ThoiKhoaBieu.dsDiemThi.Hoc_ky_xet(Hoc_ky, Nam_hoc) = Hoc_ky Then
-                            Diem_chu = ThoiKhoaBieu.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
+                        Dim DiemSV As TELVILIODiem = arrDiem(Idx)
+                        If DiemSV.dsDiemThi.Nam_hoc_xet(Hoc_ky, Nam_hoc) = Nam_hoc AndAlso DiemSV.dsDiemThi.Hoc_ky_xet(Hoc_ky, Nam_hoc) = Hoc_ky Then
+                            Diem_chu = DiemSV.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
                             dr = dtBangDiem.NewRow
                             dr("ID_mon") = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).ID_mon
                             dr("Ky_hieu") = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).Ky_hieu
                             dr("Ten_mon") = CType(dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I), TELVILIOMonHoc).Ten_mon
                             dr("So_hoc_trinh") = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(I).So_hoc_trinh
-                            dr("TBCMH1") = Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH)
-                            dr("TBCMH_2Lan") = IIf(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) > 0, Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH) & "-" & Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH), Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH))
-                            dr("TBCMH_2Lan_DiemChu") = IIf(ThoiKhoaBieu.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) > 0, ThoiKhoaBieu.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False) & "-" & ThoiKhoaBieu.dsDiemThi.Diem_chu_lan(2, Hoc_ky, Nam_hoc, False), ThoiKhoaBieu.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False))
-                            dr("TBCMH") = Math.Round(ThoiKhoaBieu.dsDiemThi.TBCMH_max(0, "") + 0.00001, Lam_tron_TBCMH)
+                            dr("TBCMH1") = Math.Round(DiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH)
+                            dr("TBCMH_2Lan") = IIf(DiemSV.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) > 0, Math.Round(DiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH) & "-" & Math.Round(DiemSV.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH), Math.Round(DiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, False) + 0.00001, Lam_tron_TBCMH))
+                            dr("TBCMH_2Lan_DiemChu") = IIf(DiemSV.dsDiemThi.TBCMH_lan(2, Hoc_ky, Nam_hoc, False) > 0, DiemSV.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False) & "-" & DiemSV.dsDiemThi.Diem_chu_lan(2, Hoc_ky, Nam_hoc, False), DiemSV.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, False))
+                            dr("TBCMH") = Math.Round(DiemSV.dsDiemThi.TBCMH_max(0, "") + 0.00001, Lam_tron_TBCMH)
                             Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(dr("TBCMH"))
                             dr("Diem_chu") = Diem_chu
-                            dr("Hoc_lai") = ThoiKhoaBieu.Hoc_lai(So_lan_thi_lai)
+                            dr("Hoc_lai") = DiemSV.Hoc_lai(So_lan_thi_lai)
                             dr("Tich_luy") = dsDiemQuyDoi.TichLuy(Diem_chu)
                             dtBangDiem.Rows.Add(dr)
                         End If
