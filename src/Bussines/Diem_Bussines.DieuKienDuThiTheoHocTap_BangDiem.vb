@@ -19,7 +19,7 @@ Partial Public Class Diem_Bussines
         Dim Hoc_ky, Row_Tim As Integer
         Dim Nam_hoc As String
         Dim TP As Integer, ID_sv As String
-        Dim IDmon As Integer
+        Dim ID_thanh_phan As Integer
         Dim I As Integer
         Dim Diem_CC_Dat, Mon_chua_du_Diem_CC As Boolean
         Dim Kiem_Tra_So_Diem_kiem_tra As Boolean
@@ -90,8 +90,8 @@ Partial Public Class Diem_Bussines
                 ' list.
                 For K = 0 To dsThanhPhanDiem.Count - 1
                     If dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).Checked Then
-                        IDmon = dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).ID_thanh_phan
-                        TP = DiemSV.dsDiemThanhPhan.Tim_idx(IDmon, Hoc_ky, Nam_hoc, Ky_phu)
+                        ID_thanh_phan = dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).ID_thanh_phan
+                        TP = DiemSV.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, Hoc_ky, Nam_hoc, Ky_phu)
                         If TP >= 0 Then
                             DuDiemTP = True
                             ' Chuyen_can separates attendance components from test components;
@@ -189,7 +189,7 @@ Partial Public Class Diem_Bussines
         Dim Hoc_ky, Row_Tim As Integer
         Dim Nam_hoc As String
         Dim TP As Integer, ID_sv As String
-        Dim IDmon As Integer
+        Dim ID_thanh_phan As Integer
 
         Dim I As Integer
         Dim Diem_CC_Dat, Mon_chua_du_Diem_CC As Boolean
@@ -239,10 +239,10 @@ Partial Public Class Diem_Bussines
 
                 For K As Integer = 0 To dsThanhPhanDiem.Count - 1
                     If dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).Checked Then
-                        IDmon = dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).ID_thanh_phan
+                        ID_thanh_phan = dsThanhPhanDiem.TELVILIOThanhPhanDiem(K).ID_thanh_phan
                         ' Ky_phu is always False here, whereas the ineligible list takes it as a
                         ' parameter.
-                        TP = DiemSV.dsDiemThanhPhan.Tim_idx(IDmon, Hoc_ky, Nam_hoc, False)
+                        TP = DiemSV.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, Hoc_ky, Nam_hoc, False)
                         If TP >= 0 Then
                             ' This flag is set once any checked component of either kind has a
                             ' score. Without it the student gets no row.
