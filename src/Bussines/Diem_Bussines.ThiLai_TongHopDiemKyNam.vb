@@ -4,7 +4,7 @@ Namespace Bussines
 Partial Public Class Diem_Bussines
     Private Function Check_KhongDuocThi(ByVal objDiem As TELVILIODiem, Optional ByVal Lan_thi As Integer = 0) As Boolean
         Dim Rt As Boolean = False
-        Dim Idx_thanh_phan As Integer = 0
+        Dim ID_thanh_phan As Integer = 0
         Dim Idx_Diem_tp As Integer = 0
         Dim T_tong As Double = 0
         Dim Ty_le_tong As Integer = 0
@@ -14,8 +14,8 @@ Partial Public Class Diem_Bussines
         ' the component list is loaded.
         For i As Integer = 0 To dsThanhPhanDiem.Count - 1
             If dsThanhPhanDiem(i).Checked Then
-                Idx_thanh_phan = dsThanhPhanDiem(i).ID_thanh_phan
-                Idx_Diem_tp = objDiem.dsDiemThanhPhan.Tim_idx(Idx_thanh_phan, objDiem.Hoc_ky, objDiem.Nam_hoc, False)
+                ID_thanh_phan = dsThanhPhanDiem(i).ID_thanh_phan
+                Idx_Diem_tp = objDiem.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, objDiem.Hoc_ky, objDiem.Nam_hoc, False)
 
                 If Idx_Diem_tp >= 0 Then
                     Co_du_lieu = True
