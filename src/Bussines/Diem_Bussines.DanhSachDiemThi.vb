@@ -127,17 +127,17 @@ Namespace Bussines
                     drData.Item("So_bao_danh1") = ""
                     drData.Item("So_phach1") = ""
                 Else
-                    Dim dltempDT As TELVILIODiem = arrDiem.Item(idx_diem)
-                    If dltempDT.ID_sv = 14037 And dltempDT.ID_mon = 392 Then
-                        dltempDT.ID_sv = "14037"
+                    Dim DiemSV As TELVILIODiem = arrDiem.Item(idx_diem)
+                    If DiemSV.ID_sv = 14037 And DiemSV.ID_mon = 392 Then
+                        DiemSV.ID_sv = "14037"
                     End If
                     ' When Hoi_phach is True the exam and anonymization numbers are not looked up,
                     ' and the row gets empty So_bao_danh1 and So_phach1.
                     If Not (Hoi_phach) Then
-                        HienThi_SoBaoDanh_SoPhach(dltempDT.ID_sv, dltempDT.ID_mon, 1, Hoc_ky, Nam_hoc, So_bao_danh, So_phach)
+                        HienThi_SoBaoDanh_SoPhach(DiemSV.ID_sv, DiemSV.ID_mon, 1, Hoc_ky, Nam_hoc, So_bao_danh, So_phach)
                     End If
                     drData.Item("idx_diem") = idx_diem
-                    drData.Item("ID_diem") = dltempDT.ID_diem
+                    drData.Item("ID_diem") = DiemSV.ID_diem
                     '*****************Xây dựng điểm theo thành phần của sinh viên tại từng học kỳ**************************************
                     If idx_mon >= 0 Then
                         For Cot As Integer = 0 To dsThanhPhanDiem.Count - 1
@@ -148,9 +148,9 @@ Namespace Bussines
                                 Dim Nhom As Integer = 0
                                 If dvNhom.Count > 0 Then Nhom = dvNhom(0).Item("Nhom")
                                 ID_thanh_phan = dsThanhPhanDiem(Cot).ID_thanh_phan
-                                idx_diem_thanh_phan = dltempDT.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, Hoc_ky, Nam_hoc, Ky_phu)
+                                idx_diem_thanh_phan = DiemSV.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, Hoc_ky, Nam_hoc, Ky_phu)
                                 If idx_diem_thanh_phan >= 0 Then
-                                    Diem_thanh_phan = dltempDT.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
+                                    Diem_thanh_phan = DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
                                     ' Lam_tron_TBCMH is used as the number of decimal digits.
                                     drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, Lam_tron_TBCMH)
                                     ' An attendance component scored exactly 0 makes this row's
@@ -188,10 +188,10 @@ Namespace Bussines
                     ' Clears the filter so Tinh_TBCBP receives a view of all groups.
                     dvNhom.RowFilter = "1=1"
                     '*****************************************************************************************************
-                    Diem_thi = dltempDT.dsDiemThi.Diem_thi_lan(Hoc_ky, Nam_hoc, 1, Ky_phu)
-                    drData.Item("idx_diem_thi") = dltempDT.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, 1, Ky_phu)
-                    drData.Item("Hoc_ky") = dltempDT.Hoc_ky
-                    drData.Item("Nam_hoc") = dltempDT.Nam_hoc
+                    Diem_thi = DiemSV.dsDiemThi.Diem_thi_lan(Hoc_ky, Nam_hoc, 1, Ky_phu)
+                    drData.Item("idx_diem_thi") = DiemSV.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, 1, Ky_phu)
+                    drData.Item("Hoc_ky") = DiemSV.Hoc_ky
+                    drData.Item("Nam_hoc") = DiemSV.Nam_hoc
                     ' A negative exam score means there is no first-attempt score, and it is
                     ' stored as DBNull. Otherwise the score is nudged up before rounding to
                     ' Lam_tron_TBCMH digits.
@@ -200,24 +200,24 @@ Namespace Bussines
                     Else
                         drData.Item("Diem_thi") = DBNull.Value
                     End If
-                    drData.Item("ID_diem") = dltempDT.ID_diem
-                    drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
-                    drData.Item("Diem_so") = dltempDT.dsDiemThi.Diem_so_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
+                    drData.Item("ID_diem") = DiemSV.ID_diem
+                    drData.Item("Diem_chu") = DiemSV.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
+                    drData.Item("Diem_so") = DiemSV.dsDiemThi.Diem_so_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
                     ' A negative TBCMH means no average for this attempt. In that case Diem_so
                     ' keeps its unrounded value from the line above.
-                    If dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
-                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
-                        drData.Item("Diem_so") = Math.Round(dltempDT.dsDiemThi.Diem_so_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
+                    If DiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
+                        drData.Item("TBCMH") = Math.Round(DiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
+                        drData.Item("Diem_so") = Math.Round(DiemSV.dsDiemThi.Diem_so_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
                     End If
 
-                    Dim dTBCBP As Double = Tinh_TBCBP(Hoc_ky, Nam_hoc, dsThanhPhanDiem, dltempDT.dsDiemThanhPhan, dvNhom, Ky_phu)
+                    Dim dTBCBP As Double = Tinh_TBCBP(Hoc_ky, Nam_hoc, dsThanhPhanDiem, DiemSV.dsDiemThanhPhan, dvNhom, Ky_phu)
                     If dTBCBP >= 0 Then drData.Item("TBCBP") = dTBCBP
                     If cc Then
                         drData.Item("Ghi_chu") = "K"
                     Else
-                        drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
+                        drData.Item("Ghi_chu") = DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
                     End If
-                    drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, Ky_phu)
+                    drData.Item("Locked") = DiemSV.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, Ky_phu)
 
                     ' A letter grade of F or F+ counts as failing.
                     If drData.Item("Diem_chu").ToString = "F" Or drData.Item("Diem_chu").ToString = "F+" Then
@@ -225,19 +225,19 @@ Namespace Bussines
                     End If
                     ' Remarks are compared without regard to case. Any remark other than K, P or
                     ' V, including X or an empty remark, counts as eligible to sit the exam.
-                    If Not (dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "K" Or dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "P" Or dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "V") Then
+                    If Not (DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "K" Or DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "P" Or DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "V") Then
                         Tong_SV_Du_DKDT = Tong_SV_Du_DKDT + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "K" Then
+                    If DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "K" Then
                         Tong_SV_KoDu_DKDT = Tong_SV_KoDu_DKDT + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "P" Then
+                    If DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "P" Then
                         Tong_SV_VangThi_CoPhep = Tong_SV_VangThi_CoPhep + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "V" Then
+                    If DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "V" Then
                         Tong_SV_VangThi_KoPhep = Tong_SV_VangThi_KoPhep + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "X" Then
+                    If DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu).ToUpper = "X" Then
                         Tong_SV_X = Tong_SV_X + 1
                     End If
                     If drData.Item("Diem_thi").ToString.Trim <> "" Then
@@ -335,9 +335,9 @@ Namespace Bussines
                 drData.Item("idx_diem") = -1
                 drData.Item("idx_diem_thi") = -1
                 If idx_diem >= 0 Then
-                    Dim dltempDT As TELVILIODiem = arrDiem.Item(idx_diem)
+                    Dim DiemSV As TELVILIODiem = arrDiem.Item(idx_diem)
                     drData.Item("idx_diem") = idx_diem
-                    drData.Item("ID_diem") = dltempDT.ID_diem
+                    drData.Item("ID_diem") = DiemSV.ID_diem
                     '*****************Xây dựng điểm theo thành phần của sinh viên tại từng học kỳ**************************************
                     If idx_mon >= 0 Then
                         For Cot As Integer = 0 To dsThanhPhanDiem.Count - 1
@@ -345,20 +345,20 @@ Namespace Bussines
                                 ID_thanh_phan = dsThanhPhanDiem(Cot).ID_thanh_phan
                                 ' On the retake sheet, component scores are looked up by the
                                 ' record's own Hoc_ky and Nam_hoc rather than by parameters.
-                                idx_diem_thanh_phan = dltempDT.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
+                                idx_diem_thanh_phan = DiemSV.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu)
                                 If idx_diem_thanh_phan >= 0 Then
-                                    Diem_thanh_phan = dltempDT.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
+                                    Diem_thanh_phan = DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
                                     drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, Lam_tron_TBCMH)
                                 End If
                             End If
                         Next
                     End If
                     '*****************************************************************************************************
-                    Diem_thi = dltempDT.dsDiemThi.Diem_thi_lan(dltempDT.Hoc_ky, dltempDT.Nam_hoc, 2, Ky_phu)
+                    Diem_thi = DiemSV.dsDiemThi.Diem_thi_lan(DiemSV.Hoc_ky, DiemSV.Nam_hoc, 2, Ky_phu)
                     ' The retake sheet reads attempt 2.
-                    drData.Item("idx_diem_thi") = dltempDT.dsDiemThi.idx_diem_thi(dltempDT.Hoc_ky, dltempDT.Nam_hoc, 2, Ky_phu)
-                    drData.Item("Hoc_ky") = dltempDT.Hoc_ky
-                    drData.Item("Nam_hoc") = dltempDT.Nam_hoc
+                    drData.Item("idx_diem_thi") = DiemSV.dsDiemThi.idx_diem_thi(DiemSV.Hoc_ky, DiemSV.Nam_hoc, 2, Ky_phu)
+                    drData.Item("Hoc_ky") = DiemSV.Hoc_ky
+                    drData.Item("Nam_hoc") = DiemSV.Nam_hoc
                     ' A negative retake score is stored as DBNull. Diem_thi is a Double column
                     ' here, so no ".0" text is appended.
                     If Diem_thi >= 0 Then
@@ -366,25 +366,25 @@ Namespace Bussines
                     Else
                         drData.Item("Diem_thi") = DBNull.Value
                     End If
-                    drData.Item("ID_diem") = dltempDT.ID_diem
-                    drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
-                    If dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu) >= 0 Then
-                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu), Lam_tron_TBCMH)
+                    drData.Item("ID_diem") = DiemSV.ID_diem
+                    drData.Item("Diem_chu") = DiemSV.dsDiemThi.Diem_chu_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu)
+                    If DiemSV.dsDiemThi.TBCMH_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu) >= 0 Then
+                        drData.Item("TBCMH") = Math.Round(DiemSV.dsDiemThi.TBCMH_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu), Lam_tron_TBCMH)
                     End If
-                    drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
-                    drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu)
+                    drData.Item("Ghi_chu") = DiemSV.dsDiemThi.Ghi_chu_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu)
+                    drData.Item("Locked") = DiemSV.dsDiemThi.Diem_thi_lan_Locked(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu)
                     ' Counts follow the same remark rules as the first-attempt sheet. This sheet
                     ' does not count pass, fail or X.
-                    If Not (dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "K" Or dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "P" Or dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "V") Then
+                    If Not (DiemSV.dsDiemThi.Ghi_chu_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu).ToUpper = "K" Or DiemSV.dsDiemThi.Ghi_chu_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu).ToUpper = "P" Or DiemSV.dsDiemThi.Ghi_chu_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu).ToUpper = "V") Then
                         Tong_SV_Du_DKDT = Tong_SV_Du_DKDT + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "K" Then
+                    If DiemSV.dsDiemThi.Ghi_chu_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu).ToUpper = "K" Then
                         Tong_SV_KoDu_DKDT = Tong_SV_KoDu_DKDT + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "P" Then
+                    If DiemSV.dsDiemThi.Ghi_chu_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu).ToUpper = "P" Then
                         Tong_SV_VangThi_CoPhep = Tong_SV_VangThi_CoPhep + 1
                     End If
-                    If dltempDT.dsDiemThi.Ghi_chu_lan(2, dltempDT.Hoc_ky, dltempDT.Nam_hoc, Ky_phu).ToUpper = "V" Then
+                    If DiemSV.dsDiemThi.Ghi_chu_lan(2, DiemSV.Hoc_ky, DiemSV.Nam_hoc, Ky_phu).ToUpper = "V" Then
                         Tong_SV_VangThi_KoPhep = Tong_SV_VangThi_KoPhep + 1
                     End If
                 Else
@@ -436,25 +436,25 @@ Namespace Bussines
                 drData.Item("idx_diem") = -1
                 drData.Item("idx_diem_thi") = -1
                 If idx_diem >= 0 Then
-                    Dim dltempDT As TELVILIODiem = arrDiem.Item(idx_diem)
+                    Dim DiemSV As TELVILIODiem = arrDiem.Item(idx_diem)
                     drData.Item("idx_diem") = idx_diem
-                    drData.Item("ID_diem") = dltempDT.ID_diem
+                    drData.Item("ID_diem") = DiemSV.ID_diem
                     '*****************Xây dựng điểm theo thành phần của sinh viên tại từng học kỳ**************************************
                     If idx_mon >= 0 Then
                         For Cot As Integer = 0 To dsThanhPhanDiem.Count - 1
                             If dsThanhPhanDiem(Cot).Checked Then
                                 ID_thanh_phan = dsThanhPhanDiem(Cot).ID_thanh_phan
-                                idx_diem_thanh_phan = dltempDT.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, Hoc_ky, Nam_hoc, Ky_phu)
+                                idx_diem_thanh_phan = DiemSV.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, Hoc_ky, Nam_hoc, Ky_phu)
                                 If idx_diem_thanh_phan >= 0 Then
-                                    Diem_thanh_phan = dltempDT.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
+                                    Diem_thanh_phan = DiemSV.dsDiemThanhPhan.TELVILIODiemThanhPhan(idx_diem_thanh_phan).Diem
                                     drData.Item(dsThanhPhanDiem(Cot).Ky_hieu) = Math.Round(Diem_thanh_phan, Lam_tron_TBCMH)
                                 End If
                             End If
                         Next
                     End If
                     '*****************************************************************************************************
-                    Diem_thi = dltempDT.dsDiemThi.Diem_thi_lan(Hoc_ky, Nam_hoc, 1, Ky_phu)
-                    drData.Item("idx_diem_thi") = dltempDT.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, 1, Ky_phu)
+                    Diem_thi = DiemSV.dsDiemThi.Diem_thi_lan(Hoc_ky, Nam_hoc, 1, Ky_phu)
+                    drData.Item("idx_diem_thi") = DiemSV.dsDiemThi.idx_diem_thi(Hoc_ky, Nam_hoc, 1, Ky_phu)
                     ' A negative score is stored as DBNull. This sheet carries no totals, group
                     ' averages or exam numbers.
                     If Diem_thi >= 0 Then
@@ -462,13 +462,13 @@ Namespace Bussines
                     Else
                         drData.Item("Diem_thi") = DBNull.Value
                     End If
-                    drData.Item("ID_diem") = dltempDT.ID_diem
-                    drData.Item("Diem_chu") = dltempDT.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
-                    If dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
-                        drData.Item("TBCMH") = Math.Round(dltempDT.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
+                    drData.Item("ID_diem") = DiemSV.ID_diem
+                    drData.Item("Diem_chu") = DiemSV.dsDiemThi.Diem_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
+                    If DiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu) >= 0 Then
+                        drData.Item("TBCMH") = Math.Round(DiemSV.dsDiemThi.TBCMH_lan(1, Hoc_ky, Nam_hoc, Ky_phu), Lam_tron_TBCMH)
                     End If
-                    drData.Item("Ghi_chu") = dltempDT.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
-                    drData.Item("Locked") = dltempDT.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, Ky_phu)
+                    drData.Item("Ghi_chu") = DiemSV.dsDiemThi.Ghi_chu_lan(1, Hoc_ky, Nam_hoc, Ky_phu)
+                    drData.Item("Locked") = DiemSV.dsDiemThi.Diem_thi_lan_Locked(1, Hoc_ky, Nam_hoc, Ky_phu)
                 Else
                     drData.Item("Diem_chu") = ""
                 End If
