@@ -16,23 +16,23 @@ Namespace Bussines
         ''' and both set covers that term.
         ''' </summary>
         Public Function BangDiemSinhVienToanKhoa_HocKy(ByVal ID_sv As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String) As DataTable
-            Dim T1 As New DataTable
-            T1.Columns.Add("ID_mon", GetType(Integer))
-            T1.Columns.Add("Ky_hieu", GetType(String))
-            T1.Columns.Add("Ten_mon", GetType(String))
-            T1.Columns.Add("So_hoc_trinh", GetType(Integer))
-            T1.Columns.Add("TBCMH", GetType(String))
-            T1.Columns.Add("TBCMH_2Lan", GetType(String))
-            T1.Columns.Add("TBCMH4_2Lan", GetType(String))
-            T1.Columns.Add("TBCMH_2Lan_DiemChu", GetType(String))
-            T1.Columns.Add("TBCMH1", GetType(String))
-            T1.Columns.Add("Diem_chu", GetType(String))
-            T1.Columns.Add("Hoc_ky", GetType(String))
-            T1.Columns.Add("Nam_hoc", GetType(String)) 'Nam hoc
-            T1.Columns.Add("TBCHT_Ky", GetType(Double)) 'TBC hoc tap
-            T1.Columns.Add("TBCTL_Ky", GetType(Double)) 'TBC tich luy
-            T1.Columns.Add("DiemRL_Ky", GetType(Double))
-            T1.Columns.Add("STT", GetType(String))
+            Dim dtBangDiem As New DataTable
+            dtBangDiem.Columns.Add("ID_mon", GetType(Integer))
+            dtBangDiem.Columns.Add("Ky_hieu", GetType(String))
+            dtBangDiem.Columns.Add("Ten_mon", GetType(String))
+            dtBangDiem.Columns.Add("So_hoc_trinh", GetType(Integer))
+            dtBangDiem.Columns.Add("TBCMH", GetType(String))
+            dtBangDiem.Columns.Add("TBCMH_2Lan", GetType(String))
+            dtBangDiem.Columns.Add("TBCMH4_2Lan", GetType(String))
+            dtBangDiem.Columns.Add("TBCMH_2Lan_DiemChu", GetType(String))
+            dtBangDiem.Columns.Add("TBCMH1", GetType(String))
+            dtBangDiem.Columns.Add("Diem_chu", GetType(String))
+            dtBangDiem.Columns.Add("Hoc_ky", GetType(String))
+            dtBangDiem.Columns.Add("Nam_hoc", GetType(String)) 'Nam hoc
+            dtBangDiem.Columns.Add("TBCHT_Ky", GetType(Double)) 'TBC hoc tap
+            dtBangDiem.Columns.Add("TBCTL_Ky", GetType(Double)) 'TBC tich luy
+            dtBangDiem.Columns.Add("DiemRL_Ky", GetType(Double))
+            dtBangDiem.Columns.Add("STT", GetType(String))
             ' Must run before any Round below so that the rounding digits are set.
             Doc_tham_so_he_thong()
             Dim ID_mon As Integer
@@ -42,10 +42,10 @@ Namespace Bussines
                 ID_mon = CType(dsMonHoc(i), TELVILIOMonHoc).ID_mon
                 idx_diem = Tim_idx_Diem_Max(ID_sv, ID_mon)
                 ' DefaultView.Find needs a sort key on the column it searches.
-                T1.DefaultView.Sort = "ID_mon"
+                dtBangDiem.DefaultView.Sort = "ID_mon"
                 If idx_diem >= 0 Then
                     ' A subject listed twice in dsMonHoc gets only one row, the first one found.
-                    If T1.DefaultView.Find(ID_mon) < 0 Then
+                    If dtBangDiem.DefaultView.Find(ID_mon) < 0 Then
                         If ID_mon = 144 And ID_sv = 458131 Then
                             ID_mon = 144
                         End If
@@ -58,7 +58,7 @@ Namespace Bussines
                             If TELVILIODiem.Tinh_tich_luy = False And dsMonHoc(i).Nhom_tu_chon > 100 Then GoTo tt
 
                             Diem_chu = TELVILIODiem.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
-                            Dim r As DataRow = T1.NewRow
+                            Dim r As DataRow = dtBangDiem.NewRow
                             r("ID_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).ID_mon
                             r("Ky_hieu") = CType(dsMonHoc(i), TELVILIOMonHoc).Ky_hieu
                             r("Ten_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).Ten_mon
@@ -84,7 +84,7 @@ Namespace Bussines
                                 Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                             End If
                             r("Diem_chu") = Diem_chu
-                            T1.Rows.Add(r)
+                            dtBangDiem.Rows.Add(r)
                         End If
 
 ' The three branches are chosen by mutually exclusive Hoc_ky/Nam_hoc combinations. At most one
@@ -99,7 +99,7 @@ tt:
                             ' listed.
                             If TELVILIODiem.Nam_hoc = Nam_hoc Then
                                 Diem_chu = TELVILIODiem.dsDiemThi.Diem_chu_max(0, "")
-                                Dim r As DataRow = T1.NewRow
+                                Dim r As DataRow = dtBangDiem.NewRow
                                 r("ID_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).ID_mon
                                 r("Ky_hieu") = CType(dsMonHoc(i), TELVILIOMonHoc).Ky_hieu
                                 r("Ten_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).Ten_mon
@@ -115,7 +115,7 @@ tt:
                                     Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                                 End If
                                 r("Diem_chu") = Diem_chu
-                                T1.Rows.Add(r)
+                                dtBangDiem.Rows.Add(r)
                             End If
                         End If
 
@@ -128,7 +128,7 @@ tt1:
                             ' both must match the request.
                             If TELVILIODiem.dsDiemThi.Nam_hoc_xet(Hoc_ky, Nam_hoc) = Nam_hoc And TELVILIODiem.dsDiemThi.Hoc_ky_xet(Hoc_ky, Nam_hoc) = Hoc_ky Then
                                 Diem_chu = TELVILIODiem.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
-                                Dim r As DataRow = T1.NewRow
+                                Dim r As DataRow = dtBangDiem.NewRow
                                 r("ID_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).ID_mon
                                 r("Ky_hieu") = CType(dsMonHoc(i), TELVILIOMonHoc).Ky_hieu
                                 r("Ten_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).Ten_mon
@@ -144,7 +144,7 @@ tt1:
                                     Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                                 End If
                                 r("Diem_chu") = Diem_chu
-                                T1.Rows.Add(r)
+                                dtBangDiem.Rows.Add(r)
                             End If
                         End If
 
@@ -153,12 +153,12 @@ tt2:
                 End If
             Next
 
-            ' Only the default view is locked against edits; rows of T1 can still be changed
+            ' Only the default view is locked against edits; rows of dtBangDiem can still be changed
             ' directly.
-            T1.DefaultView.AllowDelete = False
-            T1.DefaultView.AllowEdit = False
-            T1.DefaultView.AllowNew = False
-            Return T1
+            dtBangDiem.DefaultView.AllowDelete = False
+            dtBangDiem.DefaultView.AllowEdit = False
+            dtBangDiem.DefaultView.AllowNew = False
+            Return dtBangDiem
 
         End Function
         ''' <summary>
