@@ -345,7 +345,7 @@ tt2:
             Try
                 Doc_tham_so_he_thong()
                 For i As Integer = 0 To arrDiem.Count - 1
-                    Dim SS As Integer
+                    Dim ID_diem As Integer
                     Dim TELVILIODiem As New TELVILIODiem
                     Dim dsDiemThi As New TELVILIODiemThi
                     TELVILIODiem = arrDiem(i)
@@ -365,13 +365,13 @@ tt2:
                             dsDiemThi.Ky_phu = Ky_phu
                             dsDiemThi.Diem_thi = -1
                         End If
-                        ' The parent row is inserted first so that SS exists as a key before any
+                        ' The parent row is inserted first so that ID_diem exists as a key before any
                         ' exam row refers to it.
                         If TELVILIODiem.ID_diem <= 0 Then ' kiem tra thong tin neu chua co
-                            SS = ThemMoi_TELVILIODiem(TELVILIODiem)
-                            TELVILIODiem.ID_diem = SS
+                            ID_diem = ThemMoi_TELVILIODiem(TELVILIODiem)
+                            TELVILIODiem.ID_diem = ID_diem
                         Else
-                            SS = TELVILIODiem.ID_diem
+                            ID_diem = TELVILIODiem.ID_diem
                         End If
                         If TELVILIODiem.dsDiemThanhPhan.Count = 0 And TELVILIODiem.dsDiemThi.Count = 0 Then
                         Else  ' ton tai bang diem
@@ -434,16 +434,16 @@ tt2:
                             ' the database instead of saved, so blanking a score in the input
                             ' removes the stored attempt.
                             If dsDiemThi.Diem_chu = "" And dsDiemThi.Diem_thi = -1 And dsDiemThi.Ghi_chu = "" Then
-                                Xoa_TELVILIODiemThi(SS, Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, dsDiemThi.Ky_phu)
+                                Xoa_TELVILIODiemThi(ID_diem, Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, dsDiemThi.Ky_phu)
                             Else
-                                If CheckExist_svDiemThi(SS, Lan_thi, Hoc_ky_thi, Nam_hoc_Thi, dsDiemThi.Ky_phu) > 0 Then
+                                If CheckExist_svDiemThi(ID_diem, Lan_thi, Hoc_ky_thi, Nam_hoc_Thi, dsDiemThi.Ky_phu) > 0 Then
                                     ' Entries of a locked list are not updated, but new entries
                                     ' are still inserted below.
                                     If TELVILIODiem.dsDiemThi.Locked = 0 Then
-                                        CapNhat_TELVILIODiemThi(dsDiemThi, SS, Lan_thi)
+                                        CapNhat_TELVILIODiemThi(dsDiemThi, ID_diem, Lan_thi)
                                     End If
                                 Else
-                                    ThemMoi_TELVILIODiemThi(SS, dsDiemThi)
+                                    ThemMoi_TELVILIODiemThi(ID_diem, dsDiemThi)
                                 End If
                             End If
                         End If
@@ -463,7 +463,7 @@ tt2:
             Try
                 Doc_tham_so_he_thong()
                 For i As Integer = 0 To arrDiem.Count - 1
-                    Dim SS As Integer
+                    Dim ID_diem As Integer
                     Dim TELVILIODiem As New TELVILIODiem
                     Dim dsDiemThi As New TELVILIODiemThi
                     TELVILIODiem = arrDiem(i)
@@ -478,10 +478,10 @@ tt2:
                             dsDiemThi.Diem_thi = -1
                         End If
                         If TELVILIODiem.ID_diem <= 0 Then ' kiem tra thong tin neu chua co
-                            SS = ThemMoi_TELVILIODiem(TELVILIODiem)
-                            TELVILIODiem.ID_diem = SS
+                            ID_diem = ThemMoi_TELVILIODiem(TELVILIODiem)
+                            TELVILIODiem.ID_diem = ID_diem
                         Else
-                            SS = TELVILIODiem.ID_diem
+                            ID_diem = TELVILIODiem.ID_diem
                         End If
                         If TELVILIODiem.dsDiemThanhPhan.Count = 0 And TELVILIODiem.dsDiemThi.Count = 0 Then
                             ' A record with neither component scores nor exam entries has its
@@ -521,12 +521,12 @@ tt2:
                             dsDiemThi.Hoc_ky_thi = TELVILIODiem.Hoc_ky
                             dsDiemThi.Nam_hoc_thi = TELVILIODiem.Nam_hoc
                             If dsDiemThi.Diem_chu = "" And dsDiemThi.Diem_thi = -1 And dsDiemThi.Ghi_chu = "" Then
-                                Xoa_TELVILIODiemThi(SS, TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, Lan_thi, dsDiemThi.Ky_phu)
+                                Xoa_TELVILIODiemThi(ID_diem, TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, Lan_thi, dsDiemThi.Ky_phu)
                             Else
-                                If CheckExist_svDiemThi(SS, Lan_thi, TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, dsDiemThi.Ky_phu) > 0 Then
-                                    CapNhat_TELVILIODiemThi(dsDiemThi, SS, Lan_thi)
+                                If CheckExist_svDiemThi(ID_diem, Lan_thi, TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, dsDiemThi.Ky_phu) > 0 Then
+                                    CapNhat_TELVILIODiemThi(dsDiemThi, ID_diem, Lan_thi)
                                 Else
-                                    ThemMoi_TELVILIODiemThi(SS, dsDiemThi)
+                                    ThemMoi_TELVILIODiemThi(ID_diem, dsDiemThi)
                                 End If
                             End If
                         End If
