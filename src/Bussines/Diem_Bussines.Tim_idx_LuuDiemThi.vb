@@ -357,9 +357,9 @@ tt2:
                         If CType(TELVILIODiem.ID_sv, Double) = 17462 Then TELVILIODiem.ID_sv = 17462
                         ' The stored entry for this attempt is reused when found. Otherwise a new
                         ' entry of the Ky_phu term is started with Diem_thi = -1, meaning no score yet.
-                        Dim SS1 As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, Ky_phu)
-                        If SS1 >= 0 Then
-                            dsDiemThi = TELVILIODiem.dsDiemThi(SS1)
+                        Dim idx_diem_thi As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, Ky_phu)
+                        If idx_diem_thi >= 0 Then
+                            dsDiemThi = TELVILIODiem.dsDiemThi(idx_diem_thi)
                         Else
                             dsDiemThi.Lan_thi = Lan_thi
                             dsDiemThi.Ky_phu = Ky_phu
@@ -469,9 +469,9 @@ tt2:
                     TELVILIODiem = arrDiem(i)
                     dv.RowFilter = "ID_sv=" & TELVILIODiem.ID_sv
                     If dv.Count > 0 Then ' neu co diem thi
-                        Dim SS1 As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, Lan_thi, Ky_phu)
-                        If SS1 >= 0 Then
-                            dsDiemThi = TELVILIODiem.dsDiemThi(SS1)
+                        Dim idx_diem_thi As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, Lan_thi, Ky_phu)
+                        If idx_diem_thi >= 0 Then
+                            dsDiemThi = TELVILIODiem.dsDiemThi(idx_diem_thi)
                         Else
                             dsDiemThi.Lan_thi = Lan_thi
                             dsDiemThi.Ky_phu = Ky_phu
