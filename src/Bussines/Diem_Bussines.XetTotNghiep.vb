@@ -315,7 +315,7 @@ Namespace Bussines
                     ' elective group marking.
                     idx = Tim_idx_Diem_Max(drSV("ID_sv"), Id_mon_xet)
                     If idx >= 0 Then
-                        Dim sf As TELVILIODiem = arrDiem(idx)
+                        Dim DiemSV As TELVILIODiem = arrDiem(idx)
                         Dim sg As String = ""
                         Dim sh As String = ""
                         Dim TBCMH_DoAn, TBCMH_ThayTheTN As Double
@@ -335,9 +335,9 @@ Namespace Bussines
                                 ' graduation courses. Non-graduation courses always use the
                                 ' general aggregation.
                                 If drSV("Khoa_hoc") >= 2018 Then
-                                    TBCMH_DoAn = sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, "")
+                                    TBCMH_DoAn = DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, "")
                                 Else
-                                    TBCMH_DoAn = sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, "")
+                                    TBCMH_DoAn = DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, "")
                                 End If
                                 If TBCMH_DoAn >= 0 Then
                                     Co_diem_DoAn = True
@@ -348,9 +348,9 @@ Namespace Bussines
                                     ' aggregate from the one used in the test.
                                     If sg <> "" Or sh <> "" Or TBCMH_DoAn >= 0 And TBCMH_DoAn < 4 Then
                                         If LyDo_DoAn.Trim = "" Then
-                                            LyDo_DoAn = "- Môn Đồ án/Khóa luận:" & vbCrLf & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "(TBCMH=" & sf.dsDiemThi.TBCMH_max_TongHop(0, "", 0) & IIf(sg <> "", ", " & sg, "") & IIf(sh <> "", "," & sh, "") & ")"
+                                            LyDo_DoAn = "- Môn Đồ án/Khóa luận:" & vbCrLf & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "(TBCMH=" & DiemSV.dsDiemThi.TBCMH_max_TongHop(0, "", 0) & IIf(sg <> "", ", " & sg, "") & IIf(sh <> "", "," & sh, "") & ")"
                                         Else
-                                            LyDo_DoAn = LyDo_DoAn & "; " & vbCrLf & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "(TBCMH=" & sf.dsDiemThi.TBCMH_max_TongHop(0, "", 0) & IIf(sg <> "", ", " & sg, "") & IIf(sh <> "", "," & sh, "") & ")"
+                                            LyDo_DoAn = LyDo_DoAn & "; " & vbCrLf & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "(TBCMH=" & DiemSV.dsDiemThi.TBCMH_max_TongHop(0, "", 0) & IIf(sg <> "", ", " & sg, "") & IIf(sh <> "", "," & sh, "") & ")"
                                         End If
                                     End If
                                 Else
@@ -363,17 +363,17 @@ Namespace Bussines
                             ElseIf dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Kien_thuc = 6 Then
                                 TBCMH_ThayTheTN = -1
                                 If drSV("Khoa_hoc") >= 2018 Then
-                                    TBCMH_ThayTheTN = sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, "")
+                                    TBCMH_ThayTheTN = DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, "")
                                 Else
-                                    TBCMH_ThayTheTN = sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, "")
+                                    TBCMH_ThayTheTN = DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, "")
                                 End If
                                 If TBCMH_ThayTheTN >= 0 Then
                                     Co_diem_HP_ThayThe = True
                                     If sg <> "" Or sh <> "" Or TBCMH_ThayTheTN >= 0 And TBCMH_ThayTheTN < 4 Then
                                         If LyDo_HP_ThayThe.Trim = "" Then
-                                            LyDo_HP_ThayThe = "- Môn HP thay thế TN:" & vbCrLf & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "(TBCMH=" & sf.dsDiemThi.TBCMH_max_TongHop(0, "", 0) & IIf(sg <> "", ", " & sg, "") & IIf(sh <> "", "," & sh, "") & ")"
+                                            LyDo_HP_ThayThe = "- Môn HP thay thế TN:" & vbCrLf & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "(TBCMH=" & DiemSV.dsDiemThi.TBCMH_max_TongHop(0, "", 0) & IIf(sg <> "", ", " & sg, "") & IIf(sh <> "", "," & sh, "") & ")"
                                         Else
-                                            LyDo_HP_ThayThe = LyDo_HP_ThayThe & "; " & vbCrLf & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "(TBCMH=" & sf.dsDiemThi.TBCMH_max_TongHop(0, "", 0) & IIf(sg <> "", ", " & sg, "") & IIf(sh <> "", "," & sh, "") & ")"
+                                            LyDo_HP_ThayThe = LyDo_HP_ThayThe & "; " & vbCrLf & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Ten_mon & "(TBCMH=" & DiemSV.dsDiemThi.TBCMH_max_TongHop(0, "", 0) & IIf(sg <> "", ", " & sg, "") & IIf(sh <> "", "," & sh, "") & ")"
                                         End If
                                     End If
                                 Else
@@ -430,13 +430,13 @@ Namespace Bussines
                             ' AwayFromZero rounds halves up in magnitude, so 2.5 to 0 digits
                             ' becomes 3, not the banker's 2. Every Math.Round in this method uses
                             ' the same mode.
-                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
-                            Diem_chu = sf.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
-                            TBCMH_KhongTinh = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                            Diem_so = Math.Round(DiemSV.dsDiemThi.Diem_so_max_TongHop(0), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                            Diem_chu = DiemSV.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
+                            TBCMH_KhongTinh = Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             ' The note comes from the first exam record's term, year and
                             ' registration period. A note of "M" is handled as an exemption
                             ' throughout this method.
-                            Ghi_chu_KhongTinh = sf.dsDiemThi.Ghi_chu_lan(1, sf.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, sf.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, sf.dsDiemThi.TELVILIODiemThi(0).Ky_dang_ky)
+                            Ghi_chu_KhongTinh = DiemSV.dsDiemThi.Ghi_chu_lan(1, DiemSV.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, DiemSV.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, DiemSV.dsDiemThi.TELVILIODiemThi(0).Ky_dang_ky)
                             So_hoc_trinh_KhongTinh = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_hoc_trinh
                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Id_mon_td > 0 Or dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_mon_td > 0 Then
                                 ' Mon_da_thay_the starts as "-" and every appended ID is followed
@@ -471,7 +471,7 @@ Namespace Bussines
                             ' other course with a score record adds its credits to
                             ' So_hoc_trinh_ht, passed or failed.
                             If Ghi_chu_KhongTinh <> "M" Then
-                                If sf.Thi_lai_SauLan1(0, "", 2, False) Then re += So_hoc_trinh_KhongTinh
+                                If DiemSV.Thi_lai_SauLan1(0, "", 2, False) Then re += So_hoc_trinh_KhongTinh
                                 If TBCMH_KhongTinh >= 0 And Diem_so >= 1 And sg = "" And sh = "" Then
                                     So_hoc_trinh_ht += So_hoc_trinh_KhongTinh
                                 ElseIf TBCMH_KhongTinh >= 0 And Diem_so >= 0 And Diem_so < 1 And Diem_chu <> "" Or sg <> "" Or sh <> "" Then
@@ -498,18 +498,18 @@ Namespace Bussines
                             Dim dtTuChon As DataTable = xetTN.Check_MonTuChon_TuongDuong_LayDiemTichLuy(drSV("ID_sv"), mID_dv, dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Nhom_tu_chon, ID_dt, 0)
                             Dim TBCMH_TuChon As Double = -1
                             Dim Ghi_chu_TuChon As String = ""
-                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
-                            Diem_chu = sf.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
+                            Diem_so = Math.Round(DiemSV.dsDiemThi.Diem_so_max_TongHop(0), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                            Diem_chu = DiemSV.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Mon_tot_nghiep Then
                                 If drSV("Khoa_hoc") >= 2018 Then
-                                    TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                                    TBCMH_TuChon = Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                 Else
-                                    TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                                    TBCMH_TuChon = Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                 End If
                             Else
-                                TBCMH_TuChon = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                                TBCMH_TuChon = Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             End If
-                            Ghi_chu_TuChon = sf.dsDiemThi.Ghi_chu_lan(1, sf.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, sf.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, sf.dsDiemThi.TELVILIODiemThi(0).Ky_dang_ky)
+                            Ghi_chu_TuChon = DiemSV.dsDiemThi.Ghi_chu_lan(1, DiemSV.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, DiemSV.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, DiemSV.dsDiemThi.TELVILIODiemThi(0).Ky_dang_ky)
                             Dim So_hoc_trinh_TuChon As Double = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_hoc_trinh
                             Dim Duoc_tinh As Boolean = False
                             Dim Theo_so_mon As Boolean = False
@@ -677,7 +677,7 @@ Namespace Bussines
                                 ' failed courses also raise both. For a graduation course the
                                 ' attempted credits are not multiplied by He_so_diem.
                                 If Ghi_chu_TuChon <> "M" Then
-                                    If sf.Thi_lai_SauLan1(0, "", 2, False) Then re += So_hoc_trinh_TuChon
+                                    If DiemSV.Thi_lai_SauLan1(0, "", 2, False) Then re += So_hoc_trinh_TuChon
                                     If TBCMH_TuChon >= 0 And Diem_so >= 0 Then So_hoc_trinh_ht += So_hoc_trinh_TuChon
                                 End If
                                 ' The pass rule is a non-negative TBCMH, Diem_so of at least 1 and
@@ -820,18 +820,18 @@ Namespace Bussines
                             ' 2.8500009 and rounds to 2.9 instead of 2.8. Only the compulsory
                             ' branch adds it to Diem_so; the elective and non-counted branches
                             ' round the raw value.
-                            Diem_so = Math.Round(sf.dsDiemThi.Diem_so_max_TongHop(0) + 0.000001, Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
-                            Diem_chu = sf.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
+                            Diem_so = Math.Round(DiemSV.dsDiemThi.Diem_so_max_TongHop(0) + 0.000001, Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                            Diem_chu = DiemSV.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Mon_tot_nghiep Then
                                 If drSV("Khoa_hoc") >= 2018 Then
-                                    TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                                    TBCMH_BB = Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                 Else
-                                    TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                                    TBCMH_BB = Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi_MonTotNghiep(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                                 End If
                             Else
-                                TBCMH_BB = Math.Round(sf.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
+                                TBCMH_BB = Math.Round(DiemSV.dsDiemThi.TBCMH_max_TongHop_ThanhPhanThi(sg, sh, 0, ""), Lam_tron_TBCMH, MidpointRounding.AwayFromZero)
                             End If
-                            Ghi_chu_BB = sf.dsDiemThi.Ghi_chu_lan(1, sf.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, sf.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, sf.dsDiemThi.TELVILIODiemThi(0).Ky_dang_ky)
+                            Ghi_chu_BB = DiemSV.dsDiemThi.Ghi_chu_lan(1, DiemSV.dsDiemThi.TELVILIODiemThi(0).Hoc_ky_thi, DiemSV.dsDiemThi.TELVILIODiemThi(0).Nam_hoc_thi, DiemSV.dsDiemThi.TELVILIODiemThi(0).Ky_dang_ky)
                             Dim So_hoc_trinh_BB As Double = dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_hoc_trinh
                             If dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).Id_mon_td > 0 Or dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).So_mon_td > 0 Then
                                 If Mon_da_thay_the.IndexOf("-" & dsMonHoc.TELVILIOChuongTrinhDaoTaoChiTiet(sc).ID_mon & "-") < 0 Then
@@ -851,7 +851,7 @@ Namespace Bussines
                                 End If
                             End If
                             If Ghi_chu_BB <> "M" Then
-                                If sf.Thi_lai_SauLan1(0, "", 2, False) Then re += So_hoc_trinh_BB
+                                If DiemSV.Thi_lai_SauLan1(0, "", 2, False) Then re += So_hoc_trinh_BB
                                 If TBCMH_BB >= 0 And Diem_so >= 0 Then So_hoc_trinh_ht += So_hoc_trinh_BB
                             End If
                             ' A passed compulsory course raises both the compulsory credit total
