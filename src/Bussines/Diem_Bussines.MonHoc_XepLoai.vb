@@ -15,10 +15,10 @@ Partial Public Class Diem_Bussines
     ''' load can add the same ID_mon twice. A DBNull in any column throws to the caller.
     ''' </summary>
     Private Sub HienThi_TELVILIOMonHocTrongCTDT(ByVal dsID_dt As String, ByVal ID_bm_chinh As Integer)
-        Dim _Diem_DataAccess As New ChuongTrinhDaoTao_DataAccess
+        Dim _ChuongTrinhDaoTao_DataAccess As New ChuongTrinhDaoTao_DataAccess
         Dim _TELVILIOBoMon As TELVILIOChuongTrinhDaoTaoChiTiet
         Dim _tblTELVILIOBoMon As DataTable
-        _tblTELVILIOBoMon = _Diem_DataAccess.HienThi_TELVILIOMonHocTrongCTDT(dsID_dt, ID_bm_chinh)
+        _tblTELVILIOBoMon = _ChuongTrinhDaoTao_DataAccess.HienThi_TELVILIOMonHocTrongCTDT(dsID_dt, ID_bm_chinh)
         For i As Integer = 0 To _tblTELVILIOBoMon.Rows.Count - 1
             _TELVILIOBoMon = New TELVILIOChuongTrinhDaoTaoChiTiet
             _TELVILIOBoMon.ID_mon = _tblTELVILIOBoMon.Rows(i).Item("ID_mon")
@@ -37,15 +37,15 @@ Partial Public Class Diem_Bussines
         ' mục đích để chỉ lấy được các môn chứng chỉ cho click cách cán đối với bảng điểm theo thang điểm 10
         Try
 
-            Dim _Diem_DataAccess As New ChuongTrinhDaoTao_DataAccess
+            Dim _ChuongTrinhDaoTao_DataAccess As New ChuongTrinhDaoTao_DataAccess
             Dim _tblTELVILIOMonHoc As DataTable
             Dim IsExist As Boolean = False
             ' A non-empty Ky_thu switches to the progress query, which uses only ID_bm_chinh,
             ' Ky_thu and ID_dt. ID_dv, dsID_lop, Hoc_ky, Nam_hoc and ID_sv are then ignored.
             If Ky_thu <> "" Then
-                _tblTELVILIOMonHoc = _Diem_DataAccess.HienThi_TELVILIOMonHocTrongDiem_TheoTienDo(ID_bm_chinh, Ky_thu, ID_dt)
+                _tblTELVILIOMonHoc = _ChuongTrinhDaoTao_DataAccess.HienThi_TELVILIOMonHocTrongDiem_TheoTienDo(ID_bm_chinh, Ky_thu, ID_dt)
             Else
-                _tblTELVILIOMonHoc = _Diem_DataAccess.HienThi_TELVILIOMonHocTrongDiem(ID_dv, dsID_lop, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_sv, ID_dt)
+                _tblTELVILIOMonHoc = _ChuongTrinhDaoTao_DataAccess.HienThi_TELVILIOMonHocTrongDiem(ID_dv, dsID_lop, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_sv, ID_dt)
             End If
             For i As Integer = 0 To _tblTELVILIOMonHoc.Rows.Count - 1
                 If All_MonCC = True Then
@@ -123,10 +123,10 @@ Partial Public Class Diem_Bussines
     Private Sub HienThi_TELVILIOMonHocTrongDiem(ByVal ID_dv As String, ByVal dsID_lop As String, ByVal ID_bm_chinh As Integer, Optional ByVal Hoc_ky As Integer = 0, Optional ByVal Nam_hoc As String = "", Optional ByVal ID_sv As String = "0", Optional ByVal ID_dt As Integer = 0)
         Try
 
-            Dim _Diem_DataAccess As New ChuongTrinhDaoTao_DataAccess
+            Dim _ChuongTrinhDaoTao_DataAccess As New ChuongTrinhDaoTao_DataAccess
             Dim _tblTELVILIOMonHoc As DataTable
             Dim IsExist As Boolean = False
-            _tblTELVILIOMonHoc = _Diem_DataAccess.HienThi_TELVILIOMonHocTrongDiem(ID_dv, dsID_lop, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_sv, ID_dt)
+            _tblTELVILIOMonHoc = _ChuongTrinhDaoTao_DataAccess.HienThi_TELVILIOMonHocTrongDiem(ID_dv, dsID_lop, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_sv, ID_dt)
             For i As Integer = 0 To _tblTELVILIOMonHoc.Rows.Count - 1
                 Dim _TELVILIOBoMon_CTDTChiTiet As New TELVILIOChuongTrinhDaoTaoChiTiet
                 IsExist = True
@@ -168,10 +168,10 @@ Partial Public Class Diem_Bussines
     ''' before it stay in dsMonHoc.
     ''' </summary>
     Private Sub HienThi_TELVILIOMonHocTrongDiem_ID_Dts(ByVal ID_dv As String, ByVal dsID_lop As String, ByVal ID_bm_chinh As Integer, Optional ByVal Hoc_ky As Integer = 0, Optional ByVal Nam_hoc As String = "", Optional ByVal ID_sv As String = "0", Optional ByVal ID_dt As String = "")
-        Dim _Diem_DataAccess As New ChuongTrinhDaoTao_DataAccess
+        Dim _ChuongTrinhDaoTao_DataAccess As New ChuongTrinhDaoTao_DataAccess
         Dim _tblTELVILIOMonHoc As DataTable
         Dim IsExist As Boolean = False
-        _tblTELVILIOMonHoc = _Diem_DataAccess.HienThi_TELVILIOMonHocTrongDiem_ID_Dts(ID_dv, dsID_lop, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_sv, ID_dt)
+        _tblTELVILIOMonHoc = _ChuongTrinhDaoTao_DataAccess.HienThi_TELVILIOMonHocTrongDiem_ID_Dts(ID_dv, dsID_lop, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_sv, ID_dt)
         For i As Integer = 0 To _tblTELVILIOMonHoc.Rows.Count - 1
             Dim _TELVILIOBoMon_CTDTChiTiet As New TELVILIOChuongTrinhDaoTaoChiTiet
             IsExist = True
