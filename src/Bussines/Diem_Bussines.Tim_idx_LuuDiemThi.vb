@@ -314,9 +314,9 @@ tt2:
         ''' </summary>
         Public Function Tim_idx_MonChungChi(ByVal ID_mon As Integer, ByVal ID_dt As Integer, ByVal ID_chung_chi As Integer) As Integer
             Dim i As Integer
-            Dim pA As New Diem_DataAccess
+            Dim objDiem_DataAccess As New Diem_DataAccess
             Dim dt As DataTable
-            dt = pA.LoaLoaiChungChi_DSMon(ID_dt, ID_chung_chi)
+            dt = objDiem_DataAccess.LoaLoaiChungChi_DSMon(ID_dt, ID_chung_chi)
             For i = 0 To dt.Rows.Count - 1
                 If dt.Rows(i)("ID_mon") = ID_mon Then
                     Return i
