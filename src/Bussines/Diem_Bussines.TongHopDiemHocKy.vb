@@ -12,12 +12,12 @@ Partial Public Class Diem_Bussines
     ''' set before the call.
     ''' </summary>
     Public Function PhanLoaiHocTap_Mon(ByVal dt_kqht As DataTable) As DataTable
-        Dim dtmp = New Diem_DataAccess
+        Dim objDiem_DataAccess = New Diem_DataAccess
         Dim dt As New DataTable
         dt.Columns.Add("ID_mon", GetType(String))
         dt.Columns.Add("Ten_mon", GetType(String))
         dt.Columns.Add("Tong_so", GetType(String))
-        Dim dt_diem As DataTable = dtmp.HienThi_TELVILIODiemQuyDoi()
+        Dim dt_diem As DataTable = objDiem_DataAccess.HienThi_TELVILIODiemQuyDoi()
         Dim dr_item As DataRow
         For i = 0 To dt_diem.Rows.Count - 1
             If dt_diem.Rows(i).Item("Xep_loai").ToString <> "" Then
