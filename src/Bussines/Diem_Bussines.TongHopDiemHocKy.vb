@@ -36,16 +36,16 @@ Partial Public Class Diem_Bussines
                 dt.Rows.Add(dr_item)
             End If
         Next
-        Dim _in As Integer
+        Dim Tong_so As Integer
         Dim dem As Integer
         For k = 0 To dt.Rows.Count - 1
             For l = 0 To dt_diem.Rows.Count - 1
                 If dt_diem.Rows(l).Item("Xep_loai").ToString <> "" Then
-                    _in = 0
+                    Tong_so = 0
                     dem = 0
                     For sv = 0 To dt_kqht.Rows.Count - 1
                         If dt_kqht.Columns.Contains("M" & dt.Rows(k).Item("ID_mon")) AndAlso dt_kqht.Rows(sv).Item("M" & dt.Rows(k).Item("ID_mon")).ToString <> "" Then
-                            _in = _in + 1
+                            Tong_so = Tong_so + 1
                             If dsDiemQuyDoi.IDXepLoaiDiemQuyDoiDiemSo(dt_kqht.Rows(sv).Item("M" & dt.Rows(k).Item("ID_mon"))) = dt_diem.Rows(l).Item("ID_xep_loai") Then
                                 dem = dem + 1
                             End If
@@ -53,16 +53,16 @@ Partial Public Class Diem_Bussines
                     Next
                     ' Forcing the divisor to 1 avoids a division by zero. When no student has a
                     ' result for the subject, Tong_so therefore shows 1, not 0.
-                    If _in = 0 Then
-                        _in = 1
+                    If Tong_so = 0 Then
+                        Tong_so = 1
                     End If
                     dt.Rows(k)("SL" & dt_diem.Rows(l).Item("ID_xep_loai").ToString) = IIf(dem > 0, dem, "")
                     ' Zero counts stay empty. Example: 2 of 3 students gives 66.67, formatted as
                     ' "67".
-                    dt.Rows(k)("PT" & dt_diem.Rows(l).Item("ID_xep_loai").ToString) = IIf(dem > 0, Format((dem * 100) / _in, "##0"), "")
+                    dt.Rows(k)("PT" & dt_diem.Rows(l).Item("ID_xep_loai").ToString) = IIf(dem > 0, Format((dem * 100) / Tong_so, "##0"), "")
                 End If
             Next
-            dt.Rows(k)("Tong_so") = _in
+            dt.Rows(k)("Tong_so") = Tong_so
         Next
         Return dt
     End Function
