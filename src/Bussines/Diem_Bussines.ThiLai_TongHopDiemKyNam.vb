@@ -60,7 +60,7 @@ Partial Public Class Diem_Bussines
         Dim dt_mon As New DataTable
         Dim Rows_dt As DataRow
         Dim Rows_dtmon As DataRow
-        Dim Idx_mon As Integer
+        Dim ID_mon As Integer
         Dim Idx_SV As Integer
         ' mdtDanhSachSinhVien must already be loaded with an ID_sv column, and arrDiem and
         ' dsMonHoc must already be filled.
@@ -73,10 +73,10 @@ Partial Public Class Diem_Bussines
         dt_mon.Columns.Add("Khong_tinh_TBCHT", GetType(Boolean))
         For Each Rows_dt In dt.Rows
             For j As Integer = 0 To dsMonHoc.Count - 1
-                Idx_mon = CType(dsMonHoc(j), TELVILIOMonHoc).ID_mon
+                ID_mon = CType(dsMonHoc(j), TELVILIOMonHoc).ID_mon
                 ' Gives the index into arrDiem of this student's record for the subject, or a
                 ' negative value when there is none.
-                Idx_SV = Tim_idx(Rows_dt("ID_sv"), Idx_mon)
+                Idx_SV = Tim_idx(Rows_dt("ID_sv"), ID_mon)
                 If Idx_SV >= 0 Then
                     Dim objdiem As TELVILIODiem = CType(arrDiem(Idx_SV), TELVILIODiem)
                     Dim Diem_chu As String = objdiem.dsDiemThi.Diem_chu_max(0, "")
@@ -87,9 +87,9 @@ Partial Public Class Diem_Bussines
                             ' DefaultView.Find needs the view sorted on ID_mon. The sort is set
                             ' before each lookup so the duplicate check searches the right key.
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -100,9 +100,9 @@ Partial Public Class Diem_Bussines
                     ElseIf Trang_thai = ConstTrang_thai_thilai.Du_thi_lan_ke_tiep Then
                         If objdiem.Hoc_lai(So_lan_thi_lai) = True Or (dsMonHoc(j).Khong_tinh_TBCHT = True And objdiem.Hoc_lai_monchungchi(So_lan_thi_lai) = True) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -113,9 +113,9 @@ Partial Public Class Diem_Bussines
                     ElseIf Trang_thai = ConstTrang_thai_thilai.Cam_Thi Then
                         If objdiem.GhiChu_X(objdiem.Hoc_ky, objdiem.Nam_hoc) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -126,9 +126,9 @@ Partial Public Class Diem_Bussines
                     ElseIf Trang_thai = ConstTrang_thai_thilai.Hoan_thi Then
                         If objdiem.GhiChu_I(objdiem.Hoc_ky, objdiem.Nam_hoc) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -139,9 +139,9 @@ Partial Public Class Diem_Bussines
                     ElseIf Trang_thai = ConstTrang_thai_thilai.Threshold Then
                         If objdiem.GhiChu_R Then
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
