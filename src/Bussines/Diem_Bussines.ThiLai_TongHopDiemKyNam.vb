@@ -255,10 +255,10 @@ Partial Public Class Diem_Bussines
     ''' call or earlier in this result, is skipped by comparing IDs as strings.
     ''' </summary>
     Private Sub HienThi_TELVILIOMonHocTrongDiem_NganhHoc2(ByVal ID_dv As String, ByVal ID_bm_chinh As Integer, Optional ByVal Hoc_ky As Integer = 0, Optional ByVal Nam_hoc As String = "", Optional ByVal ID_dt As Integer = 0)
-        Dim objDiem As New ChuongTrinhDaoTao_DataAccess
+        Dim objChuongTrinhDaoTao As New ChuongTrinhDaoTao_DataAccess
         Dim dt As DataTable
         Dim Arr_idx As Boolean = False
-        dt = objDiem.HienThi_TELVILIOMonHocTrongDiem_NganhHoc2(ID_dv, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_dt)
+        dt = objChuongTrinhDaoTao.HienThi_TELVILIOMonHocTrongDiem_NganhHoc2(ID_dv, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_dt)
         For i As Integer = 0 To dt.Rows.Count - 1
             Dim objCT As New TELVILIOChuongTrinhDaoTaoChiTiet
             Arr_idx = True
