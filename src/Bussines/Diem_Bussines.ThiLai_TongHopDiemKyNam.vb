@@ -4,7 +4,7 @@ Namespace Bussines
 Partial Public Class Diem_Bussines
     Private Function Check_KhongDuocThi(ByVal objDiem As TELVILIODiem, Optional ByVal Lan_thi As Integer = 0) As Boolean
         Dim Rt As Boolean = False
-        Dim Idx_thanh_phan As Integer = 0
+        Dim ID_thanh_phan As Integer = 0
         Dim Idx_Diem_tp As Integer = 0
         Dim T_tong As Double = 0
         Dim Ty_le_tong As Integer = 0
@@ -14,8 +14,8 @@ Partial Public Class Diem_Bussines
         ' the component list is loaded.
         For i As Integer = 0 To dsThanhPhanDiem.Count - 1
             If dsThanhPhanDiem(i).Checked Then
-                Idx_thanh_phan = dsThanhPhanDiem(i).ID_thanh_phan
-                Idx_Diem_tp = objDiem.dsDiemThanhPhan.Tim_idx(Idx_thanh_phan, objDiem.Hoc_ky, objDiem.Nam_hoc, False)
+                ID_thanh_phan = dsThanhPhanDiem(i).ID_thanh_phan
+                Idx_Diem_tp = objDiem.dsDiemThanhPhan.Tim_idx(ID_thanh_phan, objDiem.Hoc_ky, objDiem.Nam_hoc, False)
 
                 If Idx_Diem_tp >= 0 Then
                     Co_du_lieu = True
@@ -60,7 +60,7 @@ Partial Public Class Diem_Bussines
         Dim dt_mon As New DataTable
         Dim Rows_dt As DataRow
         Dim Rows_dtmon As DataRow
-        Dim Idx_mon As Integer
+        Dim ID_mon As Integer
         Dim Idx_SV As Integer
         ' mdtDanhSachSinhVien must already be loaded with an ID_sv column, and arrDiem and
         ' dsMonHoc must already be filled.
@@ -73,23 +73,23 @@ Partial Public Class Diem_Bussines
         dt_mon.Columns.Add("Khong_tinh_TBCHT", GetType(Boolean))
         For Each Rows_dt In dt.Rows
             For j As Integer = 0 To dsMonHoc.Count - 1
-                Idx_mon = CType(dsMonHoc(j), TELVILIOMonHoc).ID_mon
+                ID_mon = CType(dsMonHoc(j), TELVILIOMonHoc).ID_mon
                 ' Gives the index into arrDiem of this student's record for the subject, or a
                 ' negative value when there is none.
-                Idx_SV = Tim_idx(Rows_dt("ID_sv"), Idx_mon)
+                Idx_SV = Tim_idx(Rows_dt("ID_sv"), ID_mon)
                 If Idx_SV >= 0 Then
                     Dim objdiem As TELVILIODiem = CType(arrDiem(Idx_SV), TELVILIODiem)
                     Dim Diem_chu As String = objdiem.dsDiemThi.Diem_chu_max(0, "")
-                    If Trang_thai = 0 Then
+                    If Trang_thai = ConstTrang_thai_thilai.Tong_hop_diem_thi Then
                         ' Subjects excluded from the grade average (Khong_tinh_TBCHT) also qualify
                         ' through the certificate-subject resit rule.
                         If objdiem.Thi_lai_SauLan1(objdiem.Hoc_ky, objdiem.Nam_hoc, 2, False) = True Or (dsMonHoc(j).Khong_tinh_TBCHT AndAlso objdiem.Thi_lai_monchungchi_SauLan1(objdiem.Hoc_ky, objdiem.Nam_hoc, 2, False)) Then
                             ' DefaultView.Find needs the view sorted on ID_mon. The sort is set
                             ' before each lookup so the duplicate check searches the right key.
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -97,12 +97,12 @@ Partial Public Class Diem_Bussines
                                 dt_mon.Rows.Add(Rows_dtmon)
                             End If
                         End If
-                    ElseIf Trang_thai = 1 Then
+                    ElseIf Trang_thai = ConstTrang_thai_thilai.Du_thi_lan_ke_tiep Then
                         If objdiem.Hoc_lai(So_lan_thi_lai) = True Or (dsMonHoc(j).Khong_tinh_TBCHT = True And objdiem.Hoc_lai_monchungchi(So_lan_thi_lai) = True) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -110,12 +110,12 @@ Partial Public Class Diem_Bussines
                                 dt_mon.Rows.Add(Rows_dtmon)
                             End If
                         End If
-                    ElseIf Trang_thai = 2 Then
+                    ElseIf Trang_thai = ConstTrang_thai_thilai.Cam_Thi Then
                         If objdiem.GhiChu_X(objdiem.Hoc_ky, objdiem.Nam_hoc) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -123,12 +123,12 @@ Partial Public Class Diem_Bussines
                                 dt_mon.Rows.Add(Rows_dtmon)
                             End If
                         End If
-                    ElseIf Trang_thai = 3 Then
+                    ElseIf Trang_thai = ConstTrang_thai_thilai.Hoan_thi Then
                         If objdiem.GhiChu_I(objdiem.Hoc_ky, objdiem.Nam_hoc) Then
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -136,12 +136,12 @@ Partial Public Class Diem_Bussines
                                 dt_mon.Rows.Add(Rows_dtmon)
                             End If
                         End If
-                    ElseIf Trang_thai = 4 Then
+                    ElseIf Trang_thai = ConstTrang_thai_thilai.Threshold Then
                         If objdiem.GhiChu_R Then
                             dt_mon.DefaultView.Sort = "ID_mon"
-                            If dt_mon.DefaultView.Find(Idx_mon) < 0 Then
+                            If dt_mon.DefaultView.Find(ID_mon) < 0 Then
                                 Rows_dtmon = dt_mon.NewRow
-                                Rows_dtmon("ID_mon") = Idx_mon
+                                Rows_dtmon("ID_mon") = ID_mon
                                 Rows_dtmon("Ky_hieu") = CType(dsMonHoc(j), TELVILIOMonHoc).Ky_hieu
                                 Rows_dtmon("Ten_mon") = CType(dsMonHoc(j), TELVILIOMonHoc).Ten_mon
                                 Rows_dtmon("So_hoc_trinh") = dsMonHoc(j).So_hoc_trinh
@@ -157,9 +157,7 @@ Partial Public Class Diem_Bussines
     End Function
     Public Function TongHop_ThiLai(ByVal ID_dv As String, ByVal dsID_lop As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String) As DataTable
         Dim objDiem As New Diem_DataAccess
-        Dim dt As DataTable
-        dt = objDiem.HienThi_TELVILIOTongHopThiLai_DanhSach(ID_dv, dsID_lop, Hoc_ky, Nam_hoc)
-        Return dt
+        Return objDiem.HienThi_TELVILIOTongHopThiLai_DanhSach(ID_dv, dsID_lop, Hoc_ky, Nam_hoc)
     End Function
     ''' <summary>
     ''' This appends the full component list to dsThanhPhanDiem and does not clear it first. Calling
@@ -257,10 +255,10 @@ Partial Public Class Diem_Bussines
     ''' call or earlier in this result, is skipped by comparing IDs as strings.
     ''' </summary>
     Private Sub HienThi_TELVILIOMonHocTrongDiem_NganhHoc2(ByVal ID_dv As String, ByVal ID_bm_chinh As Integer, Optional ByVal Hoc_ky As Integer = 0, Optional ByVal Nam_hoc As String = "", Optional ByVal ID_dt As Integer = 0)
-        Dim objDiem As New ChuongTrinhDaoTao_DataAccess
+        Dim objChuongTrinhDaoTao As New ChuongTrinhDaoTao_DataAccess
         Dim dt As DataTable
         Dim Arr_idx As Boolean = False
-        dt = objDiem.HienThi_TELVILIOMonHocTrongDiem_NganhHoc2(ID_dv, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_dt)
+        dt = objChuongTrinhDaoTao.HienThi_TELVILIOMonHocTrongDiem_NganhHoc2(ID_dv, ID_bm_chinh, Hoc_ky, Nam_hoc, ID_dt)
         For i As Integer = 0 To dt.Rows.Count - 1
             Dim objCT As New TELVILIOChuongTrinhDaoTaoChiTiet
             Arr_idx = True

@@ -16,23 +16,23 @@ Namespace Bussines
         ''' and both set covers that term.
         ''' </summary>
         Public Function BangDiemSinhVienToanKhoa_HocKy(ByVal ID_sv As String, ByVal Hoc_ky As Integer, ByVal Nam_hoc As String) As DataTable
-            Dim T1 As New DataTable
-            T1.Columns.Add("ID_mon", GetType(Integer))
-            T1.Columns.Add("Ky_hieu", GetType(String))
-            T1.Columns.Add("Ten_mon", GetType(String))
-            T1.Columns.Add("So_hoc_trinh", GetType(Integer))
-            T1.Columns.Add("TBCMH", GetType(String))
-            T1.Columns.Add("TBCMH_2Lan", GetType(String))
-            T1.Columns.Add("TBCMH4_2Lan", GetType(String))
-            T1.Columns.Add("TBCMH_2Lan_DiemChu", GetType(String))
-            T1.Columns.Add("TBCMH1", GetType(String))
-            T1.Columns.Add("Diem_chu", GetType(String))
-            T1.Columns.Add("Hoc_ky", GetType(String))
-            T1.Columns.Add("Nam_hoc", GetType(String)) 'Nam hoc
-            T1.Columns.Add("TBCHT_Ky", GetType(Double)) 'TBC hoc tap
-            T1.Columns.Add("TBCTL_Ky", GetType(Double)) 'TBC tich luy
-            T1.Columns.Add("DiemRL_Ky", GetType(Double))
-            T1.Columns.Add("STT", GetType(String))
+            Dim dtBangDiem As New DataTable
+            dtBangDiem.Columns.Add("ID_mon", GetType(Integer))
+            dtBangDiem.Columns.Add("Ky_hieu", GetType(String))
+            dtBangDiem.Columns.Add("Ten_mon", GetType(String))
+            dtBangDiem.Columns.Add("So_hoc_trinh", GetType(Integer))
+            dtBangDiem.Columns.Add("TBCMH", GetType(String))
+            dtBangDiem.Columns.Add("TBCMH_2Lan", GetType(String))
+            dtBangDiem.Columns.Add("TBCMH4_2Lan", GetType(String))
+            dtBangDiem.Columns.Add("TBCMH_2Lan_DiemChu", GetType(String))
+            dtBangDiem.Columns.Add("TBCMH1", GetType(String))
+            dtBangDiem.Columns.Add("Diem_chu", GetType(String))
+            dtBangDiem.Columns.Add("Hoc_ky", GetType(String))
+            dtBangDiem.Columns.Add("Nam_hoc", GetType(String)) 'Nam hoc
+            dtBangDiem.Columns.Add("TBCHT_Ky", GetType(Double)) 'TBC hoc tap
+            dtBangDiem.Columns.Add("TBCTL_Ky", GetType(Double)) 'TBC tich luy
+            dtBangDiem.Columns.Add("DiemRL_Ky", GetType(Double))
+            dtBangDiem.Columns.Add("STT", GetType(String))
             ' Must run before any Round below so that the rounding digits are set.
             Doc_tham_so_he_thong()
             Dim ID_mon As Integer
@@ -42,10 +42,10 @@ Namespace Bussines
                 ID_mon = CType(dsMonHoc(i), TELVILIOMonHoc).ID_mon
                 idx_diem = Tim_idx_Diem_Max(ID_sv, ID_mon)
                 ' DefaultView.Find needs a sort key on the column it searches.
-                T1.DefaultView.Sort = "ID_mon"
+                dtBangDiem.DefaultView.Sort = "ID_mon"
                 If idx_diem >= 0 Then
                     ' A subject listed twice in dsMonHoc gets only one row, the first one found.
-                    If T1.DefaultView.Find(ID_mon) < 0 Then
+                    If dtBangDiem.DefaultView.Find(ID_mon) < 0 Then
                         If ID_mon = 144 And ID_sv = 458131 Then
                             ID_mon = 144
                         End If
@@ -58,7 +58,7 @@ Namespace Bussines
                             If TELVILIODiem.Tinh_tich_luy = False And dsMonHoc(i).Nhom_tu_chon > 100 Then GoTo tt
 
                             Diem_chu = TELVILIODiem.dsDiemThi.Diem_chu_max_TongHop(0, "", 0)
-                            Dim r As DataRow = T1.NewRow
+                            Dim r As DataRow = dtBangDiem.NewRow
                             r("ID_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).ID_mon
                             r("Ky_hieu") = CType(dsMonHoc(i), TELVILIOMonHoc).Ky_hieu
                             r("Ten_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).Ten_mon
@@ -84,7 +84,7 @@ Namespace Bussines
                                 Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                             End If
                             r("Diem_chu") = Diem_chu
-                            T1.Rows.Add(r)
+                            dtBangDiem.Rows.Add(r)
                         End If
 
 ' The three branches are chosen by mutually exclusive Hoc_ky/Nam_hoc combinations. At most one
@@ -99,7 +99,7 @@ tt:
                             ' listed.
                             If TELVILIODiem.Nam_hoc = Nam_hoc Then
                                 Diem_chu = TELVILIODiem.dsDiemThi.Diem_chu_max(0, "")
-                                Dim r As DataRow = T1.NewRow
+                                Dim r As DataRow = dtBangDiem.NewRow
                                 r("ID_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).ID_mon
                                 r("Ky_hieu") = CType(dsMonHoc(i), TELVILIOMonHoc).Ky_hieu
                                 r("Ten_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).Ten_mon
@@ -115,7 +115,7 @@ tt:
                                     Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                                 End If
                                 r("Diem_chu") = Diem_chu
-                                T1.Rows.Add(r)
+                                dtBangDiem.Rows.Add(r)
                             End If
                         End If
 
@@ -128,7 +128,7 @@ tt1:
                             ' both must match the request.
                             If TELVILIODiem.dsDiemThi.Nam_hoc_xet(Hoc_ky, Nam_hoc) = Nam_hoc And TELVILIODiem.dsDiemThi.Hoc_ky_xet(Hoc_ky, Nam_hoc) = Hoc_ky Then
                                 Diem_chu = TELVILIODiem.dsDiemThi.Diem_chu_max(Hoc_ky, Nam_hoc)
-                                Dim r As DataRow = T1.NewRow
+                                Dim r As DataRow = dtBangDiem.NewRow
                                 r("ID_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).ID_mon
                                 r("Ky_hieu") = CType(dsMonHoc(i), TELVILIOMonHoc).Ky_hieu
                                 r("Ten_mon") = CType(dsMonHoc(i), TELVILIOMonHoc).Ten_mon
@@ -144,7 +144,7 @@ tt1:
                                     Diem_chu = dsDiemQuyDoi.QuyDoiDiemChu(r("TBCMH"))
                                 End If
                                 r("Diem_chu") = Diem_chu
-                                T1.Rows.Add(r)
+                                dtBangDiem.Rows.Add(r)
                             End If
                         End If
 
@@ -153,12 +153,12 @@ tt2:
                 End If
             Next
 
-            ' Only the default view is locked against edits; rows of T1 can still be changed
+            ' Only the default view is locked against edits; rows of dtBangDiem can still be changed
             ' directly.
-            T1.DefaultView.AllowDelete = False
-            T1.DefaultView.AllowEdit = False
-            T1.DefaultView.AllowNew = False
-            Return T1
+            dtBangDiem.DefaultView.AllowDelete = False
+            dtBangDiem.DefaultView.AllowEdit = False
+            dtBangDiem.DefaultView.AllowNew = False
+            Return dtBangDiem
 
         End Function
         ''' <summary>
@@ -314,9 +314,9 @@ tt2:
         ''' </summary>
         Public Function Tim_idx_MonChungChi(ByVal ID_mon As Integer, ByVal ID_dt As Integer, ByVal ID_chung_chi As Integer) As Integer
             Dim i As Integer
-            Dim pA As New Diem_DataAccess
+            Dim objDiem_DataAccess As New Diem_DataAccess
             Dim dt As DataTable
-            dt = pA.LoaLoaiChungChi_DSMon(ID_dt, ID_chung_chi)
+            dt = objDiem_DataAccess.LoaLoaiChungChi_DSMon(ID_dt, ID_chung_chi)
             For i = 0 To dt.Rows.Count - 1
                 If dt.Rows(i)("ID_mon") = ID_mon Then
                     Return i
@@ -345,7 +345,7 @@ tt2:
             Try
                 Doc_tham_so_he_thong()
                 For i As Integer = 0 To arrDiem.Count - 1
-                    Dim SS As Integer
+                    Dim ID_diem As Integer
                     Dim TELVILIODiem As New TELVILIODiem
                     Dim dsDiemThi As New TELVILIODiemThi
                     TELVILIODiem = arrDiem(i)
@@ -357,21 +357,21 @@ tt2:
                         If CType(TELVILIODiem.ID_sv, Double) = 17462 Then TELVILIODiem.ID_sv = 17462
                         ' The stored entry for this attempt is reused when found. Otherwise a new
                         ' entry of the Ky_phu term is started with Diem_thi = -1, meaning no score yet.
-                        Dim SS1 As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, Ky_phu)
-                        If SS1 >= 0 Then
-                            dsDiemThi = TELVILIODiem.dsDiemThi(SS1)
+                        Dim idx_diem_thi As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, Ky_phu)
+                        If idx_diem_thi >= 0 Then
+                            dsDiemThi = TELVILIODiem.dsDiemThi(idx_diem_thi)
                         Else
                             dsDiemThi.Lan_thi = Lan_thi
                             dsDiemThi.Ky_phu = Ky_phu
                             dsDiemThi.Diem_thi = -1
                         End If
-                        ' The parent row is inserted first so that SS exists as a key before any
+                        ' The parent row is inserted first so that ID_diem exists as a key before any
                         ' exam row refers to it.
                         If TELVILIODiem.ID_diem <= 0 Then ' kiem tra thong tin neu chua co
-                            SS = ThemMoi_TELVILIODiem(TELVILIODiem)
-                            TELVILIODiem.ID_diem = SS
+                            ID_diem = ThemMoi_TELVILIODiem(TELVILIODiem)
+                            TELVILIODiem.ID_diem = ID_diem
                         Else
-                            SS = TELVILIODiem.ID_diem
+                            ID_diem = TELVILIODiem.ID_diem
                         End If
                         If TELVILIODiem.dsDiemThanhPhan.Count = 0 And TELVILIODiem.dsDiemThi.Count = 0 Then
                         Else  ' ton tai bang diem
@@ -434,16 +434,16 @@ tt2:
                             ' the database instead of saved, so blanking a score in the input
                             ' removes the stored attempt.
                             If dsDiemThi.Diem_chu = "" And dsDiemThi.Diem_thi = -1 And dsDiemThi.Ghi_chu = "" Then
-                                Xoa_TELVILIODiemThi(SS, Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, dsDiemThi.Ky_phu)
+                                Xoa_TELVILIODiemThi(ID_diem, Hoc_ky_thi, Nam_hoc_Thi, Lan_thi, dsDiemThi.Ky_phu)
                             Else
-                                If CheckExist_svDiemThi(SS, Lan_thi, Hoc_ky_thi, Nam_hoc_Thi, dsDiemThi.Ky_phu) > 0 Then
+                                If CheckExist_svDiemThi(ID_diem, Lan_thi, Hoc_ky_thi, Nam_hoc_Thi, dsDiemThi.Ky_phu) > 0 Then
                                     ' Entries of a locked list are not updated, but new entries
                                     ' are still inserted below.
                                     If TELVILIODiem.dsDiemThi.Locked = 0 Then
-                                        CapNhat_TELVILIODiemThi(dsDiemThi, SS, Lan_thi)
+                                        CapNhat_TELVILIODiemThi(dsDiemThi, ID_diem, Lan_thi)
                                     End If
                                 Else
-                                    ThemMoi_TELVILIODiemThi(SS, dsDiemThi)
+                                    ThemMoi_TELVILIODiemThi(ID_diem, dsDiemThi)
                                 End If
                             End If
                         End If
@@ -463,25 +463,25 @@ tt2:
             Try
                 Doc_tham_so_he_thong()
                 For i As Integer = 0 To arrDiem.Count - 1
-                    Dim SS As Integer
+                    Dim ID_diem As Integer
                     Dim TELVILIODiem As New TELVILIODiem
                     Dim dsDiemThi As New TELVILIODiemThi
                     TELVILIODiem = arrDiem(i)
                     dv.RowFilter = "ID_sv=" & TELVILIODiem.ID_sv
                     If dv.Count > 0 Then ' neu co diem thi
-                        Dim SS1 As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, Lan_thi, Ky_phu)
-                        If SS1 >= 0 Then
-                            dsDiemThi = TELVILIODiem.dsDiemThi(SS1)
+                        Dim idx_diem_thi As Integer = TELVILIODiem.dsDiemThi.idx_diem_thi(TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, Lan_thi, Ky_phu)
+                        If idx_diem_thi >= 0 Then
+                            dsDiemThi = TELVILIODiem.dsDiemThi(idx_diem_thi)
                         Else
                             dsDiemThi.Lan_thi = Lan_thi
                             dsDiemThi.Ky_phu = Ky_phu
                             dsDiemThi.Diem_thi = -1
                         End If
                         If TELVILIODiem.ID_diem <= 0 Then ' kiem tra thong tin neu chua co
-                            SS = ThemMoi_TELVILIODiem(TELVILIODiem)
-                            TELVILIODiem.ID_diem = SS
+                            ID_diem = ThemMoi_TELVILIODiem(TELVILIODiem)
+                            TELVILIODiem.ID_diem = ID_diem
                         Else
-                            SS = TELVILIODiem.ID_diem
+                            ID_diem = TELVILIODiem.ID_diem
                         End If
                         If TELVILIODiem.dsDiemThanhPhan.Count = 0 And TELVILIODiem.dsDiemThi.Count = 0 Then
                             ' A record with neither component scores nor exam entries has its
@@ -521,12 +521,12 @@ tt2:
                             dsDiemThi.Hoc_ky_thi = TELVILIODiem.Hoc_ky
                             dsDiemThi.Nam_hoc_thi = TELVILIODiem.Nam_hoc
                             If dsDiemThi.Diem_chu = "" And dsDiemThi.Diem_thi = -1 And dsDiemThi.Ghi_chu = "" Then
-                                Xoa_TELVILIODiemThi(SS, TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, Lan_thi, dsDiemThi.Ky_phu)
+                                Xoa_TELVILIODiemThi(ID_diem, TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, Lan_thi, dsDiemThi.Ky_phu)
                             Else
-                                If CheckExist_svDiemThi(SS, Lan_thi, TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, dsDiemThi.Ky_phu) > 0 Then
-                                    CapNhat_TELVILIODiemThi(dsDiemThi, SS, Lan_thi)
+                                If CheckExist_svDiemThi(ID_diem, Lan_thi, TELVILIODiem.Hoc_ky, TELVILIODiem.Nam_hoc, dsDiemThi.Ky_phu) > 0 Then
+                                    CapNhat_TELVILIODiemThi(dsDiemThi, ID_diem, Lan_thi)
                                 Else
-                                    ThemMoi_TELVILIODiemThi(SS, dsDiemThi)
+                                    ThemMoi_TELVILIODiemThi(ID_diem, dsDiemThi)
                                 End If
                             End If
                         End If
