@@ -4,6 +4,7 @@ Imports TELVILIO.Objects
 ''' </summary>
 Public Class PLAN_KeHoachMon_BLL
     Public Function SelectByHocKyNamHoc(Hoc_ky As Integer, Nam_hoc As String) As List(Of PLAN_KeHoachMon_Model)
-        Return New PLAN_KeHoachMon_DAL().SelectByHocKyNamHoc(Hoc_ky, Nam_hoc)
+        Dim dal As New PLAN_KeHoachMon_DAL
+        Return dal.SelectByHocKyNamHoc(Hoc_ky, Nam_hoc)
     End Function
 End Class

@@ -5,12 +5,15 @@ Imports TELVILIO.Objects
 ''' </summary>
 Public Class PLAN_KehoachMonChiTiet_BLL
     Public Function SelectByHocKyNamHoc(Hoc_ky As Integer, Nam_hoc As String) As List(Of PLAN_KehoachMonChiTiet)
-        Return New PLAN_KehoachMonChiTiet_DAL().SelectByHocKyNamHoc(Hoc_ky, Nam_hoc)
+        Dim dal As New PLAN_KehoachMonChiTiet_DAL
+        Return dal.SelectByHocKyNamHoc(Hoc_ky, Nam_hoc)
     End Function
     Public Function Insert(obj As PLAN_KehoachMonChiTiet) As Boolean
-        Return New PLAN_KehoachMonChiTiet_DAL().Insert(obj)
+        Dim dal As New PLAN_KehoachMonChiTiet_DAL
+        Return dal.Insert(obj)
     End Function
     Public Function Update(obj As PLAN_KehoachMonChiTiet) As Boolean
-        Return New PLAN_KehoachMonChiTiet_DAL().Update(obj)
+        Dim dal As New PLAN_KehoachMonChiTiet_DAL
+        Return dal.Update(obj)
     End Function
 End Class
